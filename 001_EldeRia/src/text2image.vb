@@ -163,13 +163,13 @@ Imports System.Drawing.Drawing2D
                             If MaxX > 0 Then
                                 tmpResize = CType(MaxX, Double) / CType(bmStage2.Width, Double)
                                 If tmpResize < 1 Then
-                                    bmStage2 = text2image.ResizeImage(bmStage2, bmStage2.Width * tmpResize, bmStage2.Height * tmpResize)
+                                    bmStage2 = text2image.ResizeImage(bmStage2, CInt(bmStage2.Width * tmpResize), CInt(bmStage2.Height * tmpResize))
                                 End If
                             End If
                             If MaxY > 0 Then
                                 tmpResize = CType(MaxY, Double) / CType(bmStage2.Height, Double)
                                 If tmpResize < 1 Then
-                                    bmStage2 = text2image.ResizeImage(bmStage2, bmStage2.Width * tmpResize, bmStage2.Height * tmpResize)
+                                    bmStage2 = text2image.ResizeImage(bmStage2, CInt(bmStage2.Width * tmpResize), CInt(bmStage2.Height * tmpResize))
                                 End If
                             End If
 
@@ -297,13 +297,13 @@ Imports System.Drawing.Drawing2D
                 If MinX > 0 Then
                     If MinX > bmResult.Width Then
                         PrepResize = CType(MinX, Double) / CType(bmResult.Width, Double)
-                        bmResult = ResizeImage(bmResult, bmResult.Width * PrepResize, bmResult.Height * PrepResize)
+                        bmResult = ResizeImage(bmResult, CInt(bmResult.Width * PrepResize), CInt(bmResult.Height * PrepResize))
                     End If
                 End If
                 If MinY > 0 Then
                     If MinY > bmResult.Height Then
                         PrepResize = CType(MinY, Double) / CType(bmResult.Height, Double)
-                        bmResult = ResizeImage(bmResult, bmResult.Width * PrepResize, bmResult.Height * PrepResize)
+                        bmResult = ResizeImage(bmResult, CInt(bmResult.Width * PrepResize), CInt(bmResult.Height * PrepResize))
                     End If
                 End If
                 Widht = bmResult.Width
@@ -616,11 +616,11 @@ Imports System.Drawing.Drawing2D
             ' 400x100, for a total of 400x200.
             ResizeRatio = ResultWidth / bmSource1.Width
             If ResizeRatio <> 0 And ResizeRatio <> 1 Then
-                bmSource1 = ResizeImage(bmSource1, bmSource1.Width * ResizeRatio, bmSource1.Height * ResizeRatio)
+                bmSource1 = ResizeImage(bmSource1, CInt(bmSource1.Width * ResizeRatio), CInt(bmSource1.Height * ResizeRatio))
             End If
             ResizeRatio = ResultWidth / bmSource2.Width
             If ResizeRatio <> 0 And ResizeRatio <> 1 Then
-                bmSource2 = ResizeImage(bmSource2, bmSource2.Width * ResizeRatio, bmSource2.Height * ResizeRatio)
+                bmSource2 = ResizeImage(bmSource2, CInt(bmSource2.Width * ResizeRatio), CInt(bmSource2.Height * ResizeRatio))
             End If
             ' The size is recomputed from the resized bitmaps, since the scaled sizes were
             ' converted to whole pixels.
@@ -641,11 +641,11 @@ Imports System.Drawing.Drawing2D
             ResultWidth = bmSource1.Width + bmSource2.Width
             ResizeRatio = ResultHeight / bmSource1.Height
             If ResizeRatio <> 0 Then
-                bmSource1 = ResizeImage(bmSource1, bmSource1.Width * ResizeRatio, bmSource1.Height * ResizeRatio)
+                bmSource1 = ResizeImage(bmSource1, CInt(bmSource1.Width * ResizeRatio), CInt(bmSource1.Height * ResizeRatio))
             End If
             ResizeRatio = ResultHeight / bmSource2.Height
             If ResizeRatio <> 0 Then
-                bmSource2 = ResizeImage(bmSource2, bmSource2.Width * ResizeRatio, bmSource2.Height * ResizeRatio)
+                bmSource2 = ResizeImage(bmSource2, CInt(bmSource2.Width * ResizeRatio), CInt(bmSource2.Height * ResizeRatio))
             End If
             If bmSource1.Height > ResultHeight Then
                 ResultHeight = bmSource1.Height
@@ -662,7 +662,6 @@ Imports System.Drawing.Drawing2D
 
         Dim grDest As System.Drawing.Graphics
         grDest = System.Drawing.Graphics.FromImage(bmDest)
-        Try
             With grDest
                 ' The white fill covers any transparent margins left by the resizing.
                 .Clear(Color.White)
@@ -690,11 +689,9 @@ Imports System.Drawing.Drawing2D
                 .DrawImage(bmSource1, X_1, Y_1, bmSource1.Width, bmSource1.Height)
                 .DrawImage(bmSource2, X_2, Y_2, bmSource2.Width, bmSource2.Height)
             End With
-        Finally
             If Not grDest Is Nothing Then
                 DirectCast(grDest, IDisposable).Dispose()
             End If
-        End Try
         ' Applied after drawing, so the white background and white pixels from either source
         ' become transparent.
         If MakeTransparent = True Then
