@@ -92,9 +92,9 @@ Module Crypto
                 Do
                     If GotIT = False Then
                         If P7Number = 1 Or P7Number = 3 Then
-                            oStDirect = New X509Store("MY", StoreLocation.CurrentUser)
+                            oStDirect = New X509Store("My", StoreLocation.CurrentUser)
                         Else
-                            oStDirect = New X509Store("MY", StoreLocation.LocalMachine)
+                            oStDirect = New X509Store("My", StoreLocation.LocalMachine)
                         End If
                         oStDirect.Open(OpenFlags.OpenExistingOnly)
                         Dim certs As X509Certificate2Collection = oStDirect.Certificates
@@ -562,7 +562,8 @@ Module Crypto
         sRes = ""
         Dim EnvelopedCms As New EnvelopedCms()
         EnvelopedCms.Decode(EncryptedData)
-        EnvelopedCms.Decrypt()
+        EnvelopedCms.Decrypt(AllCerts("10"))
+        If Err.Number <> 0 Then DecryptionError = Err.Description : Return ""
         res = EnvelopedCms.ContentInfo.Content
         sRes = System.Text.Encoding.ASCII.GetString(res)
         If (res(0) = 124 And res(res.Length - 1) = 124) Or (res(0) = 92 And res(res.Length - 1) = 92) Then
@@ -606,7 +607,7 @@ Module Crypto
             LastCertCollection = EnvelopedCms.Certificates
             If LastCertCollection Is Nothing Then LastCertCollection = New X509Certificate2Collection
             Err.Clear()
-            pvtstore = New X509Store("MY", StoreLocation.CurrentUser)
+            pvtstore = New X509Store("My", StoreLocation.CurrentUser)
             pvtstore.Open(OpenFlags.OpenExistingOnly)
             addStore = New X509Store("AddressBook", StoreLocation.CurrentUser)
             addStore.Open(OpenFlags.OpenExistingOnly)
@@ -659,7 +660,7 @@ Module Crypto
                 GC.Collect()
                 Return rres
             End If
-            EnvelopedCms.Decrypt()
+            EnvelopedCms.Decrypt(LastCertCollection)
             If Err.Number <> 0 Then
                 If tmpError = "" Then tmpError = Err.Description
                 If tmpError <> "" Then DecryptionError = tmpError
@@ -977,8 +978,7 @@ Module Crypto
                 For Each certfile In afiles
                     If File.Exists(certfile) Then
                         actschertcol = Nothing
-                        actschertcol = New X509Certificate2
-                        actschertcol.Import(certfile)
+                        actschertcol = New X509Certificate2(certfile)
                         If Not actschertcol Is Nothing Then
                             If certCol Is Nothing Then certCol = New X509Certificate2Collection
                             If Not certCol.Contains(actschertcol) Then certCol.Add(actschertcol)
@@ -1345,8 +1345,7 @@ Module Crypto
                 For Each certfile In CertList
                     If File.Exists(certfile) Then
                         actschertcol = Nothing
-                        actschertcol = New X509Certificate2
-                        actschertcol.Import(certfile)
+                        actschertcol = New X509Certificate2(certfile)
                         If Not actschertcol Is Nothing Then
                             If certCOLL.Contains(actschertcol) = False Then
                                 certCOLL.Add(actschertcol)
@@ -1370,7 +1369,7 @@ Module Crypto
             End If
             If Left(StoreMask, 1) = "1" Then
                 Dim pvtstore As X509Store
-                pvtstore = New X509Store("MY", StoreLocation.CurrentUser)
+                pvtstore = New X509Store("My", StoreLocation.CurrentUser)
                 pvtstore.Open(OpenFlags.OpenExistingOnly)
                 Dim certs As X509Certificate2Collection = pvtstore.Certificates
                 Dim oRecipientCertCollection As X509Certificate2Collection
@@ -1430,8 +1429,8 @@ Module Crypto
             Dim pvtstore As X509Store
             Dim AddrFoundPVTNumbers As New X509Certificate2Collection
             Dim AddrFoundPVTFinger As New X509Certificate2Collection
-            pvtstore = New X509Store("MY", StoreLocation.CurrentUser)
-            pvtstore2 = New X509Store("MY", StoreLocation.LocalMachine)
+            pvtstore = New X509Store("My", StoreLocation.CurrentUser)
+            pvtstore2 = New X509Store("My", StoreLocation.LocalMachine)
             pvtstore.Open(OpenFlags.OpenExistingOnly)
             pvtstore2.Open(OpenFlags.OpenExistingOnly)
             Dim cols As X509Certificate2Collection = pvtstore.Certificates
@@ -1477,8 +1476,8 @@ Module Crypto
             Dim StrData2 As Byte()
             Dim AddrFoundPVTNumbers As New X509Certificate2Collection
             Dim AddrFoundPVTFinger As New X509Certificate2Collection
-            pvtstore = New X509Store("MY", StoreLocation.CurrentUser)
-            pvtstore2 = New X509Store("MY", StoreLocation.LocalMachine)
+            pvtstore = New X509Store("My", StoreLocation.CurrentUser)
+            pvtstore2 = New X509Store("My", StoreLocation.LocalMachine)
             pvtstore.Open(OpenFlags.MaxAllowed Or OpenFlags.OpenExistingOnly)
             pvtstore2.Open(OpenFlags.MaxAllowed Or OpenFlags.OpenExistingOnly)
             Dim cols As X509Certificate2Collection = pvtstore.Certificates
@@ -1501,7 +1500,7 @@ Module Crypto
             finger = Replace(finger, vbNullChar, "")
             finger = Replace(finger, ChrW(34), "")
             finger = System.Text.RegularExpressions.Regex.Replace(finger, "[^\u0000-\u007F]", String.Empty)
-            StrData2 = Text.Encoding.Unicode.GetBytes(SerialNumber)
+            StrData2 = Text.Encoding.Unicode.GetBytes(finger)
             If StrData2(1) <> 0 And StrData2(3) = 0 Then
                 finger = Right(finger, Len(finger) - 1)
                 StrData2 = Text.Encoding.Unicode.GetBytes(finger)

@@ -1457,6 +1457,7 @@ Imports Microsoft.Win32
                 Return EvalState
             End If
 
+            Err.Clear()
             Try
 
                 regKey = Registry.CurrentUser.OpenSubKey("Software", False)

@@ -14,7 +14,6 @@ Public Module PlainHelper
     Private ReadOnly RandomLock As New Object
     Private ReadOnly RandomSource As New Random
     Private DotNetLicenseKeyCache As String = ""
-    Private _LicensedHighestCountCache As Integer = 0
 
 #Region "Registry"
 
@@ -365,14 +364,15 @@ Public Module PlainHelper
     End Property
 
     ''' <summary>
-    ''' The highest licensed user count found by a licence check of this process (0 until then).
+    ''' The highest licensed user count found by a licence check of this process (0 until then),
+    ''' kept in ThreadCache.HighestLicenseNumber.
     ''' </summary>
     Public Property LicensedHighestCountCache() As Integer
         Get
-            Return _LicensedHighestCountCache
+            Return ThreadCache.HighestLicenseNumber
         End Get
         Set(ByVal value As Integer)
-            _LicensedHighestCountCache = value
+            ThreadCache.HighestLicenseNumber = value
         End Set
     End Property
 
@@ -401,18 +401,7 @@ Public Module PlainHelper
     ''' name contains "zugferd".
     ''' </summary>
     Public Function DoNotCallOldLicense() As Boolean
-        Dim CallingExe As String = ""
-        Try
-            Dim Entry As System.Reflection.Assembly = System.Reflection.Assembly.GetEntryAssembly
-            If Entry IsNot Nothing Then
-                CallingExe = Entry.Location
-            Else
-                CallingExe = Process.GetCurrentProcess.MainModule.FileName
-            End If
-        Catch ex As Exception
-            CallingExe = ""
-        End Try
-        Return InStr(LCase(Path.GetFileName(CallingExe)), "zugferd") > 0
+        Return InStr(LCase(LicKey.Calling_exe), "zugferd") > 0
     End Function
 
     ''' <summary>
