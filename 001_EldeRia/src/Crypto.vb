@@ -2143,7 +2143,7 @@ Module Crypto
         End Get
     End Property
 
-    Private Function Logon2Card(ByRef cert As X509Certificate2, ByRef PIN As String) As Boolean
+    Friend Function Logon2Card(ByRef cert As X509Certificate2, ByRef PIN As String) As Boolean
         Logon2Card = False
         Dim rSA As RSACryptoServiceProvider
         Dim newID As CspParameters

@@ -99,16 +99,16 @@ Namespace SelravioBurg.CAdES
         ''' Initialised here so TimeStamping.ServerUrl can be read before any setter call. Assigning
         ''' Nothing through the setter makes ApplyDigitalSignature throw into LastError.
         ''' </summary>
-        Private _TimeStamping As New EldeRia.SelravioBurg.Timestamping.TimestampSettings
+        Private _TimeStamping As New Global.EldeRia.SelravioBurg.Timestamping.TimestampSettings
         ''' <summary>
         ''' TimeStamping settings. When ServerUrl is setted, class will add the signature timestamp to digital signature.
         ''' </summary>
         ''' <remarks></remarks>
-        Public Property TimeStamping() As EldeRia.SelravioBurg.Timestamping.TimestampSettings
+        Public Property TimeStamping() As Global.EldeRia.SelravioBurg.Timestamping.TimestampSettings
             Get
                 Return _TimeStamping
             End Get
-            Set(ByVal value As EldeRia.SelravioBurg.Timestamping.TimestampSettings)
+            Set(ByVal value As Global.EldeRia.SelravioBurg.Timestamping.TimestampSettings)
                 _TimeStamping = value
             End Set
         End Property
@@ -292,9 +292,10 @@ Namespace SelravioBurg.CAdES
                     hashalgo = New Oid(_SHA512_)
                 End If
                 ' Add signer to generator
-                gen.AddSigner(signerCert, certParser.ReadCertificate(signerCert.RawData), hashalgo.Value, Nothing, Nothing)
+                gen.AddSigner(DotNetUtilities.GetKeyPair(signerCert.PrivateKey).Private, certParser.ReadCertificate(signerCert.RawData), hashalgo.Value)
 
-                Dim cmsSignedData As CmsSignedData = gen.Generate(signerCert, True, _PKCS7_DATA_, New CmsProcessableByteArray(msg), Encapsulate, listCRLs)
+                If listCRLs IsNot Nothing Then gen.AddCrls(X509StoreFactory.Create("CRL/Collection", New X509CollectionStoreParameters(listCRLs.ConvertAll(Function(crl) New X509CrlParser().ReadCrl(crl)))))
+                Dim cmsSignedData As CmsSignedData = gen.Generate(_PKCS7_DATA_, New CmsProcessableByteArray(msg), Encapsulate)
 
                 ' Encode the .p7m
                 _result = cmsSignedData.GetEncoded()
@@ -663,7 +664,7 @@ Namespace SelravioBurg.CAdES
                 If (Not Me.SignatureStandard = SignatureStandard.AdvancedSignature) Then
                     Try
                         resultArray = Pkcs7NetSignature(msg, signerCert, DocumentName, DocumentDescription, LastError, Encapsulate)
-                        LastError = ""
+                        If resultArray.Length > 0 Then LastError = ""
                         Return resultArray
                     Catch ex As Exception
                         Dim netEx As Exception = ex
@@ -685,7 +686,7 @@ Namespace SelravioBurg.CAdES
                     'Try with Bouncy Castle
                     Try
                         resultArray = CadesBouncyCastleSignature(msg, signerCert, LastError, IncludeCRL, Encapsulate)
-                        LastError = ""
+                        If resultArray.Length > 0 Then LastError = ""
                     Catch ex As Exception
                         LastError = ex.Message
                     End Try
@@ -838,7 +839,7 @@ Namespace SelravioBurg.CAdES
                                 Dim nonce = New Org.BouncyCastle.Math.BigInteger(32, secureRandom)
                                 Dim request As TimeStampRequest = requestGenerator.Generate(ID_OID_HASH, timeToken, nonce)
 
-                                timeTokenContent = EldeRia.SelravioBurg.Timestamping.CreateTimestamp.CreateTimeStamp(request.GetEncoded, TSA_PFXPath, "", TSA_PFX_Password, LastError, True)
+                                timeTokenContent = Global.EldeRia.SelravioBurg.Timestamping.CreateTimestamp.CreateTimeStamp(request.GetEncoded, TSA_PFXPath, "", TSA_PFX_Password, LastError, True)
 
 
                             Catch ex As Exception
@@ -872,7 +873,8 @@ Namespace SelravioBurg.CAdES
 
                                         '************ ADD TIMESTAMPING TO SIGNER INFORMATION **************************************************
 
-                                        siNext = SignerInformation.ReplaceUnsignedAttributes(siNext, New AttributeTable(vTSA))
+                                        list.Remove(siNext)
+                                        siNext = SignerInformation.ReplaceUnsignedAttributes(siNext, New Org.BouncyCastle.Asn1.Cms.AttributeTable(vTSA))
                                         ' siNext now holds only the attributes in vTSA.
                                         ' ReplaceUnsignedAttributes swaps the whole unsigned
                                         ' attribute table, so any unsigned attributes the signer
@@ -972,7 +974,7 @@ Namespace SelravioBurg.CAdES
 
                 '************ ADD TIMESTAMPING TO SIGNER INFORMATION **************************************************
 
-                signer = SignerInformation.ReplaceUnsignedAttributes(signer, New AttributeTable(vTSA))
+                signer = SignerInformation.ReplaceUnsignedAttributes(signer, New Org.BouncyCastle.Asn1.Cms.AttributeTable(vTSA))
 
                 ' ReplaceUnsignedAttributes swapped the whole unsigned table, so the signer keeps
                 ' only the two attributes built above. Any earlier unsigned attributes are lost.

@@ -405,7 +405,7 @@ End Class
                     Call Err.Clear()
                 End If
             End If
-            Dim BouncyTimeStampToken As Org.BouncyCastle.Tsp.TimeStampToken = BouncyTimeStampTokenGenerator.Generate(BouncyCastleTimeStampRequest, randomNumber, Nothing)
+            Dim BouncyTimeStampToken As Org.BouncyCastle.Tsp.TimeStampToken = BouncyTimeStampTokenGenerator.Generate(BouncyCastleTimeStampRequest, randomNumber, DateTime.UtcNow)
             If Err.Number Then
                 LastError = Err.Description
                 Call Err.Clear()
