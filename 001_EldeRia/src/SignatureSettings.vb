@@ -264,13 +264,14 @@ Public Class SignatureSettings
       If appDataPath Is Nothing Or appDataPath = "" Then appDataPath = PlainHelper.TempFolder
 
       If appDataPath <> "" Then
-        If Microsoft.VisualBasic.Right(appDataPath, 1) <> "\" Then appDataPath = appDataPath & "\"
-        appDataPath = appDataPath & "selravio\images"
+        ' The system's own separator: Save and Image.FromFile hand the path to GDI+ as it is.
+        If Microsoft.VisualBasic.Right(appDataPath, 1) <> Path.DirectorySeparatorChar Then appDataPath = appDataPath & Path.DirectorySeparatorChar
+        appDataPath = appDataPath & "selravio" & Path.DirectorySeparatorChar & "images"
         Directory.CreateDirectory(appDataPath)
 
         If System.IO.Directory.Exists(appDataPath) Then
 
-          If Microsoft.VisualBasic.Right(appDataPath, 1) <> "\" Then appDataPath = appDataPath & "\"
+          If Microsoft.VisualBasic.Right(appDataPath, 1) <> Path.DirectorySeparatorChar Then appDataPath = appDataPath & Path.DirectorySeparatorChar
 
           My.Resources.seal1.Save(appDataPath & "seal1.png")
           My.Resources.seal2.Save(appDataPath & "seal2.png")
