@@ -4,10 +4,6 @@ Imports System.Text.RegularExpressions
 
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
-Imports Org.BouncyCastle
-Imports Org.BouncyCastle.Crypto
-Imports Org.BouncyCastle.Pkcs
-Imports Org.BouncyCastle.X509
 
 Namespace EldeRia
 Partial Public Class FormGenerator
