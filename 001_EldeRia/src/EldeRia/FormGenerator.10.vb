@@ -17,7 +17,7 @@ Partial Public Class FormGenerator
         Dim PDF As PeldeRex.PeldeRex.SelravioPDFNewLib
         PDF = New PeldeRex.PeldeRex.SelravioPDFNewLib(SelravioLicensekey, "", "", False, False)
 
-        ret = NormalizePDF(InputPDFPath, SelravioLicensekey, InputPDFPassword, Kill_AcroForm, OutputPDF, XMPData)
+        ret = PDF.NormalizePDF(InputPDFPath, SelravioLicensekey, InputPDFPassword, Kill_AcroForm, OutputPDF, XMPData)
 
         PDF = Nothing
         Err.Clear()

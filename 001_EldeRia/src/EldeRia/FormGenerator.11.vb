@@ -224,6 +224,7 @@ Partial Public Class FormGenerator
             For Each input_str In PagesList
                 name1 = Trim(Replace(Replace(input_str, "[", ""), "]", ""))
 
+                Err.Clear()
                 If CInt(name1) > -1 Then
 
                     ' Section names such as "Global" or "Settings" fail the CInt conversion above.

@@ -101,7 +101,7 @@ Partial Public Class FormGenerator
             ' true just for section names that are positive integers.
             pagenumber = CInt(nextform)              'try to convert to integer <=> page number setting
             If Err.Number = 0 Then If pagenumber > 0 Then p_existiert = True     'so we have actually a page number
-            If p_existiert Or (prvalue > 0) Then
+            If p_existiert Or (Val(prvalue) > 0) Then
                 ' An unset or non-positive page counts as 1 before the increment. For example,
                 ' page "3" with Increment 2 becomes "5", and an unset numeric section becomes "3".
                 If prvalue < 1 Then                     'meaning that nothing is set yet
