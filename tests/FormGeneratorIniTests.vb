@@ -1,0 +1,170 @@
+Imports EldeRia
+Imports EldeRia.EldeRia
+
+Public Class FormGeneratorIniTests
+
+    Private Shared Function Value(ByVal Ini As String, ByVal Section As String, ByVal Key As String) As String
+        Return New INIDatei(Ini).WertLesen(Section, Key)
+    End Function
+
+    <Fact>
+    Public Sub EditingActionsRewriteTheFormIni()
+        Using folder As New FormFolder
+            File.WriteAllText(folder.Item("forms\layout.ini"), "[Global]
+PageWidth=600
+[1]
+BlockType=text
+text=Hello
+page=1
+left=100
+top=700
+width=200
+height=20
+bgcolor=FF0000
+font=Arial
+fontsize=11
+[2]
+BlockType=text
+text=World
+page=1
+left=120
+top=650
+width=150
+height=30
+[3]
+page=2
+left=40
+top=500
+width=80
+height=20
+[4]
+page=3
+left=300
+top=500
+width=100
+height=20
+")
+            Dim ini As String = FormGenerator.FormIniPath("Lay-out")
+            Assert.Equal(folder.Item("forms\layout.ini"), ini)
+            FormGenerator.AlignFormFields(ini, "lalign:", "1,2")
+            FormGenerator.AlignFormFields(ini, "walign:", "1,2")
+            FormGenerator.SameBGcolor(ini, "", "1,2")
+            FormGenerator.SameFont(ini, "", "1,2")
+            FormGenerator.SameGroup(ini, "", "1,2")
+            Assert.Equal({"100", "200", "FF0000", "Arial", "11"}, {"left", "width", "bgcolor", "font", "fontsize"}.Select(Function(k) Value(ini, "2", k)))
+            Assert.Equal(Value(ini, "1", "groupid"), Value(ini, "2", "groupid"))
+            Assert.Matches("^[0-9a-f]{32}$", Value(ini, "2", "title"))
+            FormGenerator.MergeBlocks(ini, "", "1,2")
+            FormGenerator.moveBlocks("1", "5", "10", "Lay-out")
+            Assert.Equal({"Hello@@vbcrlf@@World", "690", "105", "200", "50"}, {"text", "top", "left", "width", "height"}.Select(Function(k) Value(ini, "1", k)))
+            FormGenerator.DeletePage(ini, 2)
+            Assert.Equal({"Global", "1", "4"}, New INIDatei(ini).SectionList)
+            Assert.Equal(2, FormGenerator.Page_Count(ini))
+            FormGenerator.DeleteBlocks(ini, "", "4")
+            Assert.Equal({"Global", "1"}, New INIDatei(ini).SectionList)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageNumbersShiftOnlyInBlockSections()
+        Using folder As New FormFolder
+            Dim ini As String = folder.Item("pages.ini")
+            File.WriteAllText(ini, "[Global]
+Pages=3
+[1]
+page=1
+[2]
+page=2
+[3]
+page=3
+[4]
+left=5
+")
+            FormGenerator.InsertPage(ini, 2)
+            FormGenerator.IncreasePageNumber(ini, 1)
+            Assert.Equal({"", "2", "4", "5", "2"}, {"Global", "1", "2", "3", "4"}.Select(Function(s) Value(ini, s, "page")))
+            Assert.Equal(5, FormGenerator.Page_Count(ini))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AlignmentActionsFollowTheReferenceField()
+        Using folder As New FormFolder
+            Dim ini As String = folder.Item("align.ini")
+            File.WriteAllText(ini, "[Global]
+PageWidth=600
+[page1]
+PageWidth=400
+[1]
+page=1
+left=10
+top=100
+width=50
+height=20
+[2]
+page=1
+left=100
+top=210
+width=50
+height=30
+[3]
+page=1
+left=200
+top=300
+width=40
+height=20
+")
+            Dim all() As String = {"1", "2", "3"}, id As String = ""
+            Assert.Equal(300, FormGenerator.FindTopFieldObject(ini, all, id))
+            Assert.Equal("3", id)
+            Assert.Equal(50, FormGenerator.FindMaxWidth(ini, all, id))
+            Assert.Equal("1", id)
+            Assert.Equal(240, FormGenerator.FindMostRightFieldObject(ini, all))
+            Assert.Equal(10, FormGenerator.FindMostLeftFieldObject(ini, all))
+            ' Equal gaps: the highest number keeps its top, the lowest its left.
+            FormGenerator.Bring2SameDistance(ini, all)
+            FormGenerator.Bring2SameXDistance(ini, all)
+            Assert.Equal({"100", "205", "300"}, all.Select(Function(s) Value(ini, s, "top")))
+            Assert.Equal({"10", "105", "200"}, all.Select(Function(s) Value(ini, s, "left")))
+            ' Bottoms on the leftmost field's bottom (y grows upward), right edges on the rightmost.
+            FormGenerator.AlignFormFields(ini, "balign:", "1,2")
+            FormGenerator.AlignFormFields(ini, "ralign:", "2,3")
+            Assert.Equal({"100", "110"}, {"1", "2"}.Select(Function(s) Value(ini, s, "top")))
+            Assert.Equal({"190", "200"}, {"2", "3"}.Select(Function(s) Value(ini, s, "left")))
+            ' A lone field is centred on its page's width.
+            FormGenerator.AlignFormFields(ini, "ccalign:", "3")
+            Assert.Equal("180", Value(ini, "3", "left"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TableRowsShareAGroupAndATop()
+        Using folder As New FormFolder
+            Dim ini As String = folder.Item("table.ini")
+            File.WriteAllText(ini, "[1]
+top=500
+height=20
+[2]
+top=501
+height=20
+[3]
+top=450
+height=20
+[4]
+top=449
+height=20
+")
+            FormGenerator.istable(ini, "", "1,2,3,4")
+            Dim cells = {"1", "2", "3", "4"}.Select(Function(s) New INIDatei(ini).ValuePairs(s).Where(Function(p) Not p.StartsWith("height"))).ToArray
+            Assert.Equal(1, cells.Select(Function(c) c.Single(Function(p) p.StartsWith("table="))).Distinct.Count)
+            Assert.Equal({"500", "500", "450", "450"}, {"1", "2", "3", "4"}.Select(Function(s) Value(ini, s, "top")))
+            Assert.Equal(Value(ini, "1", "groupid"), Value(ini, "2", "groupid"))
+            Assert.Equal(Value(ini, "3", "groupid"), Value(ini, "4", "groupid"))
+            Assert.NotEqual(Value(ini, "1", "groupid"), Value(ini, "3", "groupid"))
+            ' Fewer than four fields make no table: the whole table is dissolved.
+            FormGenerator.istable(ini, "", "1,2")
+            Assert.All({"1", "2", "3", "4"}, Sub(s) Assert.Equal("", Value(ini, s, "table")))
+        End Using
+    End Sub
+
+End Class
