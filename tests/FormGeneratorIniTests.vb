@@ -167,4 +167,87 @@ height=20
         End Using
     End Sub
 
+    ' A LastEnforcement / LastAutoChange stamp half a day away, so the central rules are due.
+    Private Shared ReadOnly Due As String = CStr((PlainHelper.SecondsFromMidnight + 43200) Mod 86400)
+
+    <Fact>
+    Public Sub CentralRulesChangeTheForm()
+        Using folder As New FormFolder
+            File.WriteAllText(folder.Item("settings\changes.ini"), "[Replacements]
+Helvetica=Arial
+[text]
+fontsize=12
+[font]
+arial=Verdana
+")
+            File.WriteAllText(folder.Item("settings\enforce.ini"), "[7]
+linewidth=3
+[Signature]
+required=1
+")
+            File.WriteAllText(folder.Item("settings\rules.ini"), "[text]
+left=100
+justify=center
+font=raleway
+")
+            Dim ini As String = folder.Item("form.ini")
+            File.WriteAllText(ini, "[Global]
+LastEnforcement=" & Due & "
+LastAutoChange=" & Due & "
+[1]
+blocktype=text
+text=Hi
+font=Helvetica
+left=103
+[2]
+blocktype=text
+text=a@@vbcrlf@@b
+left=120
+[7]
+blocktype=line
+[9]
+blocktype=Form
+title=signature
+")
+            ' Replacements on the text, per-blocktype defaults, then value mapping.
+            FormGenerator.DoAutoChanges(ini)
+            Assert.Equal({"Verdana", "12", "12"}, {Value(ini, "1", "font"), Value(ini, "1", "fontsize"), Value(ini, "2", "fontsize")})
+            Assert.Contains("Helvetica", File.ReadAllText(ini & ".backup"))
+            ' Enforced by section name and by title.
+            FormGenerator.Enforcement(ini)
+            Assert.Equal({"3", "1"}, {Value(ini, "7", "linewidth"), Value(ini, "9", "required")})
+            ' Rules by blocktype: a left only when already within 5, other keys not on multi-line text.
+            FormGenerator.rules(ini)
+            Assert.Equal({"100", "center", "Raleway"}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "1", k)))
+            Assert.Equal({"120", "", ""}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "2", k)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralRulesWaitTenMinutesAndALostFormComesBackFromItsBackup()
+        Using folder As New FormFolder
+            File.WriteAllText(folder.Item("settings\enforce.ini"), "[1]
+top=10
+")
+            File.WriteAllText(folder.Item("settings\changes.ini"), "[Replacements]
+foo=bar
+")
+            Dim ini As String = folder.Item("form.ini")
+            File.WriteAllText(ini, "[Global]
+LastEnforcement=" & PlainHelper.SecondsFromMidnight & "
+LastAutoChange=" & PlainHelper.SecondsFromMidnight & "
+[1]
+blocktype=text
+text=foo
+")
+            FormGenerator.Enforcement(ini)
+            FormGenerator.DoAutoChanges(ini)
+            Assert.Equal({"", "foo"}, {Value(ini, "1", "top"), Value(ini, "1", "text")})
+            File.Move(ini, ini & ".backup")
+            Call New INIDatei(ini & ".backup").WertSchreiben("Global", "LastAutoChange", Due)
+            FormGenerator.DoAutoChanges(ini)
+            Assert.Equal("bar", Value(ini, "1", "text"))
+        End Using
+    End Sub
+
 End Class

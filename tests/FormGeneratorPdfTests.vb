@@ -85,6 +85,11 @@ width=80
 height=20
 "
 
+    ''' <summary>Where fields are in the PDF: name to "page,left,bottom,right,top".</summary>
+    Private Shared Function Positions(ByVal Reader As PdfReader) As Dictionary(Of String, String)
+        Return Reader.AcroFields.Fields.Keys.ToDictionary(Function(n) n, Function(n) String.Join(",", Reader.AcroFields.GetFieldPositions(n)))
+    End Function
+
     <Fact>
     Public Sub RenderFieldsDrawsTheFormIni()
         Using evaluation As New EvaluationOver, folder As New FormFolder
@@ -92,16 +97,47 @@ height=20
             Dim pdf As New SelravioPDFNewLib("", "", "", False, False)
             pdf.NewDocument()
             pdf.SetPageSize(1, 400, 500)
+            ' The rendering GetPDFForm does once licensed; here it is reached behind the check.
             Dim render As MethodInfo = GetType(FormGenerator).GetMethod("RenderFields", BindingFlags.NonPublic Or BindingFlags.Instance)
-            render.Invoke(New FormGenerator, {pdf, Nothing, New INIDatei(folder.Item("form.ini"), True, True), "U1", "", "0"})
-            Dim bytes = pdf.SavePDFToArray
-            File.WriteAllBytes("/tmp/ib/render.pdf", bytes)
-            Dim reader As New PdfReader(bytes)
-            For Each k In reader.AcroFields.Fields.Keys
-                Console.WriteLine(k & " = " & reader.AcroFields.GetField(k) & " at " & String.Join(",", reader.AcroFields.GetFieldPositions(k)))
+            render.Invoke(New FormGenerator, {pdf, Nothing, New INIDatei(folder.Item("form.ini")), "U1", "", "0"})
+            Dim reader As New PdfReader(pdf.SavePDFToArray)
+            Dim fields As AcroFields = reader.AcroFields
+            Assert.Equal(New Dictionary(Of String, String) From {
+                {"customer", "1,120,410,320,430"}, {"urgent", "1,40,376,54,390"}, {"pay", "1,40,346,54,360,1,140,346,154,360"},
+                {"size_invisible", "1,40,300,120,320"}, {"size", "1,40,300,120,320"}, {"send", "1,40,230,120,250"}}, Positions(reader))
+            Assert.Equal({"Jane", "Yes", "card", "M"}, {"customer", "urgent", "pay", "size"}.Select(Function(n) fields.GetField(n)))
+            Assert.Equal({"S", "M", "L"}, fields.GetListOptionExport("size"))
+            Dim submit As PdfDictionary = fields.GetFieldItem("send").GetWidget(0).GetAsDict(PdfName.A)
+            Assert.Equal("http://127.0.0.1/forms/pdfforms.aspx?id=U1", submit.GetAsDict(PdfName.F).GetAsString(PdfName.F).ToUnicodeString)
+            ' Text block, label, the captions beside check box and radio buttons, line and box.
+            Dim page As String = Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1))
+            For Each drawn As String In {"(Order)Tj", "( form)Tj", "(Name:)Tj", "(Urgent)Tj", "(cash)Tj", "(card)Tj", "40 300 m" & vbLf & "360 300 l", "30 290 340 200 re"}
+                Assert.Contains(drawn, page)
             Next
-            Console.WriteLine(Encoding.GetEncoding(1252).GetString(reader.GetPageContent(1)))
-            Console.WriteLine(File.ReadAllText(folder.Item("form.ini")))
+            ' Unnamed fields got names and ungrouped ones a group of their own, kept in the form INI.
+            Dim ini As New INIDatei(folder.Item("form.ini"))
+            Assert.Equal("customer", ini.WertLesen("2", "groupid"))
+            Assert.Matches("^[0-9a-f]{8}$", ini.WertLesen("4", "title"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetPDFFormRefusesBehindTheLicenceCheck()
+        Dim savedEventLog As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
+        Using evaluation As New EvaluationOver, folder As New FormFolder
+            Try
+                Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(folder.Path, "events"))
+                File.WriteAllText(folder.Item("form.ini"), FormIni)
+                Dim uniqueID As String = ""
+                Assert.Empty(New FormGenerator().GetPDFForm(folder.Item("form.pdf"), uniqueID))
+                Assert.False(File.Exists(folder.Item("form.pdf")))
+                Assert.Contains("Product not licensed", New EventLog("Selravio").Entries.Cast(Of EventLogEntry).Single.Message)
+                ' The form INI still got its ID.
+                Assert.Matches("^[0-9A-F]{32}$", uniqueID)
+                Assert.Equal(uniqueID, New INIDatei(folder.Item("form.ini")).WertLesen("Settings", "UniqueID"))
+            Finally
+                Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", savedEventLog)
+            End Try
         End Using
     End Sub
 End Class

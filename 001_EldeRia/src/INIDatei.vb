@@ -301,7 +301,7 @@ Public Class INIDatei
     ''' <param name="BufferSize">Not used; kept for the callers' shape.</param>
     ''' <param name="Tag">Not used; kept for the callers' shape.</param>
     ''' <param name="Reserved">Not used; kept for the callers' shape.</param>
-    Public Function ValuePairs(ByVal Sektion As String, Optional ByVal BufferSize As Integer = 32767, Optional ByVal Tag As Object = Nothing, Optional ByVal Separator As String = "=", Optional ByVal Reserved As Boolean = False) As String()
+    Public Function ValuePairs(ByVal Sektion As String, Optional ByVal BufferSize As Object = 32767, Optional ByVal Tag As Object = Nothing, Optional ByVal Separator As String = "=", Optional ByVal Reserved As Boolean = False) As String()
         Refresh()
         BuildIndex()
         Dim Section As Dictionary(Of String, String) = Nothing
