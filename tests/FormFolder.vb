@@ -4,13 +4,13 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' A temp folder that FormGenerator takes for its settings (settings\), forms (forms\) and uploads
 ''' (uploads\), through the HKLM\Software\Selravio\Forms values it reads. Dispose puts back the values of
-''' the keys FormGenerator writes (Forms, WebServer, PDF\FontMapping) as they were (deletes those that
+''' the keys FormGenerator writes (Forms, WebServer, PDF and its FontMapping and Regex) as they were (deletes those that
 ''' were missing), empties the path caches and deletes the folder.
 ''' </summary>
 Friend NotInheritable Class FormFolder
     Implements IDisposable
 
-    Private Shared ReadOnly Keys() As String = {"Software\Selravio\Forms", "Software\Selravio\WebServer", "Software\Selravio\PDF\FontMapping"}
+    Private Shared ReadOnly Keys() As String = {"Software\Selravio\Forms", "Software\Selravio\WebServer", "Software\Selravio\PDF", "Software\Selravio\PDF\FontMapping", "Software\Selravio\PDF\Regex"}
     Private ReadOnly _saved As New Dictionary(Of String, Dictionary(Of String, Object))
     Friend ReadOnly Path As String = IO.Path.Combine(IO.Path.GetTempPath, "Forms_" & Guid.NewGuid.ToString("N"))
 

@@ -250,4 +250,51 @@ text=foo
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PathsAndSettingsComeFromTheRegistryFolders()
+        Using folder As New FormFolder
+            File.WriteAllText(folder.Item("forms\formav2.ini"), "")
+            Assert.Equal("formav2", FormGenerator.NormalizeFormID("Form-A (v2)"))
+            Assert.Equal({"ini", "html", "pdf", "css"}.Select(Function(e) folder.Item("forms\formav2." & e)),
+                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.FormHTMLPath("Form-A (v2)"), FormGenerator.FormPDFPath("Form-A (v2)"), FormGenerator.FormCSSPath("Form-A (v2)")})
+            ' A form without its own file lies in folders named by its hash.
+            Assert.Equal(folder.Item("forms\" & archivehelper.GetPartPath(PlainHelper.GenerateMD5_HEX("other")) & "\other.ini"), FormGenerator.FormIniPath("Other"))
+            Assert.Equal(PlainHelper.GenerateMD5_HEX("forma"), FormGenerator.FormHashID("Form A"))
+            Assert.Equal({"rules.ini", "enforce.ini", "changes.ini", "usergroups.ini"}.Select(Function(f) folder.Item("settings\" & f)),
+                         {FormGenerator.RulesPath, FormGenerator.EnforcePath, FormGenerator.ChangesPath, FormGenerator.UserGroupINIPath})
+            Assert.Equal({"guest=public", "admin=public", "user=public"}, New INIDatei(FormGenerator.UserGroupINIPath).ValuePairs("usergroup"))
+            ' The archive defaults to the upload folder's FormArchive and is kept in the registry.
+            Dim archive As String = folder.Item("upload\FormArchive\")
+            Assert.Equal({folder.Item("upload\"), folder.Item("upload\"), archive, archive & "temp\", archive & "temp\uploadtemp\", archive & "UserTemp\"},
+                         {FormGenerator.UploadPath, FormGenerator.AdditionalFilesUploadPath, FormGenerator.PDFFormArchive, FormGenerator.PDFFormTemp, FormGenerator.PDFFormUploaderTemp, FormGenerator.PDFUserTemp})
+            Assert.True(Directory.Exists(archive & "temp\uploadtemp"))
+            Assert.Equal(archive, Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\WebServer").GetValue("PDFFormArchive"))
+            ' An uploaded file is found by its ID through the archive's metadata.
+            Directory.CreateDirectory(folder.Item("upload\ab\cd"))
+            File.WriteAllText(folder.Item("upload\ab\cd\ef.selravio"), "[Info]" & vbLf & "OrgFileName=order.pdf" & vbLf & "ArchFileName=x.pdf")
+            File.WriteAllText(folder.Item("upload\ab\cd\x.pdf"), "%PDF")
+            Dim original As String = ""
+            Assert.Equal(Path.Combine(folder.Path, "upload", "ab", "cd") & "\x.pdf", FormGenerator.PathFromFileID("ab cd<br>ef", original))
+            Assert.Equal("order.pdf", original)
+            Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Selravio\pdf\Regex").SetValue("zip", "^[0-9]{5}$")
+            Assert.Equal({"^[0-9]{5}$"}, FormGenerator.RegExList)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThePaletteComesFromPalletteTxtOnlyWithItsMarks()
+        Using folder As New FormFolder
+            Dim palette As String = folder.Item("settings\Pallette.txt")
+            File.WriteAllText(palette, "#123456")
+            Assert.StartsWith("[""#000000"", ""#434343""", FormGenerator.CPallette)
+            Assert.Equal("#123456", File.ReadAllText(palette))
+            File.Delete(palette)
+            PDFCache.CPalletteCache = ""
+            Assert.Equal(FormGenerator.CPallette, File.ReadAllText(palette))
+            PDFCache.CPalletteCache = ""
+            File.WriteAllText(palette, "[""#123456""]")
+            Assert.Equal("[""#123456""]", FormGenerator.CPallette)
+        End Using
+    End Sub
+
 End Class
