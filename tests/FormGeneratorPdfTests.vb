@@ -140,4 +140,72 @@ height=20
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PdfUtilitiesWorkOnPdfsMadeHere()
+        Using folder As New FormFolder
+            Using picture As New Drawing.Bitmap(40, 20)
+                picture.Save(Path.Combine(folder.Path, "pic.png"), Drawing.Imaging.ImageFormat.Png)
+            End Using
+            File.WriteAllBytes(folder.Item("pic.pdf"), FormGenerator.PDFFromImage(folder.Item("pic.png"), 200, 100))
+            Dim x, y As Integer
+            Assert.True(FormGenerator.GetDAPageDimension(folder.Item("pic.pdf"), x, y))
+            Assert.Equal({200, 100}, {x, y})
+            Dim pdf As New SelravioPDFNewLib("", "", "", False, False)
+            pdf.NewDocument()
+            pdf.SetPageSize(1, 300, 200)
+            pdf.CreateTextBlock(1, "Hello world", 20, 180, 200, 30)
+            Dim email As Integer = pdf.NewFormField("email", 1)
+            pdf.SetFormFieldPosition(email, 20, 120, 150, 20)
+            pdf.SetFormFieldValue(email, "a@b.c")
+            Dim form As String = folder.Item("form.pdf")
+            pdf.SavePDFToFile(form)
+            Assert.Equal("Hello world", FormGenerator.DocumentContent(form).Pages.Single)
+            FormGenerator.ImportPDF2IniFile(form, folder.Item("form.ini"))
+            Dim ini As New INIDatei(folder.Item("form.ini"))
+            Assert.Equal({"1", "300", "200"}, {"Pages", "PageWidth", "PageHeight"}.Select(Function(k) ini.WertLesen("Global", k)))
+            Assert.Equal({"Form", "email", "a@b.c", "1", "20", "120", "150", "20"}, {"BlockType", "Name", "value", "page", "left", "top", "width", "height"}.Select(Function(k) ini.WertLesen("1", k)))
+            FormGenerator.entereid(form, New SelravioPDFNewLib.eID With {.Name = "Doe", .FirstName = "Jane"})
+            FormGenerator.PatchExpiryDate(form, New SelravioPDFNewLib.eID, "12/31/2999", "Expired")
+            Dim reader As New PdfReader(form)
+            Assert.Equal({"Doe", "Jane"}, {reader.Info("eID.Name"), reader.Info("eID.FirstName")})
+            Assert.Contains("12/31/2999", reader.JavaScript)
+            Assert.Equal("a@b.c", reader.AcroFields.GetField("email"))
+            ' The picture attached and also added as a page.
+            reader = New PdfReader(FormGenerator.FormAttachFiles(form, {New FileInfo(folder.Item("pic.png"))}))
+            Assert.Equal(2, reader.NumberOfPages)
+            Assert.Equal("pic.png", reader.Catalog.GetAsDict(PdfName.NAMES).GetAsDict(PdfName.EMBEDDEDFILES).GetAsArray(PdfName.NAMES).GetAsString(0).ToUnicodeString)
+            ' Normalized with its form flattened: the value stays as page content, the field goes.
+            Assert.True(FormGenerator.NormalizePDF(form, "", "", True, folder.Item("flat.pdf")))
+            reader = New PdfReader(folder.Item("flat.pdf"))
+            Assert.Empty(reader.AcroFields.Fields)
+            Assert.Contains("Hello world", FormGenerator.DocumentContent(folder.Item("flat.pdf")).Pages.Single)
+            Assert.Equal(14, FormGenerator.FontList.Count)
+            Assert.Equal("Courier", FormGenerator.FontList(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PdfUtilitiesLeaveWhatTheyCannotUse()
+        Using folder As New FormFolder
+            Dim pdf As New SelravioPDFNewLib("", "", "", False, False)
+            pdf.NewDocument()
+            pdf.SavePDFToFile(folder.Item("a.pdf"))
+            Dim original() As Byte = File.ReadAllBytes(folder.Item("a.pdf"))
+            Dim x, y As Integer
+            Assert.False(FormGenerator.GetDAPageDimension(folder.Item("a.pdf"), x, y, 2))
+            Assert.False(FormGenerator.GetDAPageDimension(folder.Item("missing.pdf"), x, y))
+            ' No name, no change; a file that cannot be saved as PDF is put back as it was.
+            FormGenerator.entereid(folder.Item("a.pdf"), New SelravioPDFNewLib.eID With {.Name = " "})
+            Assert.Equal(original, File.ReadAllBytes(folder.Item("a.pdf")))
+            File.WriteAllText(folder.Item("broken.pdf"), "not a PDF")
+            FormGenerator.entereid(folder.Item("broken.pdf"), New SelravioPDFNewLib.eID With {.Name = "Doe"})
+            Assert.Equal({"a.pdf", "broken.pdf"}, Directory.GetFiles(folder.Path).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
+            Assert.Equal("not a PDF", File.ReadAllText(folder.Item("broken.pdf")))
+            ' Only an INI path is written; with "1" images are attached without a page.
+            FormGenerator.ImportPDF2IniFile(folder.Item("a.pdf"), folder.Item("a.txt"))
+            Assert.False(File.Exists(folder.Item("a.txt")))
+            Assert.Equal(1, New PdfReader(FormGenerator.FormAttachFiles(folder.Item("a.pdf"), {New FileInfo(folder.Item("broken.pdf"))}, "1")).NumberOfPages)
+        End Using
+    End Sub
 End Class
