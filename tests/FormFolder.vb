@@ -3,9 +3,9 @@ Imports Microsoft.Win32
 
 ''' <summary>
 ''' A temp folder that FormGenerator takes for its settings (settings\), forms (forms\) and uploads
-''' (uploads\), through the HKLM\Software\Selravio\Forms values it reads. Dispose puts back the values of
-''' the keys FormGenerator writes (Forms, WebServer, PDF and its FontMapping and Regex) as they were (deletes those that
-''' were missing), empties the path caches and deletes the folder.
+''' (upload\), through the HKLM\Software\Selravio\Forms values it reads. Dispose puts back the values of
+''' the keys FormGenerator writes (Forms, WebServer, PDF with FontMapping and Regex) as they were,
+''' deletes those that were missing, empties the path caches and deletes the folder.
 ''' </summary>
 Friend NotInheritable Class FormFolder
     Implements IDisposable

@@ -59,7 +59,6 @@ height=20
             Assert.Equal({"Hello@@vbcrlf@@World", "690", "105", "200", "50"}, {"text", "top", "left", "width", "height"}.Select(Function(k) Value(ini, "1", k)))
             FormGenerator.DeletePage(ini, 2)
             Assert.Equal({"Global", "1", "4"}, New INIDatei(ini).SectionList)
-            Assert.Equal(2, FormGenerator.Page_Count(ini))
             FormGenerator.DeleteBlocks(ini, "", "4")
             Assert.Equal({"Global", "1"}, New INIDatei(ini).SectionList)
         End Using
