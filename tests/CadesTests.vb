@@ -240,6 +240,18 @@ Public Class CadesTests
     End Sub
 
     <Fact>
+    Public Sub TsaRequestsAreDerTimeStampRequestsWithAPositiveNonce()
+        ' SendTsaWebRequest sends what BuildTsaRequest makes; its random nonce must stay a minimal, positive INTEGER.
+        Dim build As Reflection.MethodInfo = GetType(EldeRia.TSA).GetMethod("BuildTsaRequest", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim client As New EldeRia.TSA
+        Dim hash() As Byte = Org.BouncyCastle.Security.DigestUtilities.CalculateDigest("SHA-256", _data)
+        For i As Integer = 1 To 3000
+            Dim request As New TimeStampRequest(CType(build.Invoke(client, {hash}), Byte()))
+            Assert.Equal(1, request.Nonce.SignValue)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RsaRoundTripWithXmlKeys()
         Using keys As New System.Security.Cryptography.RSACryptoServiceProvider(2048)
             Dim encrypted As EldeRia.RSAResult = EldeRia.RSA.Encrypt("Hello RSA", keys.ToXmlString(False))

@@ -201,6 +201,8 @@
                         If nonce(dataLen) <> 0 Then Exit For
                     Next
                 Next
+                ' The nonce is a DER INTEGER: its first byte stays positive and nonzero, so it is minimal.
+                nonce(0) = (nonce(0) And &H7F) Or 1
 
                 ' Order matters here. Each step wraps or prepends the previous result, giving
                 ' version, messageImprint, nonce and certReq in that order.
