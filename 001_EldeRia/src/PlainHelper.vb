@@ -236,10 +236,12 @@ Public Module PlainHelper
 
     ''' <summary>
     ''' MD5 of the string as 32 lower-case hex digits without "-" (UTF-16 bytes, as archivehelper
-    ''' hashes).
+    ''' hashes). Hashed here, with no shared state: archivehelper.MD5HashAsHEX keeps one-entry caches
+    ''' that concurrent callers overwrite.
     ''' </summary>
     Public Function GenerateMD5_HEX(ByVal strSource As String) As String
-        Return LCase(MD5HashAsHEX(strSource))
+        If strSource Is Nothing Then Return ""
+        Return String.Concat(MD_5Hash(Text.Encoding.Unicode.GetBytes(strSource)).Select(Function(b) b.ToString("x2")))
     End Function
 
     ''' <summary>
