@@ -249,7 +249,8 @@ Public Class PlainHelperThreadSafe
         End If
 
         ' Any directory passed in is replaced here, so only a suffix found above survives.
-        LogPath = "c:\log"
+        ' Built with the system's separator, so that the folder created is the folder written to.
+        LogPath = "c:" & Path.DirectorySeparatorChar & "log"
 
         If LogPath <> "" Then
             ' A blank or whitespace-only message writes nothing.
@@ -258,7 +259,7 @@ Public Class PlainHelperThreadSafe
                 ' The seconds since midnight are prefixed to the message, e.g. "3725: text" at
                 ' 01:02:05.
                 was = SecondsFromMidnight & ": " & was
-                If Right(LogPath, 1) <> "\" Then LogPath = LogPath & "\"
+                If Right(LogPath, 1) <> Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
 
                 ' If the directory cannot be created, the error is swallowed and the check below
                 ' skips the write.
@@ -268,7 +269,7 @@ Public Class PlainHelperThreadSafe
 
                 If Directory.Exists(LogPath) Then
 
-                    If Right(LogPath, 1) <> "\" Then LogPath = LogPath & "\"
+                    If Right(LogPath, 1) <> Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
 
                     If Trim(LogSuffix) = "" Then
                         ' There is one file per process and thread, so threads never share a file.
