@@ -16,7 +16,6 @@ Module TimestampServer
         Dim tokenGenerator As New TimeStampTokenGenerator(store.GetKey(keyAlias).Key, certificate, TspAlgorithms.Sha256, PolicyOid)
         tokenGenerator.SetCertificates(Org.BouncyCastle.X509.Store.X509StoreFactory.Create("Certificate/Collection",
             New Org.BouncyCastle.X509.Store.X509CollectionStoreParameters({certificate})))
-        Dim responseGenerator As New TimeStampResponseGenerator(tokenGenerator, TspAlgorithms.Allowed)
         Dim serial As Long = DateTime.UtcNow.Ticks
 
         Dim listener As New Net.HttpListener
@@ -29,6 +28,8 @@ Module TimestampServer
                 If context.Request.HttpMethod = "POST" And context.Request.ContentType = "application/timestamp-query" Then
                     serial += 1
                     Dim request As New TimeStampRequest(context.Request.InputStream)
+                    ' A generator per request: each Generate adds a status string to its generator.
+                    Dim responseGenerator As New TimeStampResponseGenerator(tokenGenerator, TspAlgorithms.Allowed)
                     Dim answer() As Byte = responseGenerator.Generate(request, Org.BouncyCastle.Math.BigInteger.ValueOf(serial), DateTime.UtcNow).GetEncoded()
                     context.Response.ContentType = "application/timestamp-reply"
                     context.Response.ContentLength64 = answer.Length
