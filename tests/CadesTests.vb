@@ -240,6 +240,35 @@ Public Class CadesTests
     End Sub
 
     <Fact>
+    Public Sub TsaClientGetsATimeStampFromTheLocallyInstalledTimestamper()
+        ' The timestamper's stand-in lies beside the program, where CreateObject finds it, and stamps with
+        ' the store's timeStamping certificate.
+        Dim programFolder As String = Path.GetDirectoryName(GetType(EldeRia.TSA).Assembly.Location)
+        Dim installed As String = Path.Combine(programFolder, "SelravioCertInstaller.dll")
+        IO.File.Copy(Path.Combine(programFolder, "..", "..", "..", "..", "stubs", "SelravioCertInstaller", "bin",
+                                  Path.GetFileName(Path.GetDirectoryName(programFolder)), "net48", "SelravioCertInstaller.dll"), installed, True)
+        Dim timestamper As TestCertificate = TestCertificate.LocalTimestamper
+        Dim hash() As Byte = Org.BouncyCastle.Security.DigestUtilities.CalculateDigest("SHA-256", _data)
+        Dim client As New EldeRia.TSA
+        Try
+            Assert.True(client.SendTsaWebRequest(" http://selraviotimestamper ", hash))
+            ' The reply's hex text is kept one character a byte.
+            Dim response As New TimeStampResponse(Org.BouncyCastle.Utilities.Encoders.Hex.Decode(Encoding.ASCII.GetString(client.rawTsaResponse)))
+            Assert.Equal(0, response.Status)
+            response.TimeStampToken.Validate(Org.BouncyCastle.Security.DotNetUtilities.FromX509Certificate(timestamper.Certificate))
+            Assert.Equal(hash, response.TimeStampToken.TimeStampInfo.GetMessageImprintDigest())
+
+            ' Without a timeStamping certificate in the store the timestamper can't stamp.
+            timestamper.RemoveFromStore()
+            Assert.False(client.SendTsaWebRequest("http://SelravioTimestamper", hash))
+            Assert.Empty(client.rawTsaResponse)
+        Finally
+            IO.File.Delete(installed)
+            timestamper.RemoveFromStore()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TsaRequestsAreDerTimeStampRequestsWithAPositiveNonce()
         ' SendTsaWebRequest sends what BuildTsaRequest makes; its random nonce must stay a minimal, positive INTEGER.
         Dim build As Reflection.MethodInfo = GetType(EldeRia.TSA).GetMethod("BuildTsaRequest", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)

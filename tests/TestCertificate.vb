@@ -4,7 +4,8 @@ Imports System.Security.Cryptography.X509Certificates
 ''' Test certificates made once per machine with openssl (PFX in the legacy format Mono reads) in a
 ''' folder under the user's local application data. Signer is also put with its private key into Mono's CurrentUser\My
 ''' store through certmgr; TimeStamping (extended key usage timeStamping, critical) is for the local
-''' time-stamp server.
+''' time-stamp server; LocalTimestamper, a certificate like it put into the store, is for the locally
+''' installed timestamper, and its test takes it out again.
 ''' </summary>
 Public Class TestCertificate
     Public Const Password As String = "test"
@@ -14,6 +15,7 @@ Public Class TestCertificate
 
     Private Shared _signer As TestCertificate
     Private Shared _timeStamping As TestCertificate
+    Private Shared _localTimestamper As TestCertificate
 
     Public Shared ReadOnly Property Signer As TestCertificate
         Get
@@ -30,6 +32,15 @@ Public Class TestCertificate
                 _timeStamping = New TestCertificate("Security Test TSA", "extendedKeyUsage=critical,timeStamping", False)
             End If
             Return _timeStamping
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property LocalTimestamper As TestCertificate
+        Get
+            If _localTimestamper Is Nothing Then
+                _localTimestamper = New TestCertificate("Security Test Local TSA", "extendedKeyUsage=critical,timeStamping", True)
+            End If
+            Return _localTimestamper
         End Get
     End Property
 
@@ -70,6 +81,16 @@ Public Class TestCertificate
             store.Close()
         End Try
     End Function
+
+    Public Sub RemoveFromStore()
+        Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        store.Open(OpenFlags.ReadWrite)
+        Try
+            store.RemoveRange(store.Certificates.Find(X509FindType.FindByThumbprint, Thumbprint, False))
+        Finally
+            store.Close()
+        End Try
+    End Sub
 
     Private Shared Sub Run(folder As String, program As String, arguments As String)
         Dim start As New ProcessStartInfo(program, arguments) With {
