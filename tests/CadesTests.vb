@@ -259,12 +259,12 @@ Public Class CadesTests
             Assert.Equal(hash, response.TimeStampToken.TimeStampInfo.GetMessageImprintDigest())
 
             ' Without a timeStamping certificate in the store the timestamper can't stamp.
-            timestamper.RemoveFromStore()
+            TestCertificate.RemoveFromStore(timestamper.Thumbprint)
             Assert.False(client.SendTsaWebRequest("http://SelravioTimestamper", hash))
             Assert.Empty(client.rawTsaResponse)
         Finally
             IO.File.Delete(installed)
-            timestamper.RemoveFromStore()
+            TestCertificate.RemoveFromStore(timestamper.Thumbprint)
         End Try
     End Sub
 

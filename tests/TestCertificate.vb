@@ -59,7 +59,13 @@ Public Class TestCertificate
     Private Sub New(commonName As String, extension As String, inStore As Boolean)
         Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "security-test-certificates", commonName.Replace(" ", ""))
         PfxPath = Path.Combine(folder, "cert.pfx")
-        If Not File.Exists(PfxPath) OrElse (inStore AndAlso Not IsInStore(New X509Certificate2(PfxPath, Password).Thumbprint)) Then
+        ' Mono's store now and then attaches no private key to an imported certificate, and always fails
+        ' for that key: such a certificate leaves the store and a new key is made.
+        Dim keysMade As Integer = 0
+        Do While Not File.Exists(PfxPath) OrElse (inStore AndAlso Not IsInStore(New X509Certificate2(PfxPath, Password).Thumbprint))
+            If File.Exists(PfxPath) Then RemoveFromStore(New X509Certificate2(PfxPath, Password).Thumbprint)
+            keysMade += 1
+            If keysMade > 5 Then Throw New InvalidOperationException("Mono's CurrentUser\My store kept the private key of none of 5 certificates made for " & commonName)
             Directory.CreateDirectory(folder)
             Run(folder, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 3650 -subj ""/CN=" & commonName & """ -addext """ & extension & """")
             Run(folder, "openssl", "pkcs12 -export -legacy -inkey key.pem -in cert.pem -out cert.pfx -passout pass:" & Password)
@@ -68,7 +74,7 @@ Public Class TestCertificate
                 Run(folder, "certmgr", "-importKey -c -p " & Password & " My cert.pfx")
                 Run(folder, "certmgr", "-add -c My cert.cer")
             End If
-        End If
+        Loop
         Certificate = New X509Certificate2(PfxPath, Password, X509KeyStorageFlags.Exportable)
     End Sub
 
@@ -82,11 +88,11 @@ Public Class TestCertificate
         End Try
     End Function
 
-    Public Sub RemoveFromStore()
+    Public Shared Sub RemoveFromStore(thumbprint As String)
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadWrite)
         Try
-            store.RemoveRange(store.Certificates.Find(X509FindType.FindByThumbprint, Thumbprint, False))
+            store.RemoveRange(store.Certificates.Find(X509FindType.FindByThumbprint, thumbprint, False))
         Finally
             store.Close()
         End Try
