@@ -21,36 +21,28 @@ Public Class SignatureSettingsTests
     End Sub
 
     ' Opens the dialog with ShowDialog, as a host program does; once it shows, act works its controls,
-    ' then the dialog is closed if act left it open. Returns how it closed. What act or the dialog's
-    ' thread throws is thrown again here.
+    ' then the dialog is closed if act left it open. Returns how it closed.
     Private Shared Function RunDialog(act As Action(Of SignatureSettings)) As DialogResult
         Dim result As DialogResult = DialogResult.None
         Dim failure As Exception = Nothing
-        Dim worker As New Threading.Thread(
+        WindowThread.Run(
             Sub()
-                Try
-                    Using dialog As New EldeRia.SignatureSettings
-                        Dim driver As New Timer With {.Interval = 200}
-                        AddHandler driver.Tick,
-                            Sub()
-                                driver.Stop()
-                                Try
-                                    act(dialog)
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
-                                If dialog.Visible Then dialog.Close()
-                            End Sub
-                        AddHandler dialog.Shown, Sub() driver.Start()
-                        result = dialog.ShowDialog()
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
+                Using dialog As New EldeRia.SignatureSettings
+                    Dim driver As New Timer With {.Interval = 200}
+                    AddHandler driver.Tick,
+                        Sub()
+                            driver.Stop()
+                            Try
+                                act(dialog)
+                            Catch ex As Exception
+                                failure = ex
+                            End Try
+                            If dialog.Visible Then dialog.Close()
+                        End Sub
+                    AddHandler dialog.Shown, Sub() driver.Start()
+                    result = dialog.ShowDialog()
+                End Using
             End Sub)
-        worker.SetApartmentState(Threading.ApartmentState.STA)
-        worker.Start()
-        Assert.True(worker.Join(60000), "the dialog did not close")
         If failure IsNot Nothing Then Throw failure
         Return result
     End Function
