@@ -1,6 +1,7 @@
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Pkcs
 Imports System.Security.Cryptography.X509Certificates
+Imports BC = Org.BouncyCastle
 
 ' EldeRia.Crypto is written in full: BouncyCastle has a namespace "crypto" too. Crypto checks the
 ' licence when first used, so every test runs behind the check.
@@ -76,7 +77,79 @@ Public Class CryptoTests
         Assert.True(EldeRia.Crypto.CertificateWithPrivateKey(_signer.SerialNumber).HasPrivateKey)
         ' CertBA exports only a valid certificate (trusted chain); the self-signed one is not.
         Assert.Empty(EldeRia.Crypto.CertBA(_signer.SerialNumber, thumbprint))
+        ' The module's filters: CertFilter by the issuer's name in any case, IssuerFilter by the authority key identifier.
+        Try
+            EldeRia.Crypto.CertFilter = "CN=Security Test Signer"
+            Assert.Contains(thumbprint, EldeRia.Crypto.AllCerts("10").Cast(Of X509Certificate2).Select(Function(c) c.Thumbprint))
+            EldeRia.Crypto.CertFilter = ""
+            EldeRia.Crypto.IssuerFilter = CType(_signer.Extensions("2.5.29.14"), X509SubjectKeyIdentifierExtension).SubjectKeyIdentifier
+            Assert.Contains(thumbprint, EldeRia.Crypto.AllCerts("10").Cast(Of X509Certificate2).Select(Function(c) c.Thumbprint))
+            EldeRia.Crypto.IssuerFilter = "00112233445566778899"
+            Assert.Empty(EldeRia.Crypto.AllCerts("10"))
+        Finally
+            EldeRia.Crypto.CertFilter = ""
+            EldeRia.Crypto.IssuerFilter = ""
+        End Try
     End Sub
+
+    <Fact>
+    Public Sub RevocationIsCheckedForTheAskedPartOfTheChain()
+        ' A root revokes the intermediate that issued the end certificate. Both CAs and their CRLs lie in Mono's
+        ' CurrentUser CA store while the test runs (Mono keeps a store's CRLs as files in the store's folder).
+        Dim generator As New BC.Crypto.Generators.RsaKeyPairGenerator
+        generator.Init(New BC.Crypto.KeyGenerationParameters(New BC.Security.SecureRandom, 2048))
+        Dim rootKey = generator.GenerateKeyPair, intermediateKey = generator.GenerateKeyPair
+        Dim root = Issued("CN=Security Test Root", rootKey, Nothing, rootKey, True)
+        Dim intermediate = Issued("CN=Security Test Intermediate", intermediateKey, root, rootKey, True)
+        Dim endCertificate As New X509Certificate2(Issued("CN=Security Test End", generator.GenerateKeyPair, intermediate, intermediateKey, False).GetEncoded)
+        Dim cas As New X509Certificate2Collection({New X509Certificate2(root.GetEncoded), New X509Certificate2(intermediate.GetEncoded)})
+        Dim store As New X509Store(StoreName.CertificateAuthority, StoreLocation.CurrentUser)
+        store.Open(OpenFlags.ReadWrite)
+        store.AddRange(cas)
+        Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "certs", "CA")
+        Dim crls() As String = {Path.Combine(folder, "security-test-root.crl"), Path.Combine(folder, "security-test-intermediate.crl")}
+        Try
+            File.WriteAllBytes(crls(0), Crl(root, rootKey, intermediate))
+            File.WriteAllBytes(crls(1), Crl(intermediate, intermediateKey))
+            ' The end certificate alone (the default) is not revoked; with the entire chain its intermediate counts.
+            Assert.True(EldeRia.Crypto.isCertificateCRL_valid(endCertificate))
+            Assert.False(EldeRia.Crypto.isCertificateCRL_valid(endCertificate, False, True))
+            Assert.False(EldeRia.Crypto.isCertificateCRL_valid(cas(1)))
+        Finally
+            store.RemoveRange(cas)
+            store.Close()
+            Array.ForEach(crls, AddressOf File.Delete)
+        End Try
+    End Sub
+
+    Private Shared Function Issued(subject As String, key As BC.Crypto.AsymmetricCipherKeyPair, issuer As BC.X509.X509Certificate,
+                                   issuerKey As BC.Crypto.AsymmetricCipherKeyPair, isCA As Boolean) As BC.X509.X509Certificate
+        Dim generator As New BC.X509.X509V3CertificateGenerator
+        generator.SetSerialNumber(New BC.Math.BigInteger(64, New BC.Security.SecureRandom))
+        generator.SetSubjectDN(New BC.Asn1.X509.X509Name(subject))
+        generator.SetIssuerDN(If(issuer Is Nothing, New BC.Asn1.X509.X509Name(subject), issuer.SubjectDN))
+        generator.SetNotBefore(Date.UtcNow.AddDays(-1))
+        generator.SetNotAfter(Date.UtcNow.AddDays(30))
+        generator.SetPublicKey(key.Public)
+        generator.AddExtension(BC.Asn1.X509.X509Extensions.SubjectKeyIdentifier, False, New BC.X509.Extension.SubjectKeyIdentifierStructure(key.Public))
+        generator.AddExtension(BC.Asn1.X509.X509Extensions.AuthorityKeyIdentifier, False, New BC.X509.Extension.AuthorityKeyIdentifierStructure(issuerKey.Public))
+        generator.AddExtension(BC.Asn1.X509.X509Extensions.BasicConstraints, True, New BC.Asn1.X509.BasicConstraints(isCA))
+        If isCA Then generator.AddExtension(BC.Asn1.X509.X509Extensions.KeyUsage, True, New BC.Asn1.X509.KeyUsage(BC.Asn1.X509.KeyUsage.KeyCertSign Or BC.Asn1.X509.KeyUsage.CrlSign))
+        Return generator.Generate(New BC.Crypto.Operators.Asn1SignatureFactory("SHA256WithRSA", issuerKey.Private))
+    End Function
+
+    Private Shared Function Crl(issuer As BC.X509.X509Certificate, issuerKey As BC.Crypto.AsymmetricCipherKeyPair,
+                                ParamArray revoked() As BC.X509.X509Certificate) As Byte()
+        Dim generator As New BC.X509.X509V2CrlGenerator
+        generator.SetIssuerDN(issuer.SubjectDN)
+        generator.SetThisUpdate(Date.UtcNow.AddDays(-1))
+        generator.SetNextUpdate(Date.UtcNow.AddDays(30))
+        For Each certificate In revoked
+            generator.AddCrlEntry(certificate.SerialNumber, Date.UtcNow.AddDays(-1), BC.Asn1.X509.CrlReason.KeyCompromise)
+        Next
+        generator.AddExtension(BC.Asn1.X509.X509Extensions.AuthorityKeyIdentifier, False, New BC.X509.Extension.AuthorityKeyIdentifierStructure(issuer))
+        Return generator.Generate(New BC.Crypto.Operators.Asn1SignatureFactory("SHA256WithRSA", issuerKey.Private)).GetEncoded
+    End Function
 
     <Fact>
     Public Sub CmsSignatureAttachedDetachedAndPemNameTheSigner()

@@ -1004,7 +1004,6 @@ Module Crypto
                 If Err.Number = 0 Then
                     Dim x509ch As X509Chain
                     x509ch = New X509Chain
-                    x509ch.Build(cert)
                     If EntireChain Then
                         x509ch.ChainPolicy.RevocationFlag = X509RevocationFlag.EntireChain
                     Else
@@ -1015,6 +1014,7 @@ Module Crypto
                     Else
                         x509ch.ChainPolicy.RevocationMode = X509RevocationMode.Offline
                     End If
+                    x509ch.Build(cert)
                     Dim chainS As X509ChainStatus
                     For Each chainS In x509ch.ChainStatus
                         If chainS.Status = X509ChainStatusFlags.Revoked Then
@@ -1227,7 +1227,7 @@ Module Crypto
                         Dim FRNeName As String
                         For Each extension In x509cert2.Extensions
                             FRNeName = extension.Oid.FriendlyName
-                            If extension.Oid.FriendlyName = "Authority Key Identifier" Then
+                            If extension.Oid.FriendlyName = "Authority Key Identifier" Or extension.Oid.Value = "2.5.29.35" Then
                                 Err.Clear()
                                 Dim AKER() As Byte
                                 AKER = extension.RawData
@@ -1253,6 +1253,7 @@ Module Crypto
                         Next
                     End If
                 Next
+                CertCol = x509CertsColl
             End If
         End If
         Err.Clear()
@@ -1265,7 +1266,7 @@ Module Crypto
                         Dim IssuerName As String
                         IssuerName = ""
                         IssuerName = LCase(Trim(x509cert2.IssuerName.Name))
-                        If InStr(Replace(IssuerName, " ", ""), Replace(CertFilter, " ", "")) > 0 Then
+                        If InStr(Replace(IssuerName, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
                             x509CertsColl.Add(x509cert2)
                         End If
                     End If
