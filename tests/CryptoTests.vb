@@ -33,6 +33,7 @@ Public Class CryptoTests
         Dim recipients As New X509Certificate2Collection(_signer)
         Dim envelope() As Byte = EldeRia.Crypto.EncryptWithCerts("Hello envelope", recipients)
         Assert.Equal("Hello envelope", EldeRia.Crypto.DecryptWithCerts(envelope))
+        Assert.Equal("Grüße", EldeRia.Crypto.DecryptWithCerts(EldeRia.Crypto.EncryptWithCerts("Grüße", recipients)))
         Dim failure As String = "", names() As String = Nothing
         Assert.Equal(Encoding.ASCII.GetBytes("Hello envelope"), EldeRia.Crypto.DecryptBytesWithCerts(envelope, failure, names))
         Assert.Equal({_signer.Subject}, names)

@@ -565,13 +565,13 @@ Module Crypto
         EnvelopedCms.Decrypt(AllCerts("10"))
         If Err.Number <> 0 Then DecryptionError = Err.Description : Return ""
         res = EnvelopedCms.ContentInfo.Content
-        sRes = System.Text.Encoding.ASCII.GetString(res)
+        sRes = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(res)
         If (res(0) = 124 And res(res.Length - 1) = 124) Or (res(0) = 92 And res(res.Length - 1) = 92) Then
             Err.Clear()
             ReDim Preserve bres(res.Length - 3)
             Err.Clear()
             Array.Copy(res, 1, bres, 0, res.Length - 2)
-            sRes = System.Text.Encoding.ASCII.GetString(bres)
+            sRes = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(bres)
             DecryptWithCerts = sRes
         Else
             Err.Clear()
