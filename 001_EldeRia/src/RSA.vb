@@ -29,11 +29,14 @@ Public Class RSA
         Try
 
             ' Create a new Cryptographic Provider
-            Dim rs As RSACryptoServiceProvider = New RSACryptoServiceProvider()
-            rs.FromXmlString(Publickey)
+            Using rs As RSACryptoServiceProvider = New RSACryptoServiceProvider()
+                rs.FromXmlString(Publickey)
 
-            ' Encrypt the bytes
-            Return New RSAResult(RSAEncrypt(Data, rs.ExportParameters(False), False))
+                ' Encrypt the bytes
+                Dim Encrypted As Byte() = RSAEncrypt(Data, rs.ExportParameters(False), False)
+                If Encrypted Is Nothing Then Return Nothing
+                Return New RSAResult(Encrypted)
+            End Using
         Catch ex As Exception
             Return Nothing
         End Try
@@ -47,9 +50,12 @@ Public Class RSA
     ''' <returns>Returns the decrypted data.</returns>
     Public Shared Function Decrypt(ByVal Data As Byte(), ByVal Privatekey As String) As RSAResult
         Try
-            Dim rs As RSACryptoServiceProvider = New RSACryptoServiceProvider()
-            rs.FromXmlString(Privatekey)
-            Return New RSAResult(RSADecrypt(Data, rs.ExportParameters(True), False))
+            Using rs As RSACryptoServiceProvider = New RSACryptoServiceProvider()
+                rs.FromXmlString(Privatekey)
+                Dim Decrypted As Byte() = RSADecrypt(Data, rs.ExportParameters(True), False)
+                If Decrypted Is Nothing Then Return Nothing
+                Return New RSAResult(Decrypted)
+            End Using
         Catch ex As Exception
             Return Nothing
         End Try
