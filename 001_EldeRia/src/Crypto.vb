@@ -1390,6 +1390,7 @@ Module Crypto
                         End If
                     Next
                 End If
+                pvtstore.Close()
             End If
             If Right(StoreMask, 1) = "1" Then
                 Dim addStore As X509Store
@@ -1413,6 +1414,7 @@ Module Crypto
                         End If
                     Next
                 End If
+                addStore.Close()
             End If
             FilterCerts(certCOLL)
 
@@ -2227,7 +2229,7 @@ Module Crypto
                                     File.Copy(FileName, outPutFile, True)
                                     If File.Exists(outPutFile) Then
                                         Err.Clear()
-                                        Data = System.IO.File.ReadAllBytes(FileName)
+                                        Data = System.IO.File.ReadAllBytes(outPutFile)
                                         If Data.Length > 0 Then
                                             content_Info = Nothing
                                             content_Info = New ContentInfo(Data)
