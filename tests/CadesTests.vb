@@ -56,6 +56,8 @@ Public Class CadesTests
             Dim detached() As Byte = New CadesSignature With {.DigitalSignatureCertificate = _signer}.ApplyDigitalSignature(_data, Encapsulate:=False)
             Assert.Null(New CmsSignedData(detached).SignedContent)
             Assert.True(Assert.Single(New CadesVerify(detached, _data).Signatures).SignatureIsValid)
+            ' Bytes that are no signature, given with the document, are an error, not a verifier without signatures.
+            Assert.ThrowsAny(Of Exception)(Function() New CadesVerify(_data, _data))
         Finally
             IO.File.Delete(file)
         End Try

@@ -84,19 +84,12 @@ Friend Class CadesVerify
     ''' <param name="orgdata"></param>
     ''' <remarks></remarks>
     Sub New(ByVal signedArray As Byte(), ByVal orgdata As Byte())
-        On Error Resume Next
-        Err.Clear()
-        If orgdata.Length > 0 Then
-            If Err.Number = 0 Then
-                processSignedFile(signedArray, orgdata)
-            Else
-                processSignedFile(signedArray, Nothing)
-            End If
+        If orgdata IsNot Nothing AndAlso orgdata.Length > 0 Then
+            processSignedFile(signedArray, orgdata)
         Else
             processSignedFile(signedArray, Nothing)
         End If
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
-        Err.Clear()
     End Sub
 
     Public Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
@@ -111,10 +104,11 @@ Friend Class CadesVerify
         'Convert the file to CmsSignedData.  If it is detached, 
         ' use a CmsProcessableByteArray object
         Try
-            ' Throws an exception if the PKCS7 signature is detached
+            ' Throws when the bytes are no CMS signed data; a detached signature parses without content
             cmsSignedData = New CmsSignedData(signedArray)
         Catch ex As Exception
             Dim signedContent As New CmsProcessableByteArray(signedArray)
+            Throw
         End Try
 
         ' A detached signature is bound to the separately supplied document
