@@ -235,6 +235,25 @@ Public Class CadesTests
             response.TimeStampToken.Validate(_tsaCertificate)
             Assert.Equal(hash, response.TimeStampToken.TimeStampInfo.GetMessageImprintDigest())
             Assert.Equal("2.16.840.1.101.3.4.2.1", response.TimeStampToken.TimeStampInfo.MessageImprintAlgOid)
+            ' A reply without a content length (chunked transfer encoding) is read to its end.
+            Dim reply() As Byte = client.rawTsaResponse
+            Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            free.Start()
+            Dim chunkedUrl As String = "http://127.0.0.1:" & CType(free.LocalEndpoint, Net.IPEndPoint).Port & "/"
+            free.Stop()
+            Using listener As New Net.HttpListener
+                listener.Prefixes.Add(chunkedUrl)
+                listener.Start()
+                Dim served As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub()
+                                                  Dim context As Net.HttpListenerContext = listener.GetContext()
+                                                  context.Response.SendChunked = True
+                                                  context.Response.OutputStream.Write(reply, 0, reply.Length)
+                                                  context.Response.Close()
+                                              End Sub)
+                Assert.True(client.SendTsaWebRequest(chunkedUrl, hash))
+                Assert.True(served.Wait(10000))
+                Assert.Equal(reply, client.rawTsaResponse)
+            End Using
             ' A hash of no known length makes no request.
             Assert.False(client.SendTsaWebRequest(tsa.Url, {1, 2, 3}))
             Assert.Empty(client.rawTsaResponse)

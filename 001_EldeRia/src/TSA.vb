@@ -128,6 +128,15 @@
                     End If
                 Next
 
+            Else
+                ' Without a content length (e.g. chunked transfer encoding) the body is read to its end.
+                Dim responseBody As New IO.MemoryStream
+                Err.Clear()
+                responseStream.CopyTo(responseBody)
+                If Err.Number = 0 Then
+                    rawTsaResponse = responseBody.ToArray()
+                    bReturn = rawTsaResponse.Length > 0
+                End If
             End If
 
             responseStream.Close()
