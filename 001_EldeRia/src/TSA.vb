@@ -50,8 +50,8 @@
                     hexTSRS = oTSA.POSTURL(tsaUri, hexPostData, "")
                     oTSA.Disable_AddTimeStampTokenLabel = False
 
-                    ' A reply of 100 characters or fewer is treated as failure.
-                    If hexTSRS.Length > 100 Then
+                    ' A reply of 100 characters or fewer, or none when POSTURL fails, is treated as failure.
+                    If Len(hexTSRS) > 100 Then
 
                         Dim ff() As Byte = {}
                         Array.Resize(ff, hexTSRS.Length)
