@@ -214,6 +214,12 @@ Public Class CadesTests
                 Assert.InRange(token.TimeStampInfo.GenTime, Date.UtcNow.AddMinutes(-5), Date.UtcNow.AddMinutes(1))
             Next
             Assert.Equal("1.2.3.4", New TimestampInfo(fromPfx).PolicyOid)
+            ' An encoded request that asks for no TSA certificate gets its token as well.
+            Dim request() As Byte = New TimeStampRequestGenerator().Generate(TspAlgorithms.Sha256, hash).GetEncoded()
+            Dim fromRequest As New TimeStampToken(New CmsSignedData(CreateTimestamp.CreateTimeStamp(request, pfxFolder & "\tsa.pfx", "1.2.3.4", TestCertificate.Password, failure, True)))
+            Assert.Equal("", failure)
+            fromRequest.Validate(_tsaCertificate)
+            Assert.Equal(hash, fromRequest.TimeStampInfo.GetMessageImprintDigest())
 
             ' The store's signing certificate is no TSA certificate (no extended key usage
             ' timeStamping): no token, and an error.

@@ -234,10 +234,10 @@ End Class
                 Try
                     If BouncyCastleTimeStampRequest.CertReq Then
                         logRequest = True
-                        Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
-                        Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
-                        If Trim(res2) <> "" Then HashAlgOID = res2
                     End If
+                    Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
+                    Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
+                    If Trim(res2) <> "" Then HashAlgOID = res2
                 Catch ex As Exception
                 End Try
             Else
@@ -359,11 +359,11 @@ End Class
                 If BouncyCastleTimeStampRequest.CertReq Then
                     BouncyCastleTimeStampRequestGenerator.SetCertReq(True)
                     logRequest = True
-                    Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
-                    Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
-                    If Trim(res2) <> "" Then HashAlgOID = res2
-                    Err.Clear()
                 End If
+                Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
+                Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
+                If Trim(res2) <> "" Then HashAlgOID = res2
+                Err.Clear()
             Else
                 'Request, for now just turn on CertReq
                 BouncyCastleTimeStampRequestGenerator.SetCertReq(True)
