@@ -664,13 +664,16 @@ Namespace SelravioBurg.CAdES
                 If (Not Me.SignatureStandard = SignatureStandard.AdvancedSignature) Then
                     Try
                         resultArray = Pkcs7NetSignature(msg, signerCert, DocumentName, DocumentDescription, LastError, Encapsulate)
-                        If resultArray.Length > 0 Then LastError = ""
+                        ' The helper reports a failure in LastError and an empty result, not by throwing.
+                        If resultArray.Length = 0 Then Throw New CryptographicException(LastError)
+                        LastError = ""
                         Return resultArray
                     Catch ex As Exception
                         Dim netEx As Exception = ex
 
                         Try
                             resultArray = CadesBouncyCastleSignature(msg, signerCert, LastError, IncludeCRL, Encapsulate)
+                            If resultArray.Length = 0 Then Throw New CryptographicException(LastError)
                             LastError = ""
                             Return resultArray
                         Catch ex2 As Exception
