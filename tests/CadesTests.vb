@@ -31,6 +31,11 @@ Public Class CadesTests
         Return New TimeStampToken(New CmsSignedData(attribute.AttrValues(0).GetEncoded()))
     End Function
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function Unreferenced(make As Func(Of Object)) As WeakReference
+        Return New WeakReference(make())
+    End Function
+
     <Fact>
     Public Sub CadesAndCmsSignaturesOverBytesAndAFileVerify()
         Dim file As String = Path.GetTempFileName
@@ -61,6 +66,19 @@ Public Class CadesTests
         Finally
             IO.File.Delete(file)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SignatureAndVerifierObjectsAreCollectedOnceUnused()
+        ' Their constructors register a handler for the AppDomain's unhandled exceptions; it must not keep them alive.
+        Dim signed() As Byte = New CadesSignature With {.DigitalSignatureCertificate = _signer}.ApplyDigitalSignature(_data)
+        Dim objects() As WeakReference = {Unreferenced(Function() New CadesSignature), Unreferenced(Function() New CadesVerify(signed)),
+                                          Unreferenced(Function() New CadesVerify(signed, _data)), Unreferenced(Function() New CadesSignatureInfo),
+                                          Unreferenced(Function() New TimestampAccuracy)}
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        Assert.All(objects, Sub(reference) Assert.False(reference.IsAlive))
     End Sub
 
     <Fact>

@@ -123,11 +123,11 @@ Namespace SelravioBurg.CAdES
             Me.HashAlgorithm = SelravioBurg.HashAlgorithm.SHA256
             Me.SignatureStandard = SignatureStandard.AdvancedSignature
 
-            ' A handler is added for every instance constructed. The AppDomain event then holds a
-            ' reference to each instance for the life of the domain.
+            ' The handler is shared: removed first, it is registered once and holds no instance.
+            RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
             AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         End Sub
-        Public Sub MyHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
+        Public Shared Sub MyHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
             On Error Resume Next
 
         End Sub

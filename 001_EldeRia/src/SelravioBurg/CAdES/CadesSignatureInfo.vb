@@ -15,10 +15,11 @@ Public Class CadesSignatureInfo
     Public TimestampInfo As TimestampInfo
 
     Public Sub New()
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
     End Sub
 
-    Public Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
+    Public Shared Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
         Err.Clear()
     End Sub
 

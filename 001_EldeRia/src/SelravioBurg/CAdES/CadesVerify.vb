@@ -46,6 +46,7 @@ Friend Class CadesVerify
     ''' </summary>
     Sub New(ByVal signedFile As String)
 
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
 
         If Not IO.File.Exists(signedFile) Then
@@ -70,6 +71,7 @@ Friend Class CadesVerify
     ''' <remarks></remarks>
     Sub New(ByVal signedArray As Byte())
         processSignedFile(signedArray, Nothing)
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
 
     End Sub
@@ -89,10 +91,11 @@ Friend Class CadesVerify
         Else
             processSignedFile(signedArray, Nothing)
         End If
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
     End Sub
 
-    Public Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
+    Public Shared Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
         Err.Clear()
     End Sub
 

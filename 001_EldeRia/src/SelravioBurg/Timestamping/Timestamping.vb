@@ -4,10 +4,11 @@ Namespace SelravioBurg.Timestamping
     Public Milliseconds As String
     Public Seconds As String
     Public Sub New()
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
     End Sub
 
-    Sub MyHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
+    Shared Sub MyHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
         Call Err.Clear()
     End Sub
 
