@@ -181,14 +181,15 @@ Namespace SelravioBurg.CAdES
 
             Try
 
-                ' Neither check returns early. Execution reaches ReadAllBytes or SignMsg, and
-                ' their exception message replaces this one in the Catch.
+                ' A missing file goes on to ReadAllBytes, whose exception message replaces this one in
+                ' the Catch. A missing certificate returns here with its reason.
                 If System.IO.File.Exists(inputFile) = False Then
                     LastError = "File not found: " & inputFile
                 End If
 
                 If DigitalSignatureCertificate Is Nothing Then
                     LastError = "Certificate not defined"
+                    Return resultArray
                 End If
 
                 ' Nothing compares equal to "" in VB, so a Nothing name is treated as blank. The

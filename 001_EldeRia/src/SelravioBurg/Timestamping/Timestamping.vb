@@ -125,6 +125,7 @@ End Class
         If Err.Number Then
             Dim sErr As String = Err.Description
             If sErr <> "" Then
+                LastError = sErr
             End If
         End If
         Return timeStampToken
