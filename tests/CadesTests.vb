@@ -31,6 +31,11 @@ Public Class CadesTests
         Return New TimeStampToken(New CmsSignedData(attribute.AttrValues(0).GetEncoded()))
     End Function
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function Unreferenced(make As Func(Of Object)) As WeakReference
+        Return New WeakReference(make())
+    End Function
+
     <Fact>
     Public Sub CadesAndCmsSignaturesOverBytesAndAFileVerify()
         Dim file As String = Path.GetTempFileName
@@ -56,9 +61,24 @@ Public Class CadesTests
             Dim detached() As Byte = New CadesSignature With {.DigitalSignatureCertificate = _signer}.ApplyDigitalSignature(_data, Encapsulate:=False)
             Assert.Null(New CmsSignedData(detached).SignedContent)
             Assert.True(Assert.Single(New CadesVerify(detached, _data).Signatures).SignatureIsValid)
+            ' Bytes that are no signature, given with the document, are an error, not a verifier without signatures.
+            Assert.ThrowsAny(Of Exception)(Function() New CadesVerify(_data, _data))
         Finally
             IO.File.Delete(file)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SignatureAndVerifierObjectsAreCollectedOnceUnused()
+        ' Their constructors register a handler for the AppDomain's unhandled exceptions; it must not keep them alive.
+        Dim signed() As Byte = New CadesSignature With {.DigitalSignatureCertificate = _signer}.ApplyDigitalSignature(_data)
+        Dim objects() As WeakReference = {Unreferenced(Function() New CadesSignature), Unreferenced(Function() New CadesVerify(signed)),
+                                          Unreferenced(Function() New CadesVerify(signed, _data)), Unreferenced(Function() New CadesSignatureInfo),
+                                          Unreferenced(Function() New TimestampAccuracy)}
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        Assert.All(objects, Sub(reference) Assert.False(reference.IsAlive))
     End Sub
 
     <Fact>
@@ -212,6 +232,12 @@ Public Class CadesTests
                 Assert.InRange(token.TimeStampInfo.GenTime, Date.UtcNow.AddMinutes(-5), Date.UtcNow.AddMinutes(1))
             Next
             Assert.Equal("1.2.3.4", New TimestampInfo(fromPfx).PolicyOid)
+            ' An encoded request that asks for no TSA certificate gets its token as well.
+            Dim request() As Byte = New TimeStampRequestGenerator().Generate(TspAlgorithms.Sha256, hash).GetEncoded()
+            Dim fromRequest As New TimeStampToken(New CmsSignedData(CreateTimestamp.CreateTimeStamp(request, pfxFolder & "\tsa.pfx", "1.2.3.4", TestCertificate.Password, failure, True)))
+            Assert.Equal("", failure)
+            fromRequest.Validate(_tsaCertificate)
+            Assert.Equal(hash, fromRequest.TimeStampInfo.GetMessageImprintDigest())
 
             ' The store's signing certificate is no TSA certificate (no extended key usage
             ' timeStamping): no token, and an error.
@@ -233,6 +259,25 @@ Public Class CadesTests
             response.TimeStampToken.Validate(_tsaCertificate)
             Assert.Equal(hash, response.TimeStampToken.TimeStampInfo.GetMessageImprintDigest())
             Assert.Equal("2.16.840.1.101.3.4.2.1", response.TimeStampToken.TimeStampInfo.MessageImprintAlgOid)
+            ' A reply without a content length (chunked transfer encoding) is read to its end.
+            Dim reply() As Byte = client.rawTsaResponse
+            Dim free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            free.Start()
+            Dim chunkedUrl As String = "http://127.0.0.1:" & CType(free.LocalEndpoint, Net.IPEndPoint).Port & "/"
+            free.Stop()
+            Using listener As New Net.HttpListener
+                listener.Prefixes.Add(chunkedUrl)
+                listener.Start()
+                Dim served As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub()
+                                                  Dim context As Net.HttpListenerContext = listener.GetContext()
+                                                  context.Response.SendChunked = True
+                                                  context.Response.OutputStream.Write(reply, 0, reply.Length)
+                                                  context.Response.Close()
+                                              End Sub)
+                Assert.True(client.SendTsaWebRequest(chunkedUrl, hash))
+                Assert.True(served.Wait(10000))
+                Assert.Equal(reply, client.rawTsaResponse)
+            End Using
             ' A hash of no known length makes no request.
             Assert.False(client.SendTsaWebRequest(tsa.Url, {1, 2, 3}))
             Assert.Empty(client.rawTsaResponse)

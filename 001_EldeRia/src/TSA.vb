@@ -50,8 +50,8 @@
                     hexTSRS = oTSA.POSTURL(tsaUri, hexPostData, "")
                     oTSA.Disable_AddTimeStampTokenLabel = False
 
-                    ' A reply of 100 characters or fewer is treated as failure.
-                    If hexTSRS.Length > 100 Then
+                    ' A reply of 100 characters or fewer, or none when POSTURL fails, is treated as failure.
+                    If Len(hexTSRS) > 100 Then
 
                         Dim ff() As Byte = {}
                         Array.Resize(ff, hexTSRS.Length)
@@ -128,6 +128,15 @@
                     End If
                 Next
 
+            Else
+                ' Without a content length (e.g. chunked transfer encoding) the body is read to its end.
+                Dim responseBody As New IO.MemoryStream
+                Err.Clear()
+                responseStream.CopyTo(responseBody)
+                If Err.Number = 0 Then
+                    rawTsaResponse = responseBody.ToArray()
+                    bReturn = rawTsaResponse.Length > 0
+                End If
             End If
 
             responseStream.Close()

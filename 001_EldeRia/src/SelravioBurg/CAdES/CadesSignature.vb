@@ -123,11 +123,11 @@ Namespace SelravioBurg.CAdES
             Me.HashAlgorithm = SelravioBurg.HashAlgorithm.SHA256
             Me.SignatureStandard = SignatureStandard.AdvancedSignature
 
-            ' A handler is added for every instance constructed. The AppDomain event then holds a
-            ' reference to each instance for the life of the domain.
+            ' The handler is shared: removed first, it is registered once and holds no instance.
+            RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
             AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         End Sub
-        Public Sub MyHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
+        Public Shared Sub MyHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
             On Error Resume Next
 
         End Sub
@@ -181,14 +181,15 @@ Namespace SelravioBurg.CAdES
 
             Try
 
-                ' Neither check returns early. Execution reaches ReadAllBytes or SignMsg, and
-                ' their exception message replaces this one in the Catch.
+                ' A missing file goes on to ReadAllBytes, whose exception message replaces this one in
+                ' the Catch. A missing certificate returns here with its reason.
                 If System.IO.File.Exists(inputFile) = False Then
                     LastError = "File not found: " & inputFile
                 End If
 
                 If DigitalSignatureCertificate Is Nothing Then
                     LastError = "Certificate not defined"
+                    Return resultArray
                 End If
 
                 ' Nothing compares equal to "" in VB, so a Nothing name is treated as blank. The
@@ -664,13 +665,16 @@ Namespace SelravioBurg.CAdES
                 If (Not Me.SignatureStandard = SignatureStandard.AdvancedSignature) Then
                     Try
                         resultArray = Pkcs7NetSignature(msg, signerCert, DocumentName, DocumentDescription, LastError, Encapsulate)
-                        If resultArray.Length > 0 Then LastError = ""
+                        ' The helper reports a failure in LastError and an empty result, not by throwing.
+                        If resultArray.Length = 0 Then Throw New CryptographicException(LastError)
+                        LastError = ""
                         Return resultArray
                     Catch ex As Exception
                         Dim netEx As Exception = ex
 
                         Try
                             resultArray = CadesBouncyCastleSignature(msg, signerCert, LastError, IncludeCRL, Encapsulate)
+                            If resultArray.Length = 0 Then Throw New CryptographicException(LastError)
                             LastError = ""
                             Return resultArray
                         Catch ex2 As Exception

@@ -46,6 +46,7 @@ Friend Class CadesVerify
     ''' </summary>
     Sub New(ByVal signedFile As String)
 
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
 
         If Not IO.File.Exists(signedFile) Then
@@ -70,6 +71,7 @@ Friend Class CadesVerify
     ''' <remarks></remarks>
     Sub New(ByVal signedArray As Byte())
         processSignedFile(signedArray, Nothing)
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
 
     End Sub
@@ -84,22 +86,16 @@ Friend Class CadesVerify
     ''' <param name="orgdata"></param>
     ''' <remarks></remarks>
     Sub New(ByVal signedArray As Byte(), ByVal orgdata As Byte())
-        On Error Resume Next
-        Err.Clear()
-        If orgdata.Length > 0 Then
-            If Err.Number = 0 Then
-                processSignedFile(signedArray, orgdata)
-            Else
-                processSignedFile(signedArray, Nothing)
-            End If
+        If orgdata IsNot Nothing AndAlso orgdata.Length > 0 Then
+            processSignedFile(signedArray, orgdata)
         Else
             processSignedFile(signedArray, Nothing)
         End If
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
         AddHandler AppDomain.CurrentDomain.UnhandledException, New UnhandledExceptionEventHandler(AddressOf MyHandler)
-        Err.Clear()
     End Sub
 
-    Public Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
+    Public Shared Sub MyHandler(ByVal sender As System.Object, ByVal args As UnhandledExceptionEventArgs)
         Err.Clear()
     End Sub
 
@@ -111,10 +107,11 @@ Friend Class CadesVerify
         'Convert the file to CmsSignedData.  If it is detached, 
         ' use a CmsProcessableByteArray object
         Try
-            ' Throws an exception if the PKCS7 signature is detached
+            ' Throws when the bytes are no CMS signed data; a detached signature parses without content
             cmsSignedData = New CmsSignedData(signedArray)
         Catch ex As Exception
             Dim signedContent As New CmsProcessableByteArray(signedArray)
+            Throw
         End Try
 
         ' A detached signature is bound to the separately supplied document

@@ -4,10 +4,11 @@ Namespace SelravioBurg.Timestamping
     Public Milliseconds As String
     Public Seconds As String
     Public Sub New()
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
     End Sub
 
-    Sub MyHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
+    Shared Sub MyHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
         Call Err.Clear()
     End Sub
 
@@ -124,6 +125,7 @@ End Class
         If Err.Number Then
             Dim sErr As String = Err.Description
             If sErr <> "" Then
+                LastError = sErr
             End If
         End If
         Return timeStampToken
@@ -234,10 +236,10 @@ End Class
                 Try
                     If BouncyCastleTimeStampRequest.CertReq Then
                         logRequest = True
-                        Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
-                        Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
-                        If Trim(res2) <> "" Then HashAlgOID = res2
                     End If
+                    Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
+                    Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
+                    If Trim(res2) <> "" Then HashAlgOID = res2
                 Catch ex As Exception
                 End Try
             Else
@@ -359,11 +361,11 @@ End Class
                 If BouncyCastleTimeStampRequest.CertReq Then
                     BouncyCastleTimeStampRequestGenerator.SetCertReq(True)
                     logRequest = True
-                    Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
-                    Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
-                    If Trim(res2) <> "" Then HashAlgOID = res2
-                    Err.Clear()
                 End If
+                Dim msgImprintDigest() As Byte = BouncyCastleTimeStampRequest.GetMessageImprintDigest
+                Dim res2 As String = BouncyCastleTimeStampRequest.MessageImprintAlgOid
+                If Trim(res2) <> "" Then HashAlgOID = res2
+                Err.Clear()
             Else
                 'Request, for now just turn on CertReq
                 BouncyCastleTimeStampRequestGenerator.SetCertReq(True)
