@@ -254,14 +254,18 @@ text=foo
         Using folder As New FormFolder
             File.WriteAllText(folder.Item("forms\formav2.ini"), "")
             Assert.Equal("formav2", FormGenerator.NormalizeFormID("Form-A (v2)"))
-            Assert.Equal({"ini", "html", "pdf", "css"}.Select(Function(e) folder.Item("forms\formav2." & e)),
-                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.FormHTMLPath("Form-A (v2)"), FormGenerator.FormPDFPath("Form-A (v2)"), FormGenerator.FormCSSPath("Form-A (v2)")})
+            Assert.Equal({"ini", "html", "pdf", "css", "static.html"}.Select(Function(e) folder.Item("forms\formav2." & e)),
+                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.FormHTMLPath("Form-A (v2)"), FormGenerator.FormPDFPath("Form-A (v2)"), FormGenerator.FormCSSPath("Form-A (v2)"), FormGenerator.StaticFormHTMLPath("Form-A (v2)")})
             ' A form without its own file lies in folders named by its hash.
             Assert.Equal(folder.Item("forms\" & archivehelper.GetPartPath(PlainHelper.GenerateMD5_HEX("other")) & "\other.ini"), FormGenerator.FormIniPath("Other"))
             Assert.Equal(PlainHelper.GenerateMD5_HEX("forma"), FormGenerator.FormHashID("Form A"))
             Assert.Equal({"rules.ini", "enforce.ini", "changes.ini", "usergroups.ini"}.Select(Function(f) folder.Item("settings\" & f)),
                          {FormGenerator.RulesPath, FormGenerator.EnforcePath, FormGenerator.ChangesPath, FormGenerator.UserGroupINIPath})
             Assert.Equal({"guest=public", "admin=public", "user=public"}, New INIDatei(FormGenerator.UserGroupINIPath).ValuePairs("usergroup"))
+            ' The default accounts come with passwords of their own, none the user name.
+            Dim accounts() As String = New INIDatei(FormGenerator.UserPassINIPath).ValuePairs("userpass")
+            Assert.Equal({"guest", "admin", "user"}, accounts.Select(Function(a) Split(a, "=")(0)))
+            Assert.All(accounts, Sub(a) Assert.NotEqual(Split(a, "=")(0), Split(a, "=")(1)))
             ' The archive defaults to the upload folder's FormArchive and is kept in the registry.
             Dim archive As String = folder.Item("upload\FormArchive\")
             Assert.Equal({folder.Item("upload\"), folder.Item("upload\"), archive, archive & "temp\", archive & "temp\uploadtemp\", archive & "UserTemp\"},

@@ -169,7 +169,7 @@ Partial Public Class FormGenerator
             If (FormID Is Nothing = False) Then
                 If (FormID = "") = False Then
                     retStr = FormIniPath(FormID)
-                    tm = Split(retStr, "\")
+                    tm = Split(retStr, ".")
                     FormIDExt = tm(UBound(tm))
                     retStr = Left(retStr, Len(retStr) - Len(FormIDExt)) & "static.html"
                 End If
@@ -587,9 +587,10 @@ Partial Public Class FormGenerator
                 Inif.SchlüsselLöschen("test", "test")
 
 
-                Inif.WertSchreiben("userpass", "guest", "guest")
-                Inif.WertSchreiben("userpass", "admin", "admin")
-                Inif.WertSchreiben("userpass", "user", "user")
+                ' The default accounts get random passwords (a new GUID each), to be read or changed in this file.
+                Inif.WertSchreiben("userpass", "guest", PlainHelper.GUIDstr)
+                Inif.WertSchreiben("userpass", "admin", PlainHelper.GUIDstr)
+                Inif.WertSchreiben("userpass", "user", PlainHelper.GUIDstr)
 
                 Inif.SektionLöschen("test")
 
