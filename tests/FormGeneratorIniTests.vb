@@ -185,6 +185,7 @@ linewidth=3
 required=1
 ")
             File.WriteAllText(folder.Item("settings\rules.ini"), "[text]
+condition=print
 left=100
 justify=center
 font=raleway
@@ -215,9 +216,10 @@ title=signature
             ' Enforced by section name and by title.
             FormGenerator.Enforcement(ini)
             Assert.Equal({"3", "1"}, {Value(ini, "7", "linewidth"), Value(ini, "9", "required")})
-            ' Rules by blocktype: a left only when already within 5, other keys not on multi-line text.
+            ' Rules by blocktype: a left only when already within 5, other keys not on multi-line text;
+            ' the rule's condition is no field property.
             FormGenerator.rules(ini)
-            Assert.Equal({"100", "center", "Raleway"}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "1", k)))
+            Assert.Equal({"100", "center", "Raleway", ""}, {"left", "justify", "font", "condition"}.Select(Function(k) Value(ini, "1", k)))
             Assert.Equal({"120", "", ""}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "2", k)))
         End Using
     End Sub

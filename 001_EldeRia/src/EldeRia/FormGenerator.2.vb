@@ -85,7 +85,7 @@ Public Shared ReadOnly Property CPallette As String
       tFix = tFix & "[""#85200c"", ""#990000"", """ & "#b45f06"", ""#bf9000"", ""#38761d"", ""#134f5c"", ""#1155cc"", ""#0b5394"", ""#351c75"", ""#741b47""]," & vbCrLf
       tFix = tFix & "[""#5b0f00"", ""#660000"", ""#783f04"", ""#7f6000"", ""#274e13"", ""#0c343d"", ""#1c4587"", ""#073763"", """ & "#20124d"", ""#4c1130""]," & vbCrLf
       tFix = tFix & "[""#71B5DD"", ""#4383AC"", ""#00A10a"", ""#30AB66"", ""#86bc40"", ""#f5c91d"", ""#f79c6b"", ""#ee773f"", ""#e95e4f"", ""#932681""]," & vbCrLf
-      tFix = tFix & "[""#5e2d83"", ""AACFCA""]" & vbCrLf
+      tFix = tFix & "[""#5e2d83"", ""#AACFCA""]" & vbCrLf
 
       CPallette = tFix
       'also write our cache
@@ -353,7 +353,7 @@ Public Shared Sub rules(ByRef Formini As String)
                 t2 = UCase(Left(t2, 1)) & LCase(Right(t2, Len(t2) - 1))
               End If
 
-              If Cval <> "condition" Then
+              If t1 <> "condition" Then
                 For Each tval As String In FSections
                   If copied.Contains(tval) = False Then
                     Err.Clear()
