@@ -112,6 +112,21 @@ left=200
 top=300
 width=40
 height=20
+[4]
+top=300
+height=20
+left=200
+width=40
+[5]
+top=100
+height=20
+left=10
+width=50
+[6]
+top=210
+height=30
+left=100
+width=50
 ")
             Dim all() As String = {"1", "2", "3"}, id As String = ""
             Assert.Equal(300, FormGenerator.FindTopFieldObject(ini, all, id))
@@ -120,11 +135,16 @@ height=20
             Assert.Equal("1", id)
             Assert.Equal(240, FormGenerator.FindMostRightFieldObject(ini, all))
             Assert.Equal(10, FormGenerator.FindMostLeftFieldObject(ini, all))
-            ' Equal gaps: the highest number keeps its top, the lowest its left.
+            ' Equal gaps: the top-most field keeps its top, the leftmost its left, in any numbering.
             FormGenerator.Bring2SameDistance(ini, all)
             FormGenerator.Bring2SameXDistance(ini, all)
             Assert.Equal({"100", "205", "300"}, all.Select(Function(s) Value(ini, s, "top")))
             Assert.Equal({"10", "105", "200"}, all.Select(Function(s) Value(ini, s, "left")))
+            Dim mixed() As String = {"4", "5", "6"}
+            FormGenerator.AlignFormFields(ini, "dalign:", "4,5,6")
+            FormGenerator.AlignFormFields(ini, "xalign:", "4,5,6")
+            Assert.Equal({"300", "100", "205"}, mixed.Select(Function(s) Value(ini, s, "top")))
+            Assert.Equal({"200", "10", "105"}, mixed.Select(Function(s) Value(ini, s, "left")))
             ' Bottoms on the leftmost field's bottom (y grows upward), right edges on the rightmost.
             FormGenerator.AlignFormFields(ini, "balign:", "1,2")
             FormGenerator.AlignFormFields(ini, "ralign:", "2,3")

@@ -304,9 +304,9 @@ Partial Public Class FormGenerator
                         If HighestFlidObjEnd - LowestLeftValue > 0 Then
                             sLeft = ""
                             s = ""
-                            ' Order is by field number, not by current left, so the
-                            ' lowest-numbered field starts at the leftmost edge.
-                            Dim MaxLeftSortFields = From Flds In ObjectList Select Flds Order By Flds.ObjectID
+                            ' Order is by current left, so the leftmost field keeps its left and
+                            ' the fields keep their order.
+                            Dim MaxLeftSortFields = From Flds In ObjectList Select Flds Order By Flds.Left
 
                             firstrun = True
                             ' Lefts 10, 100 and 200 with widths 50, 50 and 40 span 10 to 240. (230
@@ -395,10 +395,9 @@ Partial Public Class FormGenerator
                         If HighestTopValue - LowestTopension > 0 Then
                             [sTop] = ""
                             s = ""
-                            ' Fields are placed by descending field number, not by current
-                            ' position. The first one keeps its top, and each next one goes below
-                            ' the one before it.
-                            Dim MaxTopSortFields = From Flds In ObjectList Select Flds Order By Flds.ObjectID Descending
+                            ' Fields are placed by descending top. The top-most one keeps its top,
+                            ' and each next one goes below the one before it.
+                            Dim MaxTopSortFields = From Flds In ObjectList Select Flds Order By Flds.ObjectTop Descending
 
                             firstrun = True
                             ' The free space is split into count - 1 gaps. Tops 300, 200 and 100
@@ -466,9 +465,10 @@ Partial Public Class FormGenerator
                         ' upward. A field of height 20 on bottom 100 gets top 120.
                         If Trim(LCase(IniValName)) = "bottom" Then
                             Dim w As String = inid.WertLesen(s, "height")
-                            Dim lt As String
+                            ' A field without a height keeps its top.
+                            Dim lt As String = ""
                             lt = CStr(CInt(CDbl(w) + CDbl(NewValue)))
-                            If CDbl(lt) >= 0 Then
+                            If lt <> "" AndAlso CDbl(lt) >= 0 Then
                                 inid.WertSchreiben(s, Trim("top"), Trim(lt))
                             End If
                         Else
