@@ -307,6 +307,22 @@ text=foo
     End Sub
 
     <Fact>
+    Public Sub FoldersOnAShareKeepTheirLeadingDoubleBackslash()
+        Using folder As New FormFolder
+            ' Here "\\tmp\..." names the same folder as "/tmp/...", where Windows would look for a share.
+            Dim share As String = "\" & Replace(folder.Path, "/", "\") & "\"
+            Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\Forms", True)
+                key.SetValue("FormsPath", share & "forms\")
+                key.SetValue("UploadPath", share & "upload\")
+            End Using
+            File.WriteAllText(folder.Item("forms\formav2.ini"), "")
+            Dim archive As String = share & "upload\FormArchive\"
+            Assert.Equal({share & "forms\formav2.ini", share & "upload\", archive, archive & "temp\", archive & "UserTemp\"},
+                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.AdditionalFilesUploadPath, FormGenerator.PDFFormArchive, FormGenerator.PDFFormTemp, FormGenerator.PDFUserTemp})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ThePaletteComesFromPalletteTxtOnlyWithItsMarks()
         Using folder As New FormFolder
             Dim palette As String = folder.Item("settings\Pallette.txt")

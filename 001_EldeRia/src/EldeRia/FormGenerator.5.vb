@@ -466,8 +466,8 @@ Namespace EldeRia
                 If ThreadCache._FormTempDir Is Nothing Then ThreadCache._FormTempDir = ""
                 If Not ThreadCache._FormTempDir = "" Then Return ThreadCache._FormTempDir
                 ' This collapses the doubled separator when PDFFormArchive already ends in a
-                ' backslash: "D:\arc\" gives "D:\arc\temp\".
-                Dim aptl As String = Replace(PDFFormArchive & "\temp\", "\\", "\")
+                ' backslash: "D:\arc\" gives "D:\arc\temp\"; a share's leading "\\" stays.
+                Dim aptl As String = Replace(PDFFormArchive & "\temp\", "\\temp\", "\temp\")
                 If Not aptl = "" Then
                     If Not Directory.Exists(aptl) Then Directory.CreateDirectory(aptl)
                     If Not Right(aptl, 1) = "\" Then aptl += "\"

@@ -20,8 +20,8 @@ Partial Public Class FormGenerator
             End If
             ' PDFFormArchive always ends with a backslash, so the joined text has a doubled
             ' separator, e.g. "D:\Data\FormArchive\\UserTemp\", which the Replace collapses to a
-            ' single one.
-            Dim res As String = Replace(PDFFormArchive & "\UserTemp\", "\\", "\")
+            ' single one; a share's leading "\\" stays.
+            Dim res As String = Replace(PDFFormArchive & "\UserTemp\", "\\UserTemp\", "\UserTemp\")
             If res <> "" Then
                 If Not Directory.Exists(res) Then
                     Directory.CreateDirectory(res)
@@ -265,9 +265,9 @@ Partial Public Class FormGenerator
                     End If
                 End If
             End If
-            ' The result is the upload folder with a trailing backslash and with doubled
-            ' separators collapsed.
-            basedir = Replace(CStr(basedir), "\\", "\")
+            ' The result is the upload folder with a trailing backslash and, on a drive, with
+            ' doubled separators collapsed (a share keeps its leading "\\", as in UploadPath).
+            If InStr(CStr(basedir), ":") > 0 Then basedir = Replace(CStr(basedir), "\\", "\")
             AdditionalFilesUploadPath = CStr(basedir)
             Err.Clear()
             AdditionalFilesUploadPath = CStr(basedir)

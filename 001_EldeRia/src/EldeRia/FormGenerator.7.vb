@@ -62,8 +62,8 @@ Partial Public Class FormGenerator
 
                     '--- 1. Versuch: ---
                     mdAppPath = FormIniDirectoryPath
-                    mdAppPath = Replace(mdAppPath, "\\", "\")
-                    maskpath = Replace(mdAppPath & "\" & pdNr, "\\", "\")
+                    If InStr(mdAppPath, ":") > 0 Then mdAppPath = Replace(mdAppPath, "\\", "\")
+                    maskpath = Replace(mdAppPath & "\" & pdNr, "\\" & pdNr, "\" & pdNr)
 
                     If (mdAppPath = "") = False And (mdAppPath Is Nothing) = False Then
                         '--- Anwendungspfad feststehend "daten\formloader\forms\"
