@@ -45,7 +45,7 @@ Partial Public Class FormGenerator
                 Return ThreadCache._pathCache
             End If
             Dim webServerKey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Selravio\WebServer", False)
-            If Not webServerKey Is Nothing Then res = Trim(CStr(webServerKey.GetValue("PDFFormArchive")))
+            If Not webServerKey Is Nothing Then res = Trim(CStr(webServerKey.GetValue("PDFFormArchive"))) : webServerKey.Close()
             If res Is Nothing Or res = "" Then
                 'So create a default entry
                 Registry.LocalMachine.OpenSubKey("Software", True).CreateSubKey("Selravio")
@@ -206,7 +206,7 @@ Partial Public Class FormGenerator
     ''' 100 x 100 = 10000 pfade mit 3tel pot. 10000 files pro pfad also 10 hoch 12-th files
     ''' sollte reichev
     ''' </summary>
-    Public Shared Function PathFromFileID(ByVal FID As String, Optional ByRef OrgFileName As String = "", Optional ByVal ContentType As String = "") As String
+    Public Shared Function PathFromFileID(ByVal FID As String, Optional ByRef OrgFileName As String = "", Optional ByRef ContentType As String = "") As String
         On Error Resume Next
         Dim res As String = ""                                      'Initialize 
         ' Tags, spaces and line breaks are removed first, because the value can carry more than
