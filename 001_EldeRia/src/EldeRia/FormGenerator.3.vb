@@ -87,7 +87,7 @@ Partial Public Class FormGenerator
                     Next
                 End If
 
-                ' Deletions are only written to the file by these two flush calls.
+                ' INIDatei has written each deletion at once; these flush calls find nothing left.
                 iniDat.FlushObject2Disk()
                 iniDat.FlushStream2Disk()
                 iniDat = Nothing
