@@ -112,6 +112,21 @@ left=200
 top=300
 width=40
 height=20
+[4]
+top=300
+height=20
+left=200
+width=40
+[5]
+top=100
+height=20
+left=10
+width=50
+[6]
+top=210
+height=30
+left=100
+width=50
 ")
             Dim all() As String = {"1", "2", "3"}, id As String = ""
             Assert.Equal(300, FormGenerator.FindTopFieldObject(ini, all, id))
@@ -120,11 +135,16 @@ height=20
             Assert.Equal("1", id)
             Assert.Equal(240, FormGenerator.FindMostRightFieldObject(ini, all))
             Assert.Equal(10, FormGenerator.FindMostLeftFieldObject(ini, all))
-            ' Equal gaps: the highest number keeps its top, the lowest its left.
+            ' Equal gaps: the top-most field keeps its top, the leftmost its left, in any numbering.
             FormGenerator.Bring2SameDistance(ini, all)
             FormGenerator.Bring2SameXDistance(ini, all)
             Assert.Equal({"100", "205", "300"}, all.Select(Function(s) Value(ini, s, "top")))
             Assert.Equal({"10", "105", "200"}, all.Select(Function(s) Value(ini, s, "left")))
+            Dim mixed() As String = {"4", "5", "6"}
+            FormGenerator.AlignFormFields(ini, "dalign:", "4,5,6")
+            FormGenerator.AlignFormFields(ini, "xalign:", "4,5,6")
+            Assert.Equal({"300", "100", "205"}, mixed.Select(Function(s) Value(ini, s, "top")))
+            Assert.Equal({"200", "10", "105"}, mixed.Select(Function(s) Value(ini, s, "left")))
             ' Bottoms on the leftmost field's bottom (y grows upward), right edges on the rightmost.
             FormGenerator.AlignFormFields(ini, "balign:", "1,2")
             FormGenerator.AlignFormFields(ini, "ralign:", "2,3")
@@ -185,6 +205,7 @@ linewidth=3
 required=1
 ")
             File.WriteAllText(folder.Item("settings\rules.ini"), "[text]
+condition=print
 left=100
 justify=center
 font=raleway
@@ -215,9 +236,10 @@ title=signature
             ' Enforced by section name and by title.
             FormGenerator.Enforcement(ini)
             Assert.Equal({"3", "1"}, {Value(ini, "7", "linewidth"), Value(ini, "9", "required")})
-            ' Rules by blocktype: a left only when already within 5, other keys not on multi-line text.
+            ' Rules by blocktype: a left only when already within 5, other keys not on multi-line text;
+            ' the rule's condition is no field property.
             FormGenerator.rules(ini)
-            Assert.Equal({"100", "center", "Raleway"}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "1", k)))
+            Assert.Equal({"100", "center", "Raleway", ""}, {"left", "justify", "font", "condition"}.Select(Function(k) Value(ini, "1", k)))
             Assert.Equal({"120", "", ""}, {"left", "justify", "font"}.Select(Function(k) Value(ini, "2", k)))
         End Using
     End Sub
@@ -254,14 +276,18 @@ text=foo
         Using folder As New FormFolder
             File.WriteAllText(folder.Item("forms\formav2.ini"), "")
             Assert.Equal("formav2", FormGenerator.NormalizeFormID("Form-A (v2)"))
-            Assert.Equal({"ini", "html", "pdf", "css"}.Select(Function(e) folder.Item("forms\formav2." & e)),
-                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.FormHTMLPath("Form-A (v2)"), FormGenerator.FormPDFPath("Form-A (v2)"), FormGenerator.FormCSSPath("Form-A (v2)")})
+            Assert.Equal({"ini", "html", "pdf", "css", "static.html"}.Select(Function(e) folder.Item("forms\formav2." & e)),
+                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.FormHTMLPath("Form-A (v2)"), FormGenerator.FormPDFPath("Form-A (v2)"), FormGenerator.FormCSSPath("Form-A (v2)"), FormGenerator.StaticFormHTMLPath("Form-A (v2)")})
             ' A form without its own file lies in folders named by its hash.
             Assert.Equal(folder.Item("forms\" & archivehelper.GetPartPath(PlainHelper.GenerateMD5_HEX("other")) & "\other.ini"), FormGenerator.FormIniPath("Other"))
             Assert.Equal(PlainHelper.GenerateMD5_HEX("forma"), FormGenerator.FormHashID("Form A"))
             Assert.Equal({"rules.ini", "enforce.ini", "changes.ini", "usergroups.ini"}.Select(Function(f) folder.Item("settings\" & f)),
                          {FormGenerator.RulesPath, FormGenerator.EnforcePath, FormGenerator.ChangesPath, FormGenerator.UserGroupINIPath})
             Assert.Equal({"guest=public", "admin=public", "user=public"}, New INIDatei(FormGenerator.UserGroupINIPath).ValuePairs("usergroup"))
+            ' The default accounts come with passwords of their own, none the user name.
+            Dim accounts() As String = New INIDatei(FormGenerator.UserPassINIPath).ValuePairs("userpass")
+            Assert.Equal({"guest", "admin", "user"}, accounts.Select(Function(a) Split(a, "=")(0)))
+            Assert.All(accounts, Sub(a) Assert.NotEqual(Split(a, "=")(0), Split(a, "=")(1)))
             ' The archive defaults to the upload folder's FormArchive and is kept in the registry.
             Dim archive As String = folder.Item("upload\FormArchive\")
             Assert.Equal({folder.Item("upload\"), folder.Item("upload\"), archive, archive & "temp\", archive & "temp\uploadtemp\", archive & "UserTemp\"},
@@ -277,6 +303,22 @@ text=foo
             Assert.Equal("order.pdf", original)
             Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Selravio\pdf\Regex").SetValue("zip", "^[0-9]{5}$")
             Assert.Equal({"^[0-9]{5}$"}, FormGenerator.RegExList)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FoldersOnAShareKeepTheirLeadingDoubleBackslash()
+        Using folder As New FormFolder
+            ' Here "\\tmp\..." names the same folder as "/tmp/...", where Windows would look for a share.
+            Dim share As String = "\" & Replace(folder.Path, "/", "\") & "\"
+            Using key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\Forms", True)
+                key.SetValue("FormsPath", share & "forms\")
+                key.SetValue("UploadPath", share & "upload\")
+            End Using
+            File.WriteAllText(folder.Item("forms\formav2.ini"), "")
+            Dim archive As String = share & "upload\FormArchive\"
+            Assert.Equal({share & "forms\formav2.ini", share & "upload\", archive, archive & "temp\", archive & "UserTemp\"},
+                         {FormGenerator.FormIniPath("Form-A (v2)"), FormGenerator.AdditionalFilesUploadPath, FormGenerator.PDFFormArchive, FormGenerator.PDFFormTemp, FormGenerator.PDFUserTemp})
         End Using
     End Sub
 
