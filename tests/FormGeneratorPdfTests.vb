@@ -122,6 +122,26 @@ height=20
     End Sub
 
     <Fact>
+    Public Sub RenderingStepsOnPlainInput()
+        Using evaluation As New EvaluationOver, folder As New FormFolder
+            File.WriteAllText(folder.Item("form.ini"), "[1]" & vbLf & "Name=plain" & vbLf)
+            Dim ini As New INIDatei(folder.Item("form.ini"))
+            Dim pdf As New SelravioPDFNewLib("", "", "", False, False)
+            pdf.NewDocument()
+            pdf.SetPageSize(1, 400, 500)
+            Dim field As Integer = pdf.NewFormField("plain", 1)
+            pdf.SetFormFieldPosition(field, 20, 120, 150, 20)
+            Dim generator As New FormGenerator
+            Dim steps As Func(Of String, Object(), Object) = Function(name, args) GetType(FormGenerator).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(generator, args)
+            ' A label gives the library's line count; an empty comp flag leaves the field's own text parameters.
+            Assert.Equal(1, CInt(steps("CreateLabel", {pdf, 1, 1, "Label", "40", 20.0, 100.0, 400.0, "0", "", "000000", False})))
+            steps("SetFormFieldProperties", {field, pdf, ini, ini, "1", "", 150.0, "0"})
+            Dim flags As PdfNumber = New PdfReader(pdf.SavePDFToArray).AcroFields.GetFieldItem("plain").GetMerged(0).GetAsNumber(PdfName.FF)
+            Assert.Equal(0, If(flags Is Nothing, 0, flags.IntValue) And (PdfFormField.FF_DONOTSPELLCHECK Or PdfFormField.FF_DONOTSCROLL))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetPDFFormRefusesBehindTheLicenceCheck()
         Dim savedEventLog As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
         Using evaluation As New EvaluationOver, folder As New FormFolder

@@ -291,7 +291,6 @@ Partial Public Class FormGenerator
             ' order.
             CreateLabel = PDF.CreateLabel(Page, posi, TextContent, LabelLeftPos, LabelHeight, LabelMAXWidth, LabelBaseLine, FontColor, LabelFontSize, LabelFont, DrawAsHTML, "", "", "")
         End If
-        CreateLabel = fontid
         Err.Clear()
     End Function
 

@@ -218,7 +218,7 @@ Partial Public Class FormGenerator
                 Else
                     ' Comp fields get fixed text parameters 0, 1, 1 instead of the configured
                     ' Multiline, DoNotSpellCheck and DoNotScroll.
-                    If Trim(isComp) = 1 Then
+                    If Trim(isComp) = "1" Then
                         Call PDF.FormFieldTextParameter(Index, 0, 1, 1)
                         Call PDF.SetFormFieldAsComp(Index, "1")
                     Else
