@@ -152,6 +152,10 @@ height=20
                 Assert.Empty(New FormGenerator().GetPDFForm(folder.Item("form.pdf"), uniqueID))
                 Assert.False(File.Exists(folder.Item("form.pdf")))
                 Assert.Contains("Product not licensed", New EventLog("Selravio").Entries.Cast(Of EventLogEntry).Single.Message)
+                ' However many generators are made, the process-wide event keeps one handler of theirs, holding none.
+                Dim second As New FormGenerator
+                Dim handlers As FieldInfo = GetType(AppDomain).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Single(Function(f) f.FieldType Is GetType(UnhandledExceptionEventHandler))
+                Assert.Null(Assert.Single(CType(handlers.GetValue(AppDomain.CurrentDomain), [Delegate]).GetInvocationList, Function(h) h.Method.DeclaringType Is GetType(FormGenerator)).Target)
                 ' The form INI still got its ID.
                 Assert.Matches("^[0-9A-F]{32}$", uniqueID)
                 Assert.Equal(uniqueID, New INIDatei(folder.Item("form.ini")).WertLesen("Settings", "UniqueID"))

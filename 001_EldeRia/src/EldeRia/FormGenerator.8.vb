@@ -218,11 +218,12 @@ Partial Public Class FormGenerator
     ''' <summary>
     ''' This handler only clears the Err object.
     ''' </summary>
-    Public Sub MyHandler(sender As Object, args As UnhandledExceptionEventArgs)
+    Public Shared Sub MyHandler(sender As Object, args As UnhandledExceptionEventArgs)
         Err.Clear()
     End Sub
     Public Sub New(Optional LicenseKey As String = "")
         On Error Resume Next
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf MyHandler
 
 
