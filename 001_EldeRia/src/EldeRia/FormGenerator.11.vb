@@ -249,9 +249,9 @@ Partial Public Class FormGenerator
 
                             Select Case idx
                                 Case 1
-                                    CompertibleFieldList.Add(LCase(Trim(input_str)))
+                                    CompertibleFieldList.Add(LCase(Trim(input_str)), LCase(Trim(input_str)))
                                 Case 2
-                                    CompertibleLabelList.Add(LCase(Trim(input_str)))
+                                    CompertibleLabelList.Add(LCase(Trim(input_str)), LCase(Trim(input_str)))
                             End Select
 
                             ' Values from the previous section are cleared. LastFont is
@@ -745,7 +745,7 @@ Partial Public Class FormGenerator
 
                                                         If PostURL <> "" Then
                                                             If InStr(PostURL, "/") > 0 And InStr(PostURL, ":") > 0 Then
-                                                                If Strings.Right(PostURL, 1) <> "/" Then PostURL = PostURL & "/"
+                                                                If Strings.Right(PostURL, 1) <> "/" And InStr(LCase(PostURL), "pdfforms.aspx") < 1 Then PostURL = PostURL & "/"
                                                                 If InStr(LCase(PostURL), "pdfforms.aspx") < 1 Then PostURL = PostURL & "pdfforms.aspx"
                                                             End If
                                                         End If
@@ -1088,10 +1088,11 @@ Partial Public Class FormGenerator
                                                         ' Label positions are 1 top, 2 right, 3 bottom, 4
                                                         ' left, and the number is passed to CreateLabel.
                                                         ' HTML is detected only in the top and bottom
-                                                        ' labels; LabelIsHtml is reset per page.
+                                                        ' labels; LabelIsHtml is reset per label.
                                                         For i = 1 To 4
 
                                                             FullLabel = ""
+                                                            LabelIsHtml = False
 
                                                             Select Case i
                                                                 Case 3

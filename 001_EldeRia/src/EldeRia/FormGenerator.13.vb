@@ -139,6 +139,7 @@ Partial Public Class FormGenerator
                 End If
                 ' Converting normalises the text, for example " 3" becomes "3". A failed
                 ' conversion falls back to style 2 for radio fields and 0 for others.
+                Err.Clear()
                 strCheckBoxStyle = CInt(strCheckBoxStyle)
                 If Err.Number <> 0 Then
                     If Trim(LCase(strFieldType)) = "radio" Then

@@ -311,7 +311,7 @@ Partial Public Class FormGenerator
                                                 NewIniFile.UseUniCode = True
                                                 NewIniFile.DoNotRetryWhenRead = True
                                                 strOrgFileName = LCase(Trim(Split(strFileName, "\")(UBound(Split(strFileName, "\")))))
-                                                OrgFileNam = Trim(Letterhead) + ".pdf"
+                                                OrgFileNam = Trim(OrgIniPath) + ".pdf"
                                                 NewIniFile.WertSchreiben("Info", "UploadFilePath", strFileName, "")
                                                 NewIniFile.WertSchreiben("Info", "ContentType", "application/pdf", "")
                                                 NewIniFile.WertSchreiben("Info", "Length", CStr(ConvertedPDF.Length), "")
