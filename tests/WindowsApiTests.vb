@@ -7,6 +7,9 @@ Public Class WindowsApiTests
         Dim server As New EldeRia.RegCOMServer
         Assert.False(server.RegisterServer(Path.Combine(Path.GetTempPath(), "none.dll"), True, False))
         Assert.False(server.MapHKCLasses2HKCU())
+        ' Nothing was called, so nothing succeeded.
+        Assert.False(server.MapHKCLasses2HKCU("null"))
+        Assert.False(server.OaEnablePerUserRegistration())
 
         Assert.False(InstallLib32.SystemChecker.Is64BitOperatingSystem())
         Assert.Equal("", InstallLib32.SystemChecker.GetRegasmPath(True))

@@ -53,7 +53,7 @@ Public Class RegCOMServer
     ' MSDN: Maps a predefined registry key to a specified registry key.
     '
     <DllImport("advapi32.dll", SetLastError:=True)> _
-    Private Shared Function RegOverridePredefKey(ByVal hkey As Integer, ByVal hnewKey As Integer) As Integer
+    Private Shared Function RegOverridePredefKey(ByVal hkey As IntPtr, ByVal hnewKey As IntPtr) As Integer
 
     End Function
 
@@ -68,16 +68,16 @@ Public Class RegCOMServer
     '
     ' MSDN: Opens the specified registry key.
     '
-    Private Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
+    Private Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As IntPtr, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As IntPtr) As Integer
 
     '
     ' MSDN: Closes a handle to the specified registry key.
     '
-    Private Declare Function RegCloseKey Lib "advapi32.dll" (ByVal hKey As Integer) As Integer
+    Private Declare Function RegCloseKey Lib "advapi32.dll" (ByVal hKey As IntPtr) As Integer
     '
     ' MSDN: Loads the specified module and returns a handle to the module.
     '
-    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
+    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As IntPtr
 
     '
     ' MSDN: Loads a type library into a ITypeLib interface
@@ -97,17 +97,17 @@ Public Class RegCOMServer
     '
     ' MSDN: Frees the loaded dynamic-link library (DLL) module.
     '
-    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Integer) As Integer
+    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Integer
     '
     ' MSDN: Returns the address of the specified exported dynamic-link library (DLL) function.
     '
-    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As Integer, ByVal lpProcName As String) As Integer
+    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
     '
     ' MSDN: Calls the default window procedure to provide default processing for any window messages that 
     ' an application does not process. This function ensures that every message is processed. CallWindowProc is called 
     ' with window handle, message ID, and the message's parameters.
     '
-    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As Integer, ByVal hWnd As Integer, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
+    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As IntPtr, ByVal Msg As UInteger, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Integer
 #End Region
 
 
@@ -142,10 +142,10 @@ Public Class RegCOMServer
         ' Any exception is swallowed here, and the method then returns False.
         On Error Resume Next
 
-        'Win32 return code
-        Dim retcode As Integer = ERROR_SUCCESS
+        'Win32 return code; not ERROR_SUCCESS until a call returns it
+        Dim retcode As Integer = -1
         'Opened key of the per-user classes sub-key
-        Dim key As Integer = 0
+        Dim key As IntPtr = IntPtr.Zero
 
         Dim ret As Boolean = False
 
@@ -156,10 +156,10 @@ Public Class RegCOMServer
             HKCUSubKey = "Software\Classes"
         End If
 
-        ' The comparison ignores case. Passing a null handle (ERROR_SUCCESS is 0) to
-        ' RegOverridePredefKey restores the default HKCR mapping for this process.
+        ' The comparison ignores case. Passing a null handle to RegOverridePredefKey restores the
+        ' default HKCR mapping for this process.
         If LCase(HKCUSubKey) = "null" Then
-            retcode = RegOverridePredefKey(HKEY_CLASSES_ROOT, ERROR_SUCCESS)
+            retcode = RegOverridePredefKey(New IntPtr(HKEY_CLASSES_ROOT), IntPtr.Zero)
             RegCloseKey(key)
 
             If retcode = ERROR_SUCCESS Then
@@ -175,13 +175,13 @@ Public Class RegCOMServer
 
             ' The key is opened with KEY_ALL_ACCESS because HKCR writes will be redirected into
             ' it. If the subkey does not exist, the call fails and False is returned.
-            retcode = RegOpenKeyEx(HKEY_CURRENT_USER, HKCUSubKey, ERROR_SUCCESS, KEY_ALL_ACCESS, key)
+            retcode = RegOpenKeyEx(New IntPtr(HKEY_CURRENT_USER), HKCUSubKey, ERROR_SUCCESS, KEY_ALL_ACCESS, key)
 
             ' A nonzero handle and a success code are both required before the handle is used for
             ' the override.
-            If ((key <> 0) And (retcode = ERROR_SUCCESS)) Then
+            If ((key <> IntPtr.Zero) And (retcode = ERROR_SUCCESS)) Then
                 ' Once the override is in place, the key is closed right away.
-                retcode = RegOverridePredefKey(HKEY_CLASSES_ROOT, key)
+                retcode = RegOverridePredefKey(New IntPtr(HKEY_CLASSES_ROOT), key)
                 RegCloseKey(key)
 
                 If retcode = ERROR_SUCCESS Then
@@ -311,8 +311,10 @@ Public Class RegCOMServer
 
         Const DllModule As String = "oleaut32.dll"
 
-        ' The exported function's return code of 0 is treated as success.
-        Return (QuickInvoke(DllModule, "OaEnablePerUserTLibRegistration", GetType(RegCOMServer.OaEnablePerUserTLibRegistration)) = ERROR_SUCCESS)
+        ' The exported function's return code of 0 is treated as success. Nothing, returned when
+        ' nothing was called, is failure.
+        Dim ret As Object = QuickInvoke(DllModule, "OaEnablePerUserTLibRegistration", GetType(RegCOMServer.OaEnablePerUserTLibRegistration))
+        Return (ret IsNot Nothing AndAlso ret = ERROR_SUCCESS)
 
     End Function
 
@@ -323,17 +325,17 @@ Public Class RegCOMServer
     Private Function QuickInvoke(ByVal FileName As String, ByVal MethodName As String, ByVal DelegateFunctionType As Type) As Object
         On Error Resume Next
 
-        Dim funcaddr As Integer
-        Dim hModule As Integer
+        Dim funcaddr As IntPtr
+        Dim hModule As IntPtr
         Dim ret As Object = Nothing
 
         hModule = LoadLibrary(FileName)
-        If hModule <> 0 Then
+        If hModule <> IntPtr.Zero Then
             funcaddr = GetProcAddress(hModule, MethodName)
-            If funcaddr <> 0 Then
+            If funcaddr <> IntPtr.Zero Then
                 ' The delegate type must match an export that takes no arguments, which is why an
                 ' empty argument array is passed.
-                ret = Marshal.GetDelegateForFunctionPointer(New IntPtr(funcaddr), DelegateFunctionType).DynamicInvoke(New Object(-1) {})
+                ret = Marshal.GetDelegateForFunctionPointer(funcaddr, DelegateFunctionType).DynamicInvoke(New Object(-1) {})
             End If
             ' The module is freed immediately after the call, so nothing obtained from it may be
             ' used afterwards.
@@ -361,8 +363,8 @@ Public Class RegCOMServer
     ''' <remarks>This function should be used for unsigned dll's</remarks>
 
     Public Function RegisterServer(ByRef DllServerPath As String, ByRef bRegister As Boolean, Optional ByVal RegisterGlobally As Boolean = True) As Boolean
-        Dim procaddr As Integer
-        Dim hlibrary As Integer
+        Dim procaddr As IntPtr
+        Dim hlibrary As IntPtr
         Dim reverted As Boolean = False
         ' for consecutive registration of a COM object that is having also entries 
         ' in HKEY_CURRENT_USER\Software\Classes 
@@ -389,7 +391,7 @@ Public Class RegCOMServer
             End If
             ' A DLL without the export gives False. The Finally block still frees the library and
             ' restores HKCR.
-            If procaddr = 0 Then
+            If procaddr = IntPtr.Zero Then
                 RegisterServer = False
                 Exit Function
             End If
@@ -411,7 +413,7 @@ Public Class RegCOMServer
         Finally
             Try
                 ' The library is freed only when LoadLibrary returned a handle.
-                If hlibrary <> 0 Then FreeLibrary(hlibrary)
+                If hlibrary <> IntPtr.Zero Then FreeLibrary(hlibrary)
                 If reverted Then
                     reverted = False
                     ' "null" restores the default HKCR mapping for the whole process.
