@@ -8,6 +8,8 @@ Public Class HTMLFormatterTests
         Dim pasted As String = "<p class=""MsoNormal"" style=""margin-bottom:0cm;line-height:normal""><b><span lang=""DE"" style=""font-size:12.0pt;font-family:Arial"">Hello</span></b><span style=""font-size:12.0pt""> world</span><o:p></o:p></p>" & vbCrLf &
             "<p align=""center"" style=""text-align:center""><i><span lang=""DE"">cen</span></i><i>tered</i><b></b></p>"
         Assert.Equal("<p><b>Hello</b> world</p>" & vbCrLf & "<p align=""center""><i>centered</i></p>", HTMLFormatter.CleanUpFormHTML(pasted))
+        ' A removed style property takes nothing after the style attribute with it.
+        Assert.Equal("<p style=""color:red"" align=""center"">x</p>", HTMLFormatter.CleanUpFormHTML("<p style=""margin-left:10pt;color:red"" align=""center"">x</p>"))
     End Sub
 
     <Fact>

@@ -378,6 +378,9 @@ Public Class HTMLFormatter
                                         ' not touched. From style="margin:0" align="left" only
                                         ' style="margin:0" remains.
                                         sStylePathB4 = Microsoft.VisualBasic.Left(sStylePathB4, q2 + 1)
+                                        ' Only style="..." is replaced in the tag below, so the
+                                        ' attributes after it stay.
+                                        sOriginalStylePathB4 = sStylePathB4
 
                                         Dim styleitemloc As Integer
 
