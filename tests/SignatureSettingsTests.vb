@@ -121,8 +121,16 @@ Public Class SignatureSettingsTests
 
         Assert.Equal(DialogResult.Cancel, RunDialog(Sub(d)
                                                         d.siglocation.Text = "Hamburg"
+                                                        d.reason.SelectedIndex = 2
+                                                        d.CRL.Checked = True
+                                                        d.TextSettings.SelectedIndex = 2
+                                                        d.SignatureText.Text = "Z"
                                                         d.Cancel_Button.PerformClick()
                                                     End Sub))
         Assert.Equal("", Saved("SignatureLocation"))
+        ' The choices made before Cancel are neither stored nor left for the signing code.
+        Assert.Equal("I have seen this document", Saved("SignatureReason"))
+        Assert.Equal(New Object() {"I have seen this document", 0, False, 0, ""},
+                     New Object() {dReason, dSigFormat, dIncludeCRL, textSettings_Flag, SigsettingsVariables.SignatureText})
     End Sub
 End Class

@@ -8,8 +8,8 @@ Imports System.Runtime.InteropServices.Marshal
 
 ''' <summary>
 ''' Loads the per-user pdf registry settings into the controls and into SigsettingsVariables, and OK
-''' writes both back. Several handlers update SigsettingsVariables straight away, and Cancel never
-''' reverts them, so a cancelled session can still change what the signing code sees.
+''' writes both back. Several handlers update SigsettingsVariables straight away (the reason also the
+''' registry), and Cancel puts back what Load left there.
 ''' </summary>
 Public Class SignatureSettings
   ''' <summary>
@@ -20,6 +20,17 @@ Public Class SignatureSettings
   Dim SignCertDetails As String = ""
   Dim SignatureImagePath As String = ""
   Dim TextHasFocus As Boolean = False
+  ''' <summary>
+  ''' The values the handlers change before OK, as Load left them, for Cancel to put back.
+  ''' </summary>
+  Dim LoadedReason As String = ""
+  Dim LoadedSignCertSerial As String = ""
+  Dim LoadedSignatureImagePath As String = ""
+  Dim LoadedIncludeCRL As Boolean = False
+  Dim LoadedSigFormat As Integer = 0
+  Dim LoadedTextFlag As Integer = 0
+  Dim LoadedSignatureText As String = ""
+  Dim SavedReason As Object = Nothing
 
   Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
     ' Any failing registry call is skipped, and the dialog still closes with OK.
@@ -120,6 +131,18 @@ Public Class SignatureSettings
     On Error Resume Next
     TopMost = False
     SendToBack()
+    If SavedReason Is Nothing Then
+      Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).DeleteValue("SignatureReason", False)
+    Else
+      Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).SetValue("SignatureReason", SavedReason)
+    End If
+    SigsettingsVariables.dReason = LoadedReason
+    SigsettingsVariables.dSignCertSerial = LoadedSignCertSerial
+    SigsettingsVariables.dSignatureImagePath = LoadedSignatureImagePath
+    SigsettingsVariables.dIncludeCRL = LoadedIncludeCRL
+    SigsettingsVariables.dSigFormat = LoadedSigFormat
+    SigsettingsVariables.textSettings_Flag = LoadedTextFlag
+    SigsettingsVariables.SignatureText = LoadedSignatureText
     Me.DialogResult = DialogResult.Cancel
     Me.Close()
   End Sub
@@ -345,6 +368,15 @@ Public Class SignatureSettings
     SigsettingsVariables.dContact = contact.Text
     SigsettingsVariables.dReason = reason.Text
 
+    LoadedReason = SigsettingsVariables.dReason
+    LoadedSignCertSerial = SigsettingsVariables.dSignCertSerial
+    LoadedSignatureImagePath = SigsettingsVariables.dSignatureImagePath
+    LoadedIncludeCRL = SigsettingsVariables.dIncludeCRL
+    LoadedSigFormat = SigsettingsVariables.dSigFormat
+    LoadedTextFlag = SigsettingsVariables.textSettings_Flag
+    LoadedSignatureText = SigsettingsVariables.SignatureText
+    SavedReason = Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", False).GetValue("SignatureReason")
+
     Err.Clear()
   End Sub
 
@@ -386,7 +418,7 @@ Public Class SignatureSettings
 
   Private Sub reason_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles reason.SelectedIndexChanged
     On Error Resume Next
-    ' Picking a reason is saved at once, even if the dialog is later cancelled.
+    ' Picking a reason is saved at once; Cancel puts back the one stored at Load.
     Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).SetValue("SignatureReason", reason.Text)
     SigsettingsVariables.dReason = reason.Text
     Err.Clear()
