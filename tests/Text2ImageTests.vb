@@ -90,6 +90,9 @@ Public Class Text2ImageTests
             Assert.InRange(bm.Height, 20, 50)
         End Using
         Assert.False(text2image.CreateTextImage("new", "", ""))
+        ' An empty text measures nothing, so there is no image to write.
+        Assert.False(text2image.PlainText2Image("", F("empty.png")))
+        Assert.False(IO.File.Exists(F("empty.png")))
     End Sub
 
     <Fact>

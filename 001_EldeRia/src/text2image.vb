@@ -178,6 +178,7 @@ Imports System.Drawing.Drawing2D
                             End If
 
                             rtnBool = text2image.BitMapToFile(bmStage2, TargetPath)
+                            bmStage2.Dispose()
                         End If
                     End If
 
@@ -205,6 +206,7 @@ Imports System.Drawing.Drawing2D
                 End If
             End If
         End If
+        bmImage.Dispose()
         Err.Clear()
         Return rtnBool
     End Function
@@ -215,6 +217,7 @@ Imports System.Drawing.Drawing2D
     ''' the canvas is then shrunk to the measured block.
     ''' </summary>
     Public Shared Function PlainText2Image(ByVal RenderText As String, ByVal TargetPath As String, Optional ByVal DoOverwrite As Boolean = False, Optional ByVal InputImage As String = "", Optional ByVal MinX As Integer = 0, Optional ByVal MinY As Integer = 0, Optional ByVal FontName As String = "Times New Roman") As Boolean
+        On Error Resume Next
         Dim bmResult As System.Drawing.Bitmap
         bmResult = Nothing
         Dim gr As System.Drawing.Graphics
@@ -374,6 +377,12 @@ Imports System.Drawing.Drawing2D
                 tmpHeight = 0
                 Height = MaxNeededHeight
                 Widht = MaxNeededWidth
+                ' The measuring canvas is released. An empty text measures 0x0, which no bitmap
+                ' can have: then both stay Nothing and nothing is written.
+                gr.Dispose()
+                bmResult.Dispose()
+                gr = Nothing
+                bmResult = Nothing
                 bmResult = New System.Drawing.Bitmap(Widht, Height, Imaging.PixelFormat.Format32bppArgb)
                 If Not bmResult Is Nothing Then
                     gr = Graphics.FromImage(bmResult)
@@ -444,7 +453,12 @@ Imports System.Drawing.Drawing2D
             If System.IO.File.Exists(TargetPath) = False Then
                 rtn = text2image.BitMapToFile(bmResult, TargetPath)
             End If
+            MyBack.Dispose()
+            MyFore.Dispose()
         End If
+        gr.Dispose()
+        TextFont.Dispose()
+        bmResult.Dispose()
         Err.Clear()
 
         Return rtn
@@ -573,6 +587,8 @@ Imports System.Drawing.Drawing2D
                 If bmSource1 Is Nothing = False And bmSource2 Is Nothing = False Then
                     bmResult = text2image.StichImages(bmSource1, bmSource2, StichOnTopOfEachOther, MakeTransparent)
                 End If
+                bmSource1.Dispose()
+                bmSource2.Dispose()
             End If
         End If
         Err.Clear()
@@ -778,7 +794,7 @@ Imports System.Drawing.Drawing2D
                             sImage.Save(ms, System.Drawing.Imaging.ImageFormat.Tiff)
                         Case "tiff"
                             sImage.Save(ms, System.Drawing.Imaging.ImageFormat.Tiff)
-                        Case "wmv"
+                        Case "wmf"
                             sImage.Save(ms, System.Drawing.Imaging.ImageFormat.Wmf)
                     End Select
 
