@@ -262,7 +262,7 @@ Public Class PlainHelperThreadSafe
                 If Right(LogPath, 1) <> Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
 
                 ' If the directory cannot be created, the error is swallowed and the check below
-                ' skips the write.
+                ' skips the write and returns False.
                 If Directory.Exists(LogPath) = False Then
                     Directory.CreateDirectory(LogPath)
                 End If
@@ -282,7 +282,11 @@ Public Class PlainHelperThreadSafe
                     ' A CRLF is added only when missing, so each call produces exactly one line
                     ' ending.
                     If Right(was, 2) <> vbCrLf Then was = was & vbCrLf
+                    Err.Clear()
                     File.AppendAllText(lLogFile, was)
+                    If Err.Number <> 0 Then lResult = False
+                Else
+                    lResult = False
                 End If
 
             End If
