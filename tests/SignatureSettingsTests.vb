@@ -132,5 +132,8 @@ Public Class SignatureSettingsTests
         Assert.Equal("I have seen this document", Saved("SignatureReason"))
         Assert.Equal(New Object() {"I have seen this document", 0, False, 0, ""},
                      New Object() {dReason, dSigFormat, dIncludeCRL, textSettings_Flag, SigsettingsVariables.SignatureText})
+        ' Closed without OK, as by the window's close box: the same.
+        RunDialog(Sub(d) d.reason.SelectedIndex = 3)
+        Assert.Equal({"I have seen this document", "I have seen this document"}, {CStr(Saved("SignatureReason")), dReason})
     End Sub
 End Class

@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices.Marshal
 ''' <summary>
 ''' Loads the per-user pdf registry settings into the controls and into SigsettingsVariables, and OK
 ''' writes both back. Several handlers update SigsettingsVariables straight away (the reason also the
-''' registry), and Cancel puts back what Load left there.
+''' registry); closing without OK puts back what Load left there.
 ''' </summary>
 Public Class SignatureSettings
   ''' <summary>
@@ -21,7 +21,8 @@ Public Class SignatureSettings
   Dim SignatureImagePath As String = ""
   Dim TextHasFocus As Boolean = False
   ''' <summary>
-  ''' The values the handlers change before OK, as Load left them, for Cancel to put back.
+  ''' The values the handlers change before OK, as Load left them, put back when the dialog closes
+  ''' without OK.
   ''' </summary>
   Dim LoadedReason As String = ""
   Dim LoadedSignCertSerial As String = ""
@@ -131,6 +132,17 @@ Public Class SignatureSettings
     On Error Resume Next
     TopMost = False
     SendToBack()
+    Me.DialogResult = DialogResult.Cancel
+    Me.Close()
+  End Sub
+
+  ''' <summary>
+  ''' Closing without OK (Cancel, Escape or the window's close box) puts back what the handlers
+  ''' changed since Load.
+  ''' </summary>
+  Private Sub SignatureSettings_FormClosed(sender As System.Object, e As System.EventArgs) Handles Me.FormClosed
+    On Error Resume Next
+    If Me.DialogResult = DialogResult.OK Then Exit Sub
     If SavedReason Is Nothing Then
       Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).DeleteValue("SignatureReason", False)
     Else
@@ -143,8 +155,7 @@ Public Class SignatureSettings
     SigsettingsVariables.dSigFormat = LoadedSigFormat
     SigsettingsVariables.textSettings_Flag = LoadedTextFlag
     SigsettingsVariables.SignatureText = LoadedSignatureText
-    Me.DialogResult = DialogResult.Cancel
-    Me.Close()
+    Err.Clear()
   End Sub
 
   Private Sub choosecert_Click(sender As System.Object, e As System.EventArgs) Handles choosecert.Click
@@ -418,7 +429,7 @@ Public Class SignatureSettings
 
   Private Sub reason_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles reason.SelectedIndexChanged
     On Error Resume Next
-    ' Picking a reason is saved at once; Cancel puts back the one stored at Load.
+    ' Picking a reason is saved at once; closing without OK puts back the one stored at Load.
     Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).SetValue("SignatureReason", reason.Text)
     SigsettingsVariables.dReason = reason.Text
     Err.Clear()
