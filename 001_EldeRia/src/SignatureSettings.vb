@@ -8,8 +8,8 @@ Imports System.Runtime.InteropServices.Marshal
 
 ''' <summary>
 ''' Loads the per-user pdf registry settings into the controls and into SigsettingsVariables, and OK
-''' writes both back. Several handlers update SigsettingsVariables straight away, and Cancel never
-''' reverts them, so a cancelled session can still change what the signing code sees.
+''' writes both back. Several handlers update SigsettingsVariables straight away (the reason also the
+''' registry); closing without OK puts back what Load left there.
 ''' </summary>
 Public Class SignatureSettings
   ''' <summary>
@@ -20,6 +20,18 @@ Public Class SignatureSettings
   Dim SignCertDetails As String = ""
   Dim SignatureImagePath As String = ""
   Dim TextHasFocus As Boolean = False
+  ''' <summary>
+  ''' The values the handlers change before OK, as Load left them, put back when the dialog closes
+  ''' without OK.
+  ''' </summary>
+  Dim LoadedReason As String = ""
+  Dim LoadedSignCertSerial As String = ""
+  Dim LoadedSignatureImagePath As String = ""
+  Dim LoadedIncludeCRL As Boolean = False
+  Dim LoadedSigFormat As Integer = 0
+  Dim LoadedTextFlag As Integer = 0
+  Dim LoadedSignatureText As String = ""
+  Dim SavedReason As Object = Nothing
 
   Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
     ' Any failing registry call is skipped, and the dialog still closes with OK.
@@ -122,6 +134,28 @@ Public Class SignatureSettings
     SendToBack()
     Me.DialogResult = DialogResult.Cancel
     Me.Close()
+  End Sub
+
+  ''' <summary>
+  ''' Closing without OK (Cancel, Escape or the window's close box) puts back what the handlers
+  ''' changed since Load.
+  ''' </summary>
+  Private Sub SignatureSettings_FormClosed(sender As System.Object, e As System.EventArgs) Handles Me.FormClosed
+    On Error Resume Next
+    If Me.DialogResult = DialogResult.OK Then Exit Sub
+    If SavedReason Is Nothing Then
+      Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).DeleteValue("SignatureReason", False)
+    Else
+      Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).SetValue("SignatureReason", SavedReason)
+    End If
+    SigsettingsVariables.dReason = LoadedReason
+    SigsettingsVariables.dSignCertSerial = LoadedSignCertSerial
+    SigsettingsVariables.dSignatureImagePath = LoadedSignatureImagePath
+    SigsettingsVariables.dIncludeCRL = LoadedIncludeCRL
+    SigsettingsVariables.dSigFormat = LoadedSigFormat
+    SigsettingsVariables.textSettings_Flag = LoadedTextFlag
+    SigsettingsVariables.SignatureText = LoadedSignatureText
+    Err.Clear()
   End Sub
 
   Private Sub choosecert_Click(sender As System.Object, e As System.EventArgs) Handles choosecert.Click
@@ -345,6 +379,15 @@ Public Class SignatureSettings
     SigsettingsVariables.dContact = contact.Text
     SigsettingsVariables.dReason = reason.Text
 
+    LoadedReason = SigsettingsVariables.dReason
+    LoadedSignCertSerial = SigsettingsVariables.dSignCertSerial
+    LoadedSignatureImagePath = SigsettingsVariables.dSignatureImagePath
+    LoadedIncludeCRL = SigsettingsVariables.dIncludeCRL
+    LoadedSigFormat = SigsettingsVariables.dSigFormat
+    LoadedTextFlag = SigsettingsVariables.textSettings_Flag
+    LoadedSignatureText = SigsettingsVariables.SignatureText
+    SavedReason = Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", False).GetValue("SignatureReason")
+
     Err.Clear()
   End Sub
 
@@ -386,7 +429,7 @@ Public Class SignatureSettings
 
   Private Sub reason_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles reason.SelectedIndexChanged
     On Error Resume Next
-    ' Picking a reason is saved at once, even if the dialog is later cancelled.
+    ' Picking a reason is saved at once; closing without OK puts back the one stored at Load.
     Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).SetValue("SignatureReason", reason.Text)
     SigsettingsVariables.dReason = reason.Text
     Err.Clear()
