@@ -182,10 +182,18 @@ ascexpir:
                                                     IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", xobj.SignError)
                                                 End If
                                             End If
+                                            ' A file that could not be moved out (held open, say) is
+                                            ' signed again on a later scan, after the same five second
+                                            ' pause as a locked file.
+                                            If IO.File.Exists(CurrentFile) = True Then
+                                                Threading.Thread.Sleep(5000)
+                                            End If
                                         Else
+                                            IO.File.Delete(TempDestField)
                                             Threading.Thread.Sleep(5000)
                                         End If
                                     Else
+                                        IO.File.Delete(TempDestField)
                                         If IO.File.Exists(CurrentFile) Then
                                             IO.File.Delete(CurrentFile)
                                         End If
@@ -201,8 +209,8 @@ ascexpir:
                     Else
                         Threading.Thread.Sleep(5000)
                     End If
-                    ' Files moved out are gone from the next scan; locked files and those whose
-                    ' folders failed are retried.
+                    ' Files moved out are gone from the next scan; locked files, those whose
+                    ' folders failed and those that could not be moved out are retried.
                     GoTo ascexpir
 
                 End If
