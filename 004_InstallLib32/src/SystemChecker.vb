@@ -223,6 +223,8 @@ Public Class SystemChecker
                                             End If
 
                                         Next
+                                        If subClientKey IsNot Nothing Then subClientKey.Close()
+                                        If subFullKey IsNot Nothing Then subFullKey.Close()
 
 
                                     End If
