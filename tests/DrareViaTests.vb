@@ -79,6 +79,7 @@ Public Class DrareViaTests
     <Fact>
     Public Sub WithoutHashTheCertificateHashSettingSignsInSha1WithoutCanonicalization()
         WriteSettings("CertificateHash", Thumbprint, "NOCanonicalization", "true")
+        Assert.Equal(LCase(Thumbprint), New DrareVia.DrareVia().CertHash)
         Dim document As XmlDocument = Verified(DrareVia.easyDrareVia.SignXML(NewXml(), ""))
 
         Assert.Equal(SignedXml.XmlDsigRSASHA1Url, Find(document, "//ds:SignatureMethod").GetAttribute("Algorithm"))

@@ -152,7 +152,12 @@ Public Class DrareVia
     End Property
     Public Property CertHash() As String
         Get
-            If Trim(_CertHash) = "" Then _CertHash = Me.GetRegistryVal("CertHash")
+            ' The lookup fills _CertHash from the CertificateHash setting; the CertHash setting
+            ' counts only where that is empty.
+            If Trim(_CertHash) = "" Then
+                Dim RegCertHash As String = Me.GetRegistryVal("CertHash")
+                If Trim(_CertHash) = "" Then _CertHash = RegCertHash
+            End If
             Return _CertHash
         End Get
         Set(ByVal value As String)
