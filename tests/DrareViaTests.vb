@@ -74,6 +74,10 @@ Public Class DrareViaTests
         Assert.Equal("http://uri.etsi.org/01903/v1.2.2#ProofOfOrigin", properties.SelectSingleNode(".//*[local-name()='Identifier']").InnerText)
         Dim signingTime As Date = XmlConvert.ToDateTime(properties.SelectSingleNode(".//*[local-name()='SigningTime']").InnerText, XmlDateTimeSerializationMode.Local)
         Assert.InRange(signingTime, Now.AddMinutes(-2), Now)
+
+        WriteSettings("HashName", "SHA-384")
+        document = Verified(DrareVia.easyDrareVia.SignXML(NewXml(), Thumbprint))
+        Assert.Equal(SignedXml.XmlDsigRSASHA384Url, Find(document, "//ds:SignatureMethod").GetAttribute("Algorithm"))
     End Sub
 
     <Fact>

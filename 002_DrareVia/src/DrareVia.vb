@@ -441,6 +441,8 @@ Public Class DrareVia
                 actHash = 1
             Case "sha512"
                 actHash = 2
+            Case "sha384"
+                actHash = 3
             Case "sha2"
                 actHash = 1
             Case "sha5"

@@ -112,13 +112,15 @@ Public Class EasyXMLSignatures
         End Try
     End Sub
 
-    ''' <summary>hashAlg: 0 SHA-1, 1 SHA-256, 2 SHA-512.</summary>
+    ''' <summary>hashAlg: 0 SHA-1, 1 SHA-256, 2 SHA-512, 3 SHA-384.</summary>
     Private Shared Function DigestUrl(ByVal hashAlg As Integer) As String
         Select Case hashAlg
             Case 1
                 Return SignedXml.XmlDsigSHA256Url
             Case 2
                 Return SignedXml.XmlDsigSHA512Url
+            Case 3
+                Return SignedXml.XmlDsigSHA384Url
             Case Else
                 Return SignedXml.XmlDsigSHA1Url
         End Select
@@ -130,6 +132,8 @@ Public Class EasyXMLSignatures
                 Return SHA256.Create().ComputeHash(data)
             Case 2
                 Return SHA512.Create().ComputeHash(data)
+            Case 3
+                Return SHA384.Create().ComputeHash(data)
             Case Else
                 Return SHA1.Create().ComputeHash(data)
         End Select
@@ -154,6 +158,8 @@ Public Class EasyXMLSignatures
                     signer.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA256Url
                 Case 2
                     signer.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA512Url
+                Case 3
+                    signer.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA384Url
                 Case Else
                     signer.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA1Url
             End Select
@@ -269,6 +275,7 @@ Public Class EasyXMLSignatures
             Dim tsAlgorithm As String = Org.BouncyCastle.Tsp.TspAlgorithms.Sha1
             If hashAlg = 1 Then tsAlgorithm = Org.BouncyCastle.Tsp.TspAlgorithms.Sha256
             If hashAlg = 2 Then tsAlgorithm = Org.BouncyCastle.Tsp.TspAlgorithms.Sha512
+            If hashAlg = 3 Then tsAlgorithm = Org.BouncyCastle.Tsp.TspAlgorithms.Sha384
             Dim nonce As New Org.BouncyCastle.Math.BigInteger(64, New Org.BouncyCastle.Security.SecureRandom)
             Dim tsRequest As Org.BouncyCastle.Tsp.TimeStampRequest = requestGenerator.Generate(tsAlgorithm, HashOf(canonical.ToArray, hashAlg), nonce)
             Dim request() As Byte = tsRequest.GetEncoded()
