@@ -368,6 +368,8 @@ Public Class DrareVia
 
                 End If
             End If
+            If Not RegKey Is Nothing Then RegKey.Close()
+            If Not RegKeyLM Is Nothing Then RegKeyLM.Close()
             Ergebnis = RegKeyVal
             Err.Clear()
             Return Ergebnis
@@ -498,6 +500,7 @@ Public Class DrareVia
                                         XMLData = TSData
                                         If _SaveToFileName <> "" Then
                                             xmlObj.SaveSignedDocument(_SaveToFileName)
+                                            If Err.Number <> 0 Then _Error &= "Saving of " & _SaveToFileName & " failed" & vbCrLf
                                         End If
                                         ByteAll = xmlObj.GetSignedXMLData
                                         If _SaveToFileName <> "" Then
@@ -511,6 +514,7 @@ Public Class DrareVia
                                     XMLData = SignData
                                     If _SaveToFileName <> "" Then
                                         xmlObj.SaveSignedDocument(_SaveToFileName)
+                                        If Err.Number <> 0 Then _Error &= "Saving of " & _SaveToFileName & " failed" & vbCrLf
                                     End If
                                     ByteAll = xmlObj.GetSignedXMLData
                                     If _SaveToFileName <> "" Then
