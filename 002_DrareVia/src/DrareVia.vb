@@ -152,7 +152,12 @@ Public Class DrareVia
     End Property
     Public Property CertHash() As String
         Get
-            If Trim(_CertHash) = "" Then _CertHash = Me.GetRegistryVal("CertHash")
+            ' The lookup fills _CertHash from the CertificateHash setting; the CertHash setting
+            ' counts only where that is empty.
+            If Trim(_CertHash) = "" Then
+                Dim RegCertHash As String = Me.GetRegistryVal("CertHash")
+                If Trim(_CertHash) = "" Then _CertHash = RegCertHash
+            End If
             Return _CertHash
         End Get
         Set(ByVal value As String)
@@ -363,6 +368,8 @@ Public Class DrareVia
 
                 End If
             End If
+            If Not RegKey Is Nothing Then RegKey.Close()
+            If Not RegKeyLM Is Nothing Then RegKeyLM.Close()
             Ergebnis = RegKeyVal
             Err.Clear()
             Return Ergebnis
@@ -436,6 +443,8 @@ Public Class DrareVia
                 actHash = 1
             Case "sha512"
                 actHash = 2
+            Case "sha384"
+                actHash = 3
             Case "sha2"
                 actHash = 1
             Case "sha5"
@@ -491,6 +500,7 @@ Public Class DrareVia
                                         XMLData = TSData
                                         If _SaveToFileName <> "" Then
                                             xmlObj.SaveSignedDocument(_SaveToFileName)
+                                            If Err.Number <> 0 Then _Error &= "Saving of " & _SaveToFileName & " failed" & vbCrLf
                                         End If
                                         ByteAll = xmlObj.GetSignedXMLData
                                         If _SaveToFileName <> "" Then
@@ -504,6 +514,7 @@ Public Class DrareVia
                                     XMLData = SignData
                                     If _SaveToFileName <> "" Then
                                         xmlObj.SaveSignedDocument(_SaveToFileName)
+                                        If Err.Number <> 0 Then _Error &= "Saving of " & _SaveToFileName & " failed" & vbCrLf
                                     End If
                                     ByteAll = xmlObj.GetSignedXMLData
                                     If _SaveToFileName <> "" Then
