@@ -332,11 +332,9 @@ Public Class CadesTests
             Assert.Equal(256, encrypted.AsBytes.Length)
             Assert.Equal("Hello RSA", EldeRia.RSA.Decrypt(encrypted.AsBytes, keys.ToXmlString(True)).AsString)
             Assert.Null(EldeRia.RSA.Decrypt(encrypted.AsBytes, keys.ToXmlString(False)))
-            ' Failures give Nothing: data too long for the key, another private key.
+            ' Failures give Nothing: data too long for the key, a damaged cipher (a byte too many).
             Assert.Null(EldeRia.RSA.Encrypt(New String("x"c, 200), keys.ToXmlString(False)))
-            Using other As New System.Security.Cryptography.RSACryptoServiceProvider(2048)
-                Assert.Null(EldeRia.RSA.Decrypt(encrypted.AsBytes, other.ToXmlString(True)))
-            End Using
+            Assert.Null(EldeRia.RSA.Decrypt(encrypted.AsBytes.Concat({CByte(0)}).ToArray(), keys.ToXmlString(True)))
         End Using
     End Sub
 
