@@ -323,6 +323,25 @@ text=foo
     End Sub
 
     <Fact>
+    Public Sub ConcurrentCallersEachGetTheirOwnFormsHashAndPath()
+        Using folder As New FormFolder
+            Dim expected As List(Of String()) = Enumerable.Range(0, 4).Select(Function(n) {FormGenerator.NormalizeFormID("Form " & n), FormGenerator.FormHashID("Form " & n), FormGenerator.FormIniPath("Form " & n)}).ToList
+            Dim wrong As Integer = 0
+            Dim threads As List(Of Threading.Thread) = Enumerable.Range(0, 4).Select(Function(n) New Threading.Thread(
+                Sub()
+                    For i As Integer = 1 To 6000
+                        If FormGenerator.NormalizeFormID("Form " & n) <> expected(n)(0) Then Threading.Interlocked.Increment(wrong)
+                        If FormGenerator.FormHashID("Form " & n) <> expected(n)(1) Then Threading.Interlocked.Increment(wrong)
+                        If FormGenerator.FormIniPath("Form " & n) <> expected(n)(2) Then Threading.Interlocked.Increment(wrong)
+                    Next
+                End Sub)).ToList
+            threads.ForEach(Sub(thread) thread.Start())
+            threads.ForEach(Sub(thread) thread.Join())
+            Assert.Equal(0, wrong)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ThePaletteComesFromPalletteTxtOnlyWithItsMarks()
         Using folder As New FormFolder
             Dim palette As String = folder.Item("settings\Pallette.txt")

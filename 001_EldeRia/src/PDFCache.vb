@@ -12,6 +12,11 @@ Friend Module PDFCache
     Public LicenseKeyCache As String = ""
     Public FormIDHashCache As String = ""
     Public FormIDHashCacheFormID As String = ""
+    ''' <summary>
+    ''' Held while a one-entry form cache (FormIniPathCache, FormIDHashCache, NormalizedFormID) is read
+    ''' or written, so each value stays paired with its form ID when several threads ask at once.
+    ''' </summary>
+    Public ReadOnly FormCacheLock As New Object
 
 
     Private LastFontMappingResult As String = ""

@@ -349,12 +349,14 @@ Partial Public Class FormGenerator
             If PDFCache.FormIDHashCacheFormID Is Nothing Then PDFCache.FormIDHashCacheFormID = ""
             If FormID Is Nothing Then FormID = ""
             ' This is a single-entry cache, keyed on the last form ID that was hashed.
-            If PDFCache.FormIDHashCache <> "" And PDFCache.FormIDHashCacheFormID <> "" Then
-                If PDFCache.FormIDHashCacheFormID = FormID Then
-                    'SHORTCUT to htmlcript calls mass data and race condition
-                    Return PDFCache.FormIDHashCache
+            SyncLock PDFCache.FormCacheLock
+                If PDFCache.FormIDHashCache <> "" And PDFCache.FormIDHashCacheFormID <> "" Then
+                    If PDFCache.FormIDHashCacheFormID = FormID Then
+                        'SHORTCUT to htmlcript calls mass data and race condition
+                        Return PDFCache.FormIDHashCache
+                    End If
                 End If
-            End If
+            End SyncLock
             FormID = Trim(Replace(FormID, "_", ""))
             FormID = Trim(Replace(FormID, "&", ""))
             FormID = Trim(Replace(FormID, ".", ""))
@@ -367,8 +369,10 @@ Partial Public Class FormGenerator
             strx = Replace(strx, "/", "")
             strx = Replace(strx, " ", "")
             res = strx
-            PDFCache.FormIDHashCache = res
-            PDFCache.FormIDHashCacheFormID = FormID
+            SyncLock PDFCache.FormCacheLock
+                PDFCache.FormIDHashCache = res
+                PDFCache.FormIDHashCacheFormID = FormID
+            End SyncLock
             Err.Clear()
             Return res
         End Get
@@ -380,11 +384,13 @@ Partial Public Class FormGenerator
         Dim res As String = FormID
         ' This is a single-entry cache. An ID that normalizes to "" is never served from it and is
         ' computed again each time.
-        If PDFCache.NonNormalizedFormID = FormID Then
-            If PDFCache.NormalizedFormID <> "" Then
-                Return PDFCache.NormalizedFormID
+        SyncLock PDFCache.FormCacheLock
+            If PDFCache.NonNormalizedFormID = FormID Then
+                If PDFCache.NormalizedFormID <> "" Then
+                    Return PDFCache.NormalizedFormID
+                End If
             End If
-        End If
+        End SyncLock
         ' Example: "Form-A (v2)" becomes "formav2".
         res = LCase(Trim(Replace(res, " ", "")))
         res = Replace(res, "-", "")
@@ -430,8 +436,10 @@ Partial Public Class FormGenerator
                 End If
             End If
         Next
-        PDFCache.NormalizedFormID = res
-        PDFCache.NonNormalizedFormID = FormID
+        SyncLock PDFCache.FormCacheLock
+            PDFCache.NormalizedFormID = res
+            PDFCache.NonNormalizedFormID = FormID
+        End SyncLock
         Err.Clear()
         Return res
     End Function

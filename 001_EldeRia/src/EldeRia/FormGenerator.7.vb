@@ -38,9 +38,11 @@ Partial Public Class FormGenerator
             If (TempFormID Is Nothing) Then
                 TempFormID = ""
             End If
-            If (TempFormID <> "") And (PDFCache.FormIniPathCacheFormID <> "") And (TempFormID = PDFCache.FormIniPathCacheFormID) And (PDFCache.FormIniPathCache <> "") Then
-                Return PDFCache.FormIniPathCache
-            End If
+            SyncLock PDFCache.FormCacheLock
+                If (TempFormID <> "") And (PDFCache.FormIniPathCacheFormID <> "") And (TempFormID = PDFCache.FormIniPathCacheFormID) And (PDFCache.FormIniPathCache <> "") Then
+                    Return PDFCache.FormIniPathCache
+                End If
+            End SyncLock
 
             If (FormID Is Nothing = False) Then
                 If (FormID = "") = False Then
@@ -110,8 +112,10 @@ Partial Public Class FormGenerator
             '--- Entfernen von eventuellen Doppelbackslashes wegen C:\\formloader... ---
             If InStr(inipath, ":") > 0 Then
                 inipath = LCase(Replace(inipath, "\\", "\"))
-                PDFCache.FormIniPathCache = inipath
-                PDFCache.FormIniPathCacheFormID = TempFormID
+                SyncLock PDFCache.FormCacheLock
+                    PDFCache.FormIniPathCache = inipath
+                    PDFCache.FormIniPathCacheFormID = TempFormID
+                End SyncLock
             End If
 
             '--- Return value ---
