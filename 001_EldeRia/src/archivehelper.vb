@@ -14,6 +14,11 @@ Module archivehelper
 
     Private GetPartPathCache As String = ""
     Private GetPartPathCacheInputID As String = ""
+    ''' <summary>
+    ''' Held while GetPartPath reads or writes its cache, so the path stays paired with its input
+    ''' when several threads ask at once.
+    ''' </summary>
+    Private ReadOnly GetPartPathCacheLock As New Object
 
     ''' <summary>
     ''' Hashes the UTF-16LE bytes of the string and returns 32 uppercase hex digits. Each cache
@@ -124,31 +129,33 @@ Module archivehelper
         ' and one path.
         inputID = LCase(Trim(Replace(inputID, " ", "")))
         Hash2pathCacheHash = inputID
-        If inputID = GetPartPathCacheInputID And GetPartPathCacheInputID <> "" And GetPartPathCache <> "" Then
-            result = GetPartPathCache
-        Else
-            If inputID IsNot Nothing Then
-                If inputID <> "" Then
-                    If Len(inputID) < 32 Then inputID = inputID.PadLeft(32, "0"c)
-                    For i = 1 To Len(inputID) \ 2
-                        If inputID <> "" Then
-                            If result = "" Then
-                                result = result & Left(inputID, 2)
+        SyncLock GetPartPathCacheLock
+            If inputID = GetPartPathCacheInputID And GetPartPathCacheInputID <> "" And GetPartPathCache <> "" Then
+                result = GetPartPathCache
+            Else
+                If inputID IsNot Nothing Then
+                    If inputID <> "" Then
+                        If Len(inputID) < 32 Then inputID = inputID.PadLeft(32, "0"c)
+                        For i = 1 To Len(inputID) \ 2
+                            If inputID <> "" Then
+                                If result = "" Then
+                                    result = result & Left(inputID, 2)
+                                Else
+                                    result = result & "\" & Left(inputID, 2)
+                                End If
+                                inputID = Right(inputID, Len(inputID) - 2)
+                                If inputID = "" Then Exit For
                             Else
-                                result = result & "\" & Left(inputID, 2)
+                                Exit For
                             End If
-                            inputID = Right(inputID, Len(inputID) - 2)
-                            If inputID = "" Then Exit For
-                        Else
-                            Exit For
-                        End If
-                    Next
-                    If Right(result, 1) = "\" Then result = Left(result, Len(result) - 1)
-                    If Left(result, 1) = "\" Then result = Right(result, Len(result) - 1)
+                        Next
+                        If Right(result, 1) = "\" Then result = Left(result, Len(result) - 1)
+                        If Left(result, 1) = "\" Then result = Right(result, Len(result) - 1)
+                    End If
                 End If
+                GetPartPathCache = result : GetPartPathCacheInputID = Hash2pathCacheHash
             End If
-            GetPartPathCache = result : GetPartPathCacheInputID = Hash2pathCacheHash
-        End If
+        End SyncLock
         GetPartPath = result : Err.Clear()
     End Function
 
