@@ -204,21 +204,20 @@ Public Class DrareVia
             Err.Clear()
             Dim RegKeyVal As String = ""
             _CertHash = LCase(Replace(_CertHash, " ", ""))
-            If _CertHash = "" Then _CertHash = GetRegistryVal_old("CertificateHash", "")
+            If _CertHash = "" Then _CertHash = GetRegistryValInSubTree("CertificateHash", "")
             If _CertHash <> "" Then
                 _CertHash = Replace(Trim(LCase(_CertHash)), " ", "")
-                RegKeyVal = GetRegistryVal_old(ValueName, _CertHash)
+                RegKeyVal = GetRegistryValInSubTree(ValueName, _CertHash)
             End If
             If RegKeyVal = "" Or LCase(Trim(RegKeyVal)) = "none" Then
-                RegKeyVal = GetRegistryVal_old(ValueName, "")
+                RegKeyVal = GetRegistryValInSubTree(ValueName, "")
             End If
-            Dim Ergebnis As String = RegKeyVal
             Err.Clear()
-            Return Ergebnis
+            Return RegKeyVal
         End Get
     End Property
 
-    Private ReadOnly Property GetRegistryVal_old(ByVal ValueName As String, Optional ByVal SubTree As String = "") As String
+    Private ReadOnly Property GetRegistryValInSubTree(ByVal ValueName As String, Optional ByVal SubTree As String = "") As String
         Get
             ''**************************************************
             ' procedure:  GetRegVal
@@ -239,7 +238,6 @@ Public Class DrareVia
             useStdCForRead = False
             useLocMForRead = False
             If SubTree <> "" Then SubTree = Trim(SubTree)
-            Dim Ergebnis As String = RegKeyVal
             If SubTree <> "" Then
                 RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Selravio\XMLSig\" & SubTree, False)
             Else
@@ -370,9 +368,8 @@ Public Class DrareVia
             End If
             If Not RegKey Is Nothing Then RegKey.Close()
             If Not RegKeyLM Is Nothing Then RegKeyLM.Close()
-            Ergebnis = RegKeyVal
             Err.Clear()
-            Return Ergebnis
+            Return RegKeyVal
         End Get
 
     End Property
@@ -380,12 +377,10 @@ Public Class DrareVia
     Private Function GetRandomNumber(Optional ByVal Low As Integer = 1, Optional ByVal High As Integer = 100) As String
         On Error Resume Next
         ' Initialize variables.
-        Dim datValue1 As Date
         Dim lngStartValue As Long
         Dim objRandom As Random
 
-        datValue1 = Now
-        lngStartValue = datValue1.Ticks Mod 2147483647
+        lngStartValue = Now.Ticks Mod Integer.MaxValue
         objRandom = New Random(CInt(lngStartValue))
         Return CStr(objRandom.Next(Low, High + 1))
 
