@@ -189,7 +189,7 @@ Public Class EasyXMLSignatures
 
             signer.ComputeSignature()
             _signature = CType(_document.ImportNode(signer.GetXml(), True), XmlElement)
-            CType(_signature.Item("SignatureValue", SignedXml.XmlDsigNamespaceUrl), XmlElement).SetAttribute("Id", "SignatureValue-" & signatureValueID)
+            _signature.Item("SignatureValue", SignedXml.XmlDsigNamespaceUrl).SetAttribute("Id", "SignatureValue-" & signatureValueID)
             _document.DocumentElement.AppendChild(_signature)
             Return _signature
         Catch ex As Exception
