@@ -9,7 +9,7 @@ Public Class ServiceDrareVia
     ' Comentarios:   Clase para tratar con las librerias de sign de factura eletronica desde un servicio
     ' ******************************************************************************************
 
-    Private xobj As New DrareVia
+    Private signer As New DrareVia
 
     ''' <summary>
     ''' Once the sign folder exists this sub never returns: it rescans after every pass, so it is
@@ -23,12 +23,11 @@ Public Class ServiceDrareVia
         Dim finalerrordir As String = ""
         Dim finaloriginaldir As String = ""
         Dim ReturnValue() As Byte = {}
-        Dim TempDestField As String = ""
+        Dim TempDestFile As String = ""
         Dim AllDestFiles() As String = {}
         Dim CurrentFile As String = ""
         Dim CurrentFileName As String = ""
         Dim CurrentFilePath As String = ""
-        Dim Anularcorrectamente As Boolean = False
         Dim XmlTempData As XmlElement = Nothing
 
         Array.Resize(AllDestFiles, 0)
@@ -44,7 +43,7 @@ Public Class ServiceDrareVia
                     End If
 
 
-ascexpir:
+scanFolder:
                     Array.Resize(AllDestFiles, 0)
                     ' Only the top level is searched, so the done, error and original subfolders
                     ' are never picked up again.
@@ -60,13 +59,13 @@ ascexpir:
                                 If IO.File.Exists(CurrentFile) = True And IO.File.Exists(CurrentFile & ".lock") = False Then
                                     CurrentFileName = ""
                                     CurrentFilePath = ""
-                                    TempDestField = ""
+                                    TempDestFile = ""
 
                                     CurrentFileName = New IO.FileInfo(CurrentFile).Name
                                     ' A new temp file is created for each candidate and handed to
                                     ' the library through SaveToFileName; if it ends up non-empty,
                                     ' its bytes replace the returned array.
-                                    TempDestField = System.IO.Path.GetTempFileName()
+                                    TempDestFile = System.IO.Path.GetTempFileName()
 
                                     ' Zero-length files are deleted outright, not moved to the
                                     ' error folder.
@@ -102,22 +101,22 @@ ascexpir:
                                             XmlTempData = Nothing
                                             ' Reset for every file so an error text from the
                                             ' previous file is not written for this one.
-                                            xobj.SignError = ""
+                                            signer.SignError = ""
 
-                                            xobj.SaveToFileName = TempDestField
+                                            signer.SaveToFileName = TempDestFile
 
-                                            ReturnValue = xobj.ReturnXMLSignature(CurrentFile, XmlTempData)
+                                            ReturnValue = signer.ReturnXMLSignature(CurrentFile, XmlTempData)
 
-                                            xobj.SaveToFileName = ""
+                                            signer.SaveToFileName = ""
 
-                                            If TempDestField <> "" Then
-                                                If IO.File.Exists(TempDestField) = True Then
-                                                    Dim CurrentOriginalFileInfo As New IO.FileInfo(TempDestField)
-                                                    If CurrentOriginalFileInfo.Length > 0 Then
+                                            If TempDestFile <> "" Then
+                                                If IO.File.Exists(TempDestFile) = True Then
+                                                    Dim TempDestFileInfo As New IO.FileInfo(TempDestFile)
+                                                    If TempDestFileInfo.Length > 0 Then
                                                         Array.Resize(ReturnValue, 0)
-                                                        ReturnValue = IO.File.ReadAllBytes(TempDestField)
+                                                        ReturnValue = IO.File.ReadAllBytes(TempDestFile)
                                                     End If
-                                                    IO.File.Delete(TempDestField)
+                                                    IO.File.Delete(TempDestFile)
                                                 End If
                                             End If
 
@@ -151,11 +150,11 @@ ascexpir:
                                                         ' The ".xml.txt" error file is written only when
                                                         ' SignError holds more than spaces and line breaks,
                                                         ' so " " plus vbNewLine produces no file.
-                                                        If Replace(Replace(xobj.SignError, " ", ""), vbNewLine, "") <> "" Then
+                                                        If Replace(Replace(signer.SignError, " ", ""), vbNewLine, "") <> "" Then
                                                             If IO.File.Exists(finalerrordir & CurrentFileName & ".txt") Then
                                                                 IO.File.Delete(finalerrordir & CurrentFileName & ".txt")
                                                             End If
-                                                            IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", xobj.SignError)
+                                                            IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", signer.SignError)
                                                         End If
                                                     End If
                                                 Else
@@ -163,11 +162,11 @@ ascexpir:
                                                         IO.File.Delete(finalerrordir & CurrentFileName)
                                                     End If
                                                     IO.File.Move(CurrentFile, finalerrordir & CurrentFileName)
-                                                    If Replace(Replace(xobj.SignError, " ", ""), vbNewLine, "") <> "" Then
+                                                    If Replace(Replace(signer.SignError, " ", ""), vbNewLine, "") <> "" Then
                                                         If IO.File.Exists(finalerrordir & CurrentFileName & ".txt") Then
                                                             IO.File.Delete(finalerrordir & CurrentFileName & ".txt")
                                                         End If
-                                                        IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", xobj.SignError)
+                                                        IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", signer.SignError)
                                                     End If
                                                 End If
                                             Else
@@ -175,11 +174,11 @@ ascexpir:
                                                     IO.File.Delete(finalerrordir & CurrentFileName)
                                                 End If
                                                 IO.File.Move(CurrentFile, finalerrordir & CurrentFileName)
-                                                If Replace(Replace(xobj.SignError, " ", ""), vbNewLine, "") <> "" Then
+                                                If Replace(Replace(signer.SignError, " ", ""), vbNewLine, "") <> "" Then
                                                     If IO.File.Exists(finalerrordir & CurrentFileName & ".txt") Then
                                                         IO.File.Delete(finalerrordir & CurrentFileName & ".txt")
                                                     End If
-                                                    IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", xobj.SignError)
+                                                    IO.File.WriteAllText(finalerrordir & CurrentFileName & ".txt", signer.SignError)
                                                 End If
                                             End If
                                             ' A file that could not be moved out (held open, say) is
@@ -189,11 +188,11 @@ ascexpir:
                                                 Threading.Thread.Sleep(5000)
                                             End If
                                         Else
-                                            IO.File.Delete(TempDestField)
+                                            IO.File.Delete(TempDestFile)
                                             Threading.Thread.Sleep(5000)
                                         End If
                                     Else
-                                        IO.File.Delete(TempDestField)
+                                        IO.File.Delete(TempDestFile)
                                         If IO.File.Exists(CurrentFile) Then
                                             IO.File.Delete(CurrentFile)
                                         End If
@@ -211,7 +210,7 @@ ascexpir:
                     End If
                     ' Files moved out are gone from the next scan; locked files, those whose
                     ' folders failed and those that could not be moved out are retried.
-                    GoTo ascexpir
+                    GoTo scanFolder
 
                 End If
             End If
@@ -243,14 +242,14 @@ ascexpir:
         Array.Resize(ReloadPath, 0)
         Array.Resize(ReloadIds, 0)
 
-        If xobj Is Nothing Then
+        If signer Is Nothing Then
             Exit Sub
         End If
 
         'leemos la configuracion de los directorios
 
         If Trim(SignFolder) = "" Then
-            SignFolder = Trim(xobj("SignFolder"))
+            SignFolder = Trim(signer("SignFolder"))
         End If
 
         If Trim(SignFolder) <> "" Then
@@ -261,7 +260,7 @@ ascexpir:
                 ' An explicit hash wins; the "CertificateHash" setting is read only when the
                 ' argument is empty.
                 If CertHash = "" Then
-                    CertHash = xobj("CertificateHash")
+                    CertHash = signer("CertificateHash")
                 End If
 
                 If CertHash <> "" Then
@@ -269,7 +268,7 @@ ascexpir:
                 End If
 
                 If CertHash <> "" Then
-                    xobj.CertHash = CertHash
+                    signer.CertHash = CertHash
                 End If
                 If Right(SignFolder, 1) <> "\" Then
                     SignFolder = SignFolder & "\"
@@ -311,7 +310,7 @@ ascexpir:
                                     Dim newinstance As New ServiceDrareVia(ReloadIDEndDir, ReloadIds(directoryindex))
                                     If newinstance Is Nothing Then
 
-                                        GoTo ininextloop
+                                        GoTo nextDirectory
 
                                     End If
                                     Dim newthread As New System.Threading.Thread(AddressOf newinstance.Start)
@@ -323,7 +322,7 @@ ascexpir:
 
                                 End If
                             End If
-ininextloop:
+nextDirectory:
                         Next
                     End If
                 End If
