@@ -18,7 +18,7 @@ Module InstallChecks
     ''' and e: paths. An empty string means not found, and the result stays empty if no location has
     ''' the DLL.
     ''' </summary>
-    Private Sub FindZUGfeRDAssemblyPath()
+    Private Sub FindZUGFeRDAssemblyPath()
         Try
             If File.Exists(exePath & "Selravio_ZUGFeRD.dll") Then
                 ZUGFeRDPath = exePath & "Selravio_ZUGFeRD.dll"
@@ -87,7 +87,7 @@ Module InstallChecks
     End Sub
 
     Public Sub DoInstallChecks()
-        Dim f As Object = Nothing
+        Dim xmlObject As Object = Nothing
 
         Try
             Is64Bit = SystemChecker.Is64BitOperatingSystem()
@@ -111,7 +111,7 @@ Module InstallChecks
         End Try
 
         Try
-            FindZUGfeRDAssemblyPath()
+            FindZUGFeRDAssemblyPath()
         Catch ex As Exception
         End Try
 
@@ -177,16 +177,16 @@ Module InstallChecks
         Try
             ' This object is the only success signal for the final message. It is created before
             ' the native libraries are registered, so the message reflects only the regasm step.
-            f = CreateObject("Selravio_ZUGFeRD.XML")
+            xmlObject = CreateObject("Selravio_ZUGFeRD.XML")
         Catch ex As Exception
-            f = Nothing
+            xmlObject = Nothing
         End Try
 
         Try
-            If f IsNot Nothing Then
+            If xmlObject IsNot Nothing Then
                 ' Runs only after the first object succeeded, and its result does not change the
                 ' message.
-                Dim oPDFForms As Object = CreateObject("Selravio_ZUGFeRD.PDFForms")
+                CreateObject("Selravio_ZUGFeRD.PDFForms")
             End If
         Catch ex As Exception
 
@@ -261,7 +261,7 @@ Module InstallChecks
         End Try
 
         Try
-            If f IsNot Nothing Then
+            If xmlObject IsNot Nothing Then
                 MsgBox("Registration OK", MsgBoxStyle.OkOnly + MsgBoxStyle.Information, "OK")
             Else
                 MsgBox("Registration NOT OK", MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "NOT OK")
@@ -286,7 +286,7 @@ Module InstallChecks
             Using process As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo)
                 ' Reading the output before WaitForExit keeps a full output pipe from blocking the
                 ' child process.
-                Dim output As String = process.StandardOutput.ReadToEnd
+                process.StandardOutput.ReadToEnd()
                 process.WaitForExit()
             End Using
 
@@ -308,7 +308,7 @@ Module InstallChecks
             startInfo.UseShellExecute = False
 
             Using process As System.Diagnostics.Process = System.Diagnostics.Process.Start(startInfo)
-                Dim output As String = process.StandardOutput.ReadToEnd
+                process.StandardOutput.ReadToEnd()
                 process.WaitForExit()
             End Using
         Catch ex As Exception
