@@ -20,7 +20,6 @@
         Dim responseStream As IO.Stream
         Dim intContentLength As Integer
         Dim bReturn As Boolean = False
-        Dim bError As Boolean
         Dim nTotal As Long = 0
         Dim nLength As Long = 0
         Dim NewNetworkCredential As System.Net.ICredentials = Nothing
@@ -28,7 +27,6 @@
         Dim dataLen As Long = 0
 
         Array.Resize(rawTsaResponse, 0)
-        bError = False
 
         ' This URI picks the locally installed timestamper instead of HTTP. Case and surrounding
         ' spaces are ignored.
@@ -145,9 +143,7 @@
         End If
 
         ' The returned value is True on success.
-        bError = bReturn
-
-        Return bError
+        Return bReturn
     End Function
 
     ''' <summary>
