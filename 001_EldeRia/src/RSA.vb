@@ -12,8 +12,8 @@ Public Class RSA
     ''' <returns>Returns the encrypted data.</returns>
     Public Shared Function Encrypt(ByVal Data As String, ByVal Publickey As String) As RSAResult
         Try
-            Dim ToEncrypt As UnicodeEncoding = New UnicodeEncoding
-            Return Encrypt(ToEncrypt.GetBytes(Data), Publickey)
+            Dim unicode As UnicodeEncoding = New UnicodeEncoding
+            Return Encrypt(unicode.GetBytes(Data), Publickey)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -111,8 +111,8 @@ Public Class RSAResult
     End Property
     Public ReadOnly Property AsString() As String
         Get
-            Dim ToDecrypt As UnicodeEncoding = New UnicodeEncoding
-            Return ToDecrypt.GetString(_Data)
+            Dim unicode As UnicodeEncoding = New UnicodeEncoding
+            Return unicode.GetString(_Data)
         End Get
     End Property
     Public ReadOnly Property AsBase64String() As String
