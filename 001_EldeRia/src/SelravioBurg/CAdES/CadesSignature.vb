@@ -332,7 +332,6 @@ Namespace SelravioBurg.CAdES
                 End Try
             Else
                 Try
-                    Dim hashAlg As System.Security.Cryptography.HashAlgorithm = Nothing
                     If algorithm = SelravioBurg.HashAlgorithm.SHA1 Then
                         Dim tmp As New Sha1Digest()
                         Dim digest As Byte() = New Byte(-1) {}
@@ -512,7 +511,6 @@ Namespace SelravioBurg.CAdES
                 lResponseStream = lWebRequest.GetResponse()
                 ' Get response stream
                 receivestream = lResponseStream.GetResponseStream()
-                Dim MemStream As New System.IO.MemoryStream
                 Dim chBuffer(4095) As Byte
                 Dim bytesRead As Integer = 0
 
@@ -731,7 +729,7 @@ Namespace SelravioBurg.CAdES
                 If NoPolicyID_Registry Is Nothing Then NoPolicyID_Registry = ""
                 If NoPolicyID_Registry.Trim = "" Then
                     NoPolicyID_Registry = "1"
-                    PlainHelper.RegistryRW_STR("HKLM" & "\SOFTWARE\Selravio\TSA\NoPolicyID", True, True) = CStr(1)
+                    PlainHelper.RegistryRW_STR("HKLM" & "\SOFTWARE\Selravio\TSA\NoPolicyID", True, True) = "1"
                     tsaPolicyOID = ""
                     NoPolicyID_OK = True
                 End If
@@ -784,7 +782,7 @@ Namespace SelravioBurg.CAdES
                             End Try
                             Try
                                 If (siNext Is Nothing) Then
-                                    siNext = CType(signer, SignerInformation)
+                                    siNext = signer
                                     sign = siNext.GetSignature()
                                 End If
                             Catch ex As Exception
@@ -939,14 +937,14 @@ Namespace SelravioBurg.CAdES
                 Dim list As IList = New ArrayList()
 
                 ' Iterate all of them
-                For Each singnerNext As SignerInformation In signers.GetSigners()
+                For Each signerNext As SignerInformation In signers.GetSigners()
                     ' Signers are matched by serial number only, with the issuer not compared.
                     ' Unmatched signers are kept unchanged. If none matches, signer stays Nothing
                     ' and the next line throws into LastError.
-                    If (singnerNext.SignerID.SerialNumber.ToString() <> certToken.SerialNumber.ToString()) Then
-                        list.Add(singnerNext)
+                    If (signerNext.SignerID.SerialNumber.ToString() <> certToken.SerialNumber.ToString()) Then
+                        list.Add(signerNext)
                     Else
-                        signer = singnerNext
+                        signer = signerNext
                     End If
                 Next
 
