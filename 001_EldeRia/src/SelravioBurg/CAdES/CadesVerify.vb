@@ -110,7 +110,6 @@ Friend Class CadesVerify
             ' Throws when the bytes are no CMS signed data; a detached signature parses without content
             cmsSignedData = New CmsSignedData(signedArray)
         Catch ex As Exception
-            Dim signedContent As New CmsProcessableByteArray(signedArray)
             Throw
         End Try
 
@@ -198,7 +197,6 @@ Friend Class CadesVerify
             ' Retrieve X509 certificates from CmsSignedData
             Dim certificates As IX509Store
             Try
-                Dim nonEmptyCollection = X509StoreFactory.Create("Certificate/Collection", New X509CollectionStoreParameters(New ArrayList()))
                 certificates = cmsSignedData.GetCertificates("Collection")
 
                 ' Fetch the signer's certificate, and then erxtract and 

@@ -203,7 +203,6 @@ End Class
 
         Dim Out() As Byte
         Dim CertList As System.Collections.IList = Nothing
-        Dim CertListLength As System.Collections.IList = Nothing
         Dim HashAlgOID As String
         Dim logRequest As Boolean
         Dim timeStampToken() As Byte
@@ -278,7 +277,6 @@ End Class
             If logRequest Then
                 'change CertReq to Number of certificates you want to include in response appended to the timeStampToken.
                 CertList = New System.Collections.ArrayList
-                CertListLength = New System.Collections.ArrayList
 
                 Try
                     CertList.Add(cert)
@@ -331,7 +329,6 @@ End Class
         On Error Resume Next
         Dim Out() As Byte
         Dim CertList As System.Collections.IList = Nothing
-        Dim CertListLength As System.Collections.IList = Nothing
         Dim HashAlgOID As String
         Dim logRequest As Boolean
         Dim timeStampToken() As Byte
@@ -397,7 +394,6 @@ End Class
             If logRequest Then
                 'change CertReq to Number of certificates you want to include in response appended to the timeStampToken.
                 CertList = New System.Collections.ArrayList
-                CertListLength = New System.Collections.ArrayList
                 CertList.Add(cert)
                 ' Need to send some certificates back so that the receiver can authenticate the response with our root certificate
                 BouncyStoreOfCertificateChains = Org.BouncyCastle.X509.Store.X509StoreFactory.Create("Certificate/Collection", New Org.BouncyCastle.X509.Store.X509CollectionStoreParameters(CertList))
