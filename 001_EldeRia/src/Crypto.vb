@@ -59,22 +59,15 @@ Module Crypto
     Public ReadOnly Property CertificateWithPrivateKey(ByVal SerialNumber As String) As X509Certificate2
         Get
             On Error Resume Next
-            Dim b64() As String
             Dim P7Number As Integer
             Dim oStDirect As X509Store
-            Dim csCert As X509Certificate2Collection
-            csCert = New X509Certificate2Collection
             Dim GotIT As Boolean
-            Dim i1 As Integer
             Dim oC As X509Certificate2
             Dim foundCert As X509Certificate2
             Dim bData() As Byte
             foundCert = Nothing
             oC = Nothing
-            ReDim b64(-1)
             GotIT = False
-            i1 = 0
-            ReDim Preserve b64(-1)
             If SerialNumber Is Nothing Then SerialNumber = ""
             SerialNumber = Replace(SerialNumber, " ", "")
             SerialNumber = Replace(SerialNumber, vbLf, "")
@@ -545,8 +538,7 @@ Module Crypto
                                         CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
-            Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-            Decrypt = encoding.GetString(ms.ToArray)
+            Decrypt = System.Text.Encoding.UTF8.GetString(ms.ToArray)
         Catch ex As Exception
             Decrypt = ""
         End Try
@@ -871,13 +863,13 @@ Module Crypto
 
     Public Function Str2ByteArray(ByVal str As String) As Byte()
         On Error Resume Next
-        Dim encoding() As Byte
-        ReDim encoding(str.Length - 1)
+        Dim bytes() As Byte
+        ReDim bytes(str.Length - 1)
         For i1 As Integer = 0 To str.Length - 1
-            encoding(i1) = CByte(Asc(Mid(str, i1 + 1, 1)))
+            bytes(i1) = CByte(Asc(Mid(str, i1 + 1, 1)))
         Next
         Err.Clear()
-        Str2ByteArray = encoding
+        Str2ByteArray = bytes
     End Function
 
     Public Function Filter_Certficates(ByVal CertCol As X509Certificate2Collection, _
@@ -1063,12 +1055,6 @@ Module Crypto
                                     ByVal CN_Filter As String) As X509Certificate2Collection
         On Error Resume Next
         Dim res As New X509Certificate2Collection
-        Dim tmpCertCol As X509Certificate2Collection
-        tmpCertCol = res
-        Dim CertColOrg As X509Certificate2Collection
-        CertColOrg = CertCol
-        Dim Res1 As X509Certificate2Collection
-        Res1 = tmpCertCol
         If Not CertCol Is Nothing And Not CN_Filter Is Nothing Then
             If CertCol.Count > 0 And CN_Filter <> "" Then
                 If Err.Number = 0 Then
@@ -1093,7 +1079,6 @@ Module Crypto
                                                 If Not s Is Nothing And s <> "" Then
                                                     If InStr(LCase(s), LCase(CN_Filter)) > 0 Then
                                                         res.Add(x5)
-                                                        Res1 = res
                                                         Exit For
                                                     End If
                                                 End If
@@ -1115,12 +1100,6 @@ Module Crypto
                                 ByVal OU_Filter As String) As X509Certificate2Collection
         On Error Resume Next
         Dim res As New X509Certificate2Collection
-        Dim tmpCertCol As X509Certificate2Collection
-        tmpCertCol = res
-        Dim CertColOrg As X509Certificate2Collection
-        CertColOrg = CertCol
-        Dim Res1 As X509Certificate2Collection
-        Res1 = tmpCertCol
         If Not CertCol Is Nothing And Not OU_Filter Is Nothing Then
             If CertCol.Count > 0 And OU_Filter <> "" Then
                 If Err.Number = 0 Then
@@ -1145,7 +1124,6 @@ Module Crypto
                                                 If Not s Is Nothing And s <> "" Then
                                                     If InStr(LCase(s), LCase(OU_Filter)) > 0 Then
                                                         res.Add(x5)
-                                                        Res1 = res
                                                         Exit For
                                                     End If
                                                 End If
@@ -1166,12 +1144,6 @@ Module Crypto
     Private Function UseHardWareTokenOnly(ByVal CertCol As X509Certificate2Collection) As X509Certificate2Collection
         On Error Resume Next
         Dim res As New X509Certificate2Collection
-        Dim tmpCertCol As X509Certificate2Collection
-        tmpCertCol = res
-        Dim CertColOrg As X509Certificate2Collection
-        CertColOrg = CertCol
-        Dim Res1 As X509Certificate2Collection
-        Res1 = tmpCertCol
         Err.Clear()
         If Not CertCol Is Nothing Then
             If CertCol.Count > 0 Then
@@ -1189,14 +1161,12 @@ Module Crypto
                                              rsaCsp.CspKeyContainerInfo.ProviderName)
                             If rsaCsp.CspKeyContainerInfo.HardwareDevice Then
                                 res.Add(x5)
-                                Res1 = res
                             Else
                                 Dim m_isEnhanced, m_isRSA As Boolean
                                 m_isEnhanced = CertificateHasProperty(x5, 91)
                                 m_isRSA = CertificateHasProperty(x5, 90)
                                 If m_isEnhanced Or m_isRSA Then
                                     res.Add(x5)
-                                    Res1 = res
                                 End If
                             End If
                         End If
@@ -1204,7 +1174,6 @@ Module Crypto
                 End If
             End If
         End If
-        Res1 = res
         Err.Clear()
         UseHardWareTokenOnly = res
     End Function
@@ -1212,7 +1181,6 @@ Module Crypto
     Private Sub FilterCerts(ByRef CertCol As X509Certificate2Collection)
         On Error Resume Next
         If CertFilter Is Nothing Then CertFilter = ""
-        IssuerFilter = IssuerFilter
         IssuerFilter = Replace(IssuerFilter, " ", "")
         IssuerFilter = Trim(IssuerFilter)
         IssuerFilter = LCase(IssuerFilter)
@@ -1224,9 +1192,7 @@ Module Crypto
                 For Each x509cert2 In CertCol
                     If Not x509cert2 Is Nothing Then
                         Dim extension As X509Extension
-                        Dim FRNeName As String
                         For Each extension In x509cert2.Extensions
-                            FRNeName = extension.Oid.FriendlyName
                             If extension.Oid.FriendlyName = "Authority Key Identifier" Or extension.Oid.Value = "2.5.29.35" Then
                                 Err.Clear()
                                 Dim AKER() As Byte
@@ -1578,8 +1544,7 @@ Module Crypto
                     Next
                 End If
             ElseIf cc.Count = 1 Then
-                Dim items As X509Certificate2 = cc.Item(0)
-                tmpcert2 = items
+                tmpcert2 = cc.Item(0)
             End If
             pvtstore.Close()
             pvtstore2.Close()
@@ -1598,11 +1563,9 @@ Module Crypto
         Dim ext1 As X509KeyUsageExtension
         Dim flags As X509KeyUsageFlags
         Dim UsageOID As String
-        Dim XA As Integer
         Dim binstr As String
         Dim found_KEYUSAGE As Boolean
         UsageOID = ""
-        XA = 0
         binstr = ""
         found_KEYUSAGE = False
         CertisSignatureEnabled = False
@@ -1648,11 +1611,9 @@ Module Crypto
         Dim ext1 As X509KeyUsageExtension
         Dim flags As X509KeyUsageFlags
         Dim UsageOID As String
-        Dim XA As Integer
         Dim binstr As String
         Dim found_KEYUSAGE As Boolean
         UsageOID = ""
-        XA = 0
         binstr = ""
         found_KEYUSAGE = False
         CertisEncryptionEnabled = True
@@ -2211,7 +2172,6 @@ Module Crypto
             ReDim Data_Encoded(-1)
             useAlohaSign = False
             Dim outPutFile As String = ""
-            Dim certChain As X509Chain = Nothing
             ci = oid
             CMS_Signature = res
             Err.Clear()
