@@ -59,7 +59,7 @@ Module Crypto
     Public ReadOnly Property CertificateWithPrivateKey(ByVal SerialNumber As String) As X509Certificate2
         Get
             On Error Resume Next
-            Dim P7Number As Integer
+            Dim attempt As Integer
             Dim oStDirect As X509Store
             Dim GotIT As Boolean
             Dim oC As X509Certificate2
@@ -81,10 +81,10 @@ Module Crypto
                 bData = Text.Encoding.Unicode.GetBytes(SerialNumber)
             End If
             If SerialNumber <> "" Then
-                P7Number = 1
+                attempt = 1
                 Do
                     If GotIT = False Then
-                        If P7Number = 1 Or P7Number = 3 Then
+                        If attempt = 1 Or attempt = 3 Then
                             oStDirect = New X509Store("My", StoreLocation.CurrentUser)
                         Else
                             oStDirect = New X509Store("My", StoreLocation.LocalMachine)
@@ -108,7 +108,7 @@ Module Crypto
                                 Dim SerialNumberFoundCert As String
                                 For Each foundCert In fcertScoll
                                     SerialNumberFoundCert = ""
-                                    If P7Number < 3 Then
+                                    If attempt < 3 Then
                                         SerialNumberFoundCert = Trim(LCase(Replace(foundCert.SerialNumber, " ", "")))
                                     Else
                                         SerialNumberFoundCert = Trim(LCase(Replace(foundCert.Thumbprint, " ", "")))
@@ -132,8 +132,8 @@ Module Crypto
                     If GotIT Then
                         Exit Do
                     End If
-                    P7Number = P7Number + 1
-                Loop Until P7Number > 4
+                    attempt = attempt + 1
+                Loop Until attempt > 4
             End If
             CertificateWithPrivateKey = oC
         End Get
@@ -1664,12 +1664,12 @@ Module Crypto
     Public Function Generate(ByVal PassLength As Integer) As String
         On Error Resume Next
         ' Make sure that input parameters are valid.
-        Dim maxexech As Integer = 8
-        Dim minexech As Integer = 8
+        Dim minLength As Integer = 8
+        Dim maxLength As Integer = 8
         If PassLength < 8 Then PassLength = 8
-        maxexech = PassLength
-        minexech = PassLength
-        If maxexech <= 0 Or minexech <= 0 Or maxexech > minexech Then
+        minLength = PassLength
+        maxLength = PassLength
+        If minLength <= 0 Or maxLength <= 0 Or minLength > maxLength Then
             Generate = Nothing
         End If
 
@@ -1702,10 +1702,10 @@ Module Crypto
         Dim _password As Char() = Nothing
 
         ' Allocate appropriate memory for the password.
-        If maxexech < minexech Then
-            _password = New Char(NextSecureRandom(rng, maxexech - 1, minexech)) {}
+        If minLength < maxLength Then
+            _password = New Char(NextSecureRandom(rng, minLength - 1, maxLength)) {}
         Else
-            _password = New Char(maxexech - 1) {}
+            _password = New Char(minLength - 1) {}
         End If
 
         ' Index of the next character to be added to password.
