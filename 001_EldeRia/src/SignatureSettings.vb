@@ -124,7 +124,7 @@ Public Class SignatureSettings
     SigsettingsVariables.dHashAlgo = hashalgo.SelectedIndex
     SigsettingsVariables.dSigFormat = SigFormat.SelectedIndex
 
-    Me.DialogResult = DialogResult.OK
+    Me.DialogResult = Windows.Forms.DialogResult.OK
     Me.Close()
   End Sub
 
@@ -132,7 +132,7 @@ Public Class SignatureSettings
     On Error Resume Next
     TopMost = False
     SendToBack()
-    Me.DialogResult = DialogResult.Cancel
+    Me.DialogResult = Windows.Forms.DialogResult.Cancel
     Me.Close()
   End Sub
 
@@ -142,7 +142,7 @@ Public Class SignatureSettings
   ''' </summary>
   Private Sub SignatureSettings_FormClosed(sender As System.Object, e As System.EventArgs) Handles Me.FormClosed
     On Error Resume Next
-    If Me.DialogResult = DialogResult.OK Then Exit Sub
+    If Me.DialogResult = Windows.Forms.DialogResult.OK Then Exit Sub
     If SavedReason Is Nothing Then
       Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", True).DeleteValue("SignatureReason", False)
     Else
