@@ -222,7 +222,7 @@ Public Class SignatureSettings
     SigFormat.Items.Clear()
     SigFormat.Items.Add(Translate("CMS (compatible)"))
     SigFormat.Items.Add(Translate("CAdES (modern)"))
-    ' This runs before the keys are created at 599. If the key is missing, GetValue fails,
+    ' This runs before the keys are created below. If the key is missing, GetValue fails,
     ' keyValue stays "" and falls back to "0". Anything but "1" means CMS.
     keyValue = Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", False).GetValue("UseCAdES")
     If keyValue Is Nothing Then keyValue = "0"
@@ -241,7 +241,7 @@ Public Class SignatureSettings
 
     keyValue = Registry.CurrentUser.OpenSubKey("Software\Selravio\pdf", False).GetValue("signhashalgo")
     ' The default is index 1, SHA 256. A non-numeric value fails CLng and lands in the Err branch.
-    ' An index like 7 makes SelectedIndex throw, caught at 610. Both give 1.
+    ' An index like 7 makes SelectedIndex throw, caught by the Err check after it. Both give 1.
     If keyValue Is Nothing Then keyValue = "1"
     If Trim(keyValue) = "" Then keyValue = "1"
     Err.Clear()
@@ -438,7 +438,7 @@ Public Class SignatureSettings
   ''' <summary>
   ''' CRL and format are coupled: checking CRL forces CAdES (1), and choosing CMS (0) unchecks CRL.
   ''' Each change fires the other handler once, which then changes nothing further. A stored
-  ''' IncludeCRL of 1 loaded at 710 overrides a stored UseCAdES of 0.
+  ''' IncludeCRL of 1 loaded later in Load overrides a stored UseCAdES of 0.
   ''' </summary>
   Private Sub CRL_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles CRL.CheckedChanged
     On Error Resume Next
