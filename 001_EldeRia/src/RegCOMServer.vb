@@ -40,7 +40,7 @@ Public Class RegCOMServer
     '
     ' Global result constants.
     '
-    Private Const ERROR_SUCCESS As Short = Nothing
+    Private Const ERROR_SUCCESS As Short = 0
 #End Region
 
 #Region "External Procedure Definitions (OS API-calls)"
@@ -175,7 +175,7 @@ Public Class RegCOMServer
 
             ' The key is opened with KEY_ALL_ACCESS because HKCR writes will be redirected into
             ' it. If the subkey does not exist, the call fails and False is returned.
-            retcode = RegOpenKeyEx(New IntPtr(HKEY_CURRENT_USER), HKCUSubKey, ERROR_SUCCESS, KEY_ALL_ACCESS, key)
+            retcode = RegOpenKeyEx(New IntPtr(HKEY_CURRENT_USER), HKCUSubKey, 0, KEY_ALL_ACCESS, key)
 
             ' A nonzero handle and a success code are both required before the handle is used for
             ' the override.
@@ -335,7 +335,7 @@ Public Class RegCOMServer
             If funcaddr <> IntPtr.Zero Then
                 ' The delegate type must match an export that takes no arguments, which is why an
                 ' empty argument array is passed.
-                ret = Marshal.GetDelegateForFunctionPointer(funcaddr, DelegateFunctionType).DynamicInvoke(New Object(-1) {})
+                ret = Marshal.GetDelegateForFunctionPointer(funcaddr, DelegateFunctionType).DynamicInvoke(New Object() {})
             End If
             ' The module is freed immediately after the call, so nothing obtained from it may be
             ' used afterwards.
