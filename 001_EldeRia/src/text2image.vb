@@ -69,8 +69,6 @@ Imports System.Drawing.Drawing2D
         If theImage Is Nothing Then
 
         Else
-            Dim c As System.Drawing.Color
-            c = theImage.GetPixel(theImage.Width - 1, 1)
             theImage.MakeTransparent(System.Drawing.Color.White)
             Err.Clear()
         End If
@@ -325,7 +323,6 @@ Imports System.Drawing.Drawing2D
 
             gr = Graphics.FromImage(bmResult)
             gr.CompositingQuality = txt2imgSettings.Compositing_Quality
-            Dim size As New SizeF
             For Each TXT In Lines
                 Dim s As SizeF
                 s = gr.MeasureString(TXT, TextFont)
