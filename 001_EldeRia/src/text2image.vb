@@ -703,7 +703,7 @@ Imports System.Drawing.Drawing2D
                 .DrawImage(bmSource2, X_2, Y_2, bmSource2.Width, bmSource2.Height)
             End With
             If Not grDest Is Nothing Then
-                DirectCast(grDest, IDisposable).Dispose()
+                grDest.Dispose()
             End If
         ' Applied after drawing, so the white background and white pixels from either source
         ' become transparent.
