@@ -24,11 +24,8 @@ Public Class HTMLFormatter
 
         Dim sHTML As String
         Dim sHTMLout As String
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sExpression As String, sFind As String
-
-        Dim sOriginalHTML As String
-        sOriginalHTML = InputHTML
 
         sTemp1 = InputHTML
         sHTML = sTemp1
@@ -210,13 +207,11 @@ Public Class HTMLFormatter
         On Error Resume Next
         Dim sHTML As String
         Dim sHTMLout As String
-        Dim sTemp1, sTemp2 As String
-        Dim bStyleItemRemoved As Boolean
+        Dim sTemp1 As String
         Dim i As Integer
 
         sTemp1 = InputHTML
         sHTML = sTemp1
-        bStyleItemRemoved = False
         sHTMLout = sHTML
 
         i = -1
@@ -295,7 +290,7 @@ Public Class HTMLFormatter
     Private Shared Function RemoveStyleItem(ByVal InputHTML As String, ByVal TagName As String, ByVal StyleName As String) As String
         On Error Resume Next
         Dim sHTML As String
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sStyle As String
 
@@ -325,7 +320,7 @@ Public Class HTMLFormatter
 
     Private Shared Function RemoveStyleItem_simple(ByVal InputHTML As String, ByVal TagName As String, ByVal StyleName As String) As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sStyle As String
         Dim sHTML As String
@@ -459,7 +454,7 @@ Public Class HTMLFormatter
     ''' </summary>
     Private Shared Function RemoveItemFromTag(ByVal InputHTML As String, ByVal TagName As String, Optional ByVal ItemName As String = "class") As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sHTML As String
 
@@ -488,9 +483,8 @@ Public Class HTMLFormatter
 
     Private Shared Function RemoveItemFromTag_simple(ByVal InputHTML As String, ByVal TagName As String, Optional ByVal ItemName As String = "class") As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
-        Dim sStyle As String
         Dim sHTML As String
 
         sTemp1 = InputHTML
@@ -571,7 +565,7 @@ Public Class HTMLFormatter
         On Error Resume Next
         Dim bStartAndEndTagFound As Boolean
         Dim sHTML As String
-        Dim sTemp1, sTempb4, sTemp2, sTempHTML As String
+        Dim sTemp1, sTempHTML As String
         Dim sHTMLout As String
 
         sTemp1 = InputHTML
@@ -645,7 +639,7 @@ Public Class HTMLFormatter
         Dim bStartAndEndTagFound As Boolean
         bStartAndEndTagFound = False
         Dim sHTML As String
-        Dim sTemp1, sTempb4, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
 
         sTemp1 = InputHTML
