@@ -193,8 +193,6 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -277,8 +275,6 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -311,8 +307,6 @@ Public Class HTMLFormatter
             Next
         End If
 
-        Err.Clear()
-        sHTMLout = sHTML
         Err.Clear()
         sHTMLout = sHTML
         Return sHTMLout
@@ -441,8 +435,6 @@ Public Class HTMLFormatter
         End If
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -474,8 +466,6 @@ Public Class HTMLFormatter
             Next
         End If
 
-        Err.Clear()
-        sHTMLout = sHTML
         Err.Clear()
         sHTMLout = sHTML
         Return sHTMLout
@@ -553,8 +543,6 @@ Public Class HTMLFormatter
                 End If
             End If
         End If
-        Err.Clear()
-        sHTMLout = sHTML
         Err.Clear()
         sHTMLout = sHTML
         Return sHTMLout
