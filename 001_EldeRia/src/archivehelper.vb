@@ -121,14 +121,14 @@ Module archivehelper
     ''' </summary>
     Public Function GetPartPath(ByVal inputID As String) As String
         On Error Resume Next
-        ' This local hides the module field, so the Hash2path cache is left untouched.
-        Dim Hash2pathCacheHash As String, i As Integer = 0
+        ' The normalized input, kept as the cache key while inputID is cut up below.
+        Dim NormalizedInputID As String, i As Integer = 0
         Dim result As String = ""
-        Hash2pathCacheHash = ""
+        NormalizedInputID = ""
         ' Spaces are removed and case lowered first, so "1A 2B" and "1a2b" share one cache entry
         ' and one path.
         inputID = LCase(Trim(Replace(inputID, " ", "")))
-        Hash2pathCacheHash = inputID
+        NormalizedInputID = inputID
         SyncLock GetPartPathCacheLock
             If inputID = GetPartPathCacheInputID And GetPartPathCacheInputID <> "" And GetPartPathCache <> "" Then
                 result = GetPartPathCache
@@ -153,7 +153,7 @@ Module archivehelper
                         If Left(result, 1) = "\" Then result = Right(result, Len(result) - 1)
                     End If
                 End If
-                GetPartPathCache = result : GetPartPathCacheInputID = Hash2pathCacheHash
+                GetPartPathCache = result : GetPartPathCacheInputID = NormalizedInputID
             End If
         End SyncLock
         GetPartPath = result : Err.Clear()
