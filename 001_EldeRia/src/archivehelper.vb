@@ -51,9 +51,8 @@ Module archivehelper
 
     Public Function MD_5Hash(ByRef HashData() As Byte) As Byte()
         On Error Resume Next
-        Dim tempdata() As Byte = HashData
         ' On Nothing, ComputeHash throws; the error is swallowed and Nothing is returned.
-        Dim hash() As Byte = System.Security.Cryptography.MD5.Create().ComputeHash(tempdata)
+        Dim hash() As Byte = System.Security.Cryptography.MD5.Create().ComputeHash(HashData)
         MD_5Hash = hash : Err.Clear()
     End Function
     ''' <summary>
