@@ -68,7 +68,6 @@ Friend Module PDFCache
             If AS_Return = "none" Then
                 AS_Return = ""
             End If
-            FontMapping = AS_Return
             Err.Clear()
             FontMapping = AS_Return
         End Get
