@@ -24,11 +24,8 @@ Public Class HTMLFormatter
 
         Dim sHTML As String
         Dim sHTMLout As String
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sExpression As String, sFind As String
-
-        Dim sOriginalHTML As String
-        sOriginalHTML = InputHTML
 
         sTemp1 = InputHTML
         sHTML = sTemp1
@@ -196,8 +193,6 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -210,13 +205,11 @@ Public Class HTMLFormatter
         On Error Resume Next
         Dim sHTML As String
         Dim sHTMLout As String
-        Dim sTemp1, sTemp2 As String
-        Dim bStyleItemRemoved As Boolean
+        Dim sTemp1 As String
         Dim i As Integer
 
         sTemp1 = InputHTML
         sHTML = sTemp1
-        bStyleItemRemoved = False
         sHTMLout = sHTML
 
         i = -1
@@ -282,8 +275,6 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -295,7 +286,7 @@ Public Class HTMLFormatter
     Private Shared Function RemoveStyleItem(ByVal InputHTML As String, ByVal TagName As String, ByVal StyleName As String) As String
         On Error Resume Next
         Dim sHTML As String
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sStyle As String
 
@@ -318,14 +309,12 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
     Private Shared Function RemoveStyleItem_simple(ByVal InputHTML As String, ByVal TagName As String, ByVal StyleName As String) As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sStyle As String
         Dim sHTML As String
@@ -446,8 +435,6 @@ Public Class HTMLFormatter
         End If
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -459,7 +446,7 @@ Public Class HTMLFormatter
     ''' </summary>
     Private Shared Function RemoveItemFromTag(ByVal InputHTML As String, ByVal TagName As String, Optional ByVal ItemName As String = "class") As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
         Dim sHTML As String
 
@@ -481,16 +468,13 @@ Public Class HTMLFormatter
 
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
     Private Shared Function RemoveItemFromTag_simple(ByVal InputHTML As String, ByVal TagName As String, Optional ByVal ItemName As String = "class") As String
         On Error Resume Next
-        Dim sTemp1, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
-        Dim sStyle As String
         Dim sHTML As String
 
         sTemp1 = InputHTML
@@ -561,8 +545,6 @@ Public Class HTMLFormatter
         End If
         Err.Clear()
         sHTMLout = sHTML
-        Err.Clear()
-        sHTMLout = sHTML
         Return sHTMLout
     End Function
 
@@ -571,7 +553,7 @@ Public Class HTMLFormatter
         On Error Resume Next
         Dim bStartAndEndTagFound As Boolean
         Dim sHTML As String
-        Dim sTemp1, sTempb4, sTemp2, sTempHTML As String
+        Dim sTemp1, sTempHTML As String
         Dim sHTMLout As String
 
         sTemp1 = InputHTML
@@ -645,7 +627,7 @@ Public Class HTMLFormatter
         Dim bStartAndEndTagFound As Boolean
         bStartAndEndTagFound = False
         Dim sHTML As String
-        Dim sTemp1, sTempb4, sTemp2 As String
+        Dim sTemp1 As String
         Dim sHTMLout As String
 
         sTemp1 = InputHTML

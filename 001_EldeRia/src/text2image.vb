@@ -69,8 +69,6 @@ Imports System.Drawing.Drawing2D
         If theImage Is Nothing Then
 
         Else
-            Dim c As System.Drawing.Color
-            c = theImage.GetPixel(theImage.Width - 1, 1)
             theImage.MakeTransparent(System.Drawing.Color.White)
             Err.Clear()
         End If
@@ -325,7 +323,6 @@ Imports System.Drawing.Drawing2D
 
             gr = Graphics.FromImage(bmResult)
             gr.CompositingQuality = txt2imgSettings.Compositing_Quality
-            Dim size As New SizeF
             For Each TXT In Lines
                 Dim s As SizeF
                 s = gr.MeasureString(TXT, TextFont)
@@ -706,7 +703,7 @@ Imports System.Drawing.Drawing2D
                 .DrawImage(bmSource2, X_2, Y_2, bmSource2.Width, bmSource2.Height)
             End With
             If Not grDest Is Nothing Then
-                DirectCast(grDest, IDisposable).Dispose()
+                grDest.Dispose()
             End If
         ' Applied after drawing, so the white background and white pixels from either source
         ' become transparent.
