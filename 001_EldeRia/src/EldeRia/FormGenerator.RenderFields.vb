@@ -18,8 +18,8 @@ Partial Public Class FormGenerator
         ' the only places where a failed conversion or call is noticed, so keep each Err.Clear
         ' directly before the step whose error it is meant to isolate.
         On Error Resume Next
-        Dim name1 As String
-        Dim input_str As String
+        Dim SectionName As String
+        Dim RawSection As String
         Dim Page As String
         Dim Top As String
         Dim totalheight As String
@@ -32,11 +32,11 @@ Partial Public Class FormGenerator
         Dim LastFont As String
         Dim MappedFont As String = ""
         Dim justify As String = ""
-        Dim PagesList() As String
+        Dim SectionsList() As String
         Dim PagesArray() As String
         Dim PageNumber As String
-        Dim lowheight As Double
-        Dim uppheight As Double
+        Dim calcheight As Double
+        Dim calcwidth As Double
         Dim idx As Integer
         Dim i As Integer
         Dim [type] As String
@@ -61,8 +61,8 @@ Partial Public Class FormGenerator
         Dim imgpath As String
         Dim INIDatei_Form As INIDatei
         Dim INIDatei_PDF As INIDatei
-        Dim CompertibleFieldList As Microsoft.VisualBasic.Collection
-        Dim CompertibleLabelList As Microsoft.VisualBasic.Collection
+        Dim MasterSectionsDone As Microsoft.VisualBasic.Collection
+        Dim FormSectionsDone As Microsoft.VisualBasic.Collection
         Dim FullLabel As String
         Dim LabelResult As Object
 
@@ -70,7 +70,7 @@ Partial Public Class FormGenerator
         Dim left_d As Double
         Dim Twidth_d As Double
         Dim Height_d As Double
-        Dim Width_d As Double
+        Dim Right_d As Double
         Dim Bottom_d As Double
         Dim linewidth As Double
         Dim linecolor As String
@@ -119,12 +119,12 @@ Partial Public Class FormGenerator
         Dim Intern_FormFieldID As Integer
         Dim FieldDesignDescendHeight As Double
         Dim tstr_Left As Double
-        Dim tstr_posy As Double
-        Dim tstr_Right As Double
-        Dim tstr_posx As Double
+        Dim tstr_Height As Double
+        Dim tstr_Width As Double
+        Dim tstr_Top As Double
 
-        PagesList = {}
-        name1 = ""
+        SectionsList = {}
+        SectionName = ""
         Page = ""
         INIDatei_Form = Nothing
         INIDatei_PDF = Nothing
@@ -153,8 +153,8 @@ Partial Public Class FormGenerator
         ItalicText = ""
         LastFont = ""
         Checked = ""
-        CompertibleFieldList = New Microsoft.VisualBasic.Collection
-        CompertibleLabelList = New Microsoft.VisualBasic.Collection
+        MasterSectionsDone = New Microsoft.VisualBasic.Collection
+        FormSectionsDone = New Microsoft.VisualBasic.Collection
         Language = ""
 
         'Falls ein Formular nicht alle Felder enth?lt, kann es mit Motherform erganzt werden
@@ -192,11 +192,11 @@ Partial Public Class FormGenerator
 
             Select Case idx
                 Case 1
-                    PagesList = MasterIni.SectionList("")
+                    SectionsList = MasterIni.SectionList("")
                     INIDatei_Form = MasterIni
                     INIDatei_PDF = Nothing
                 Case 2
-                    PagesList = PDFIni.SectionList("")
+                    SectionsList = PDFIni.SectionList("")
                     INIDatei_Form = Nothing
                     INIDatei_PDF = PDFIni
             End Select
@@ -221,11 +221,11 @@ Partial Public Class FormGenerator
             If g_price <> "" Then PDF.SetPublicCustomInfo("price", g_price)
             If g_recipient <> "" Then PDF.SetPublicCustomInfo("recipient", g_recipient)
 
-            For Each input_str In PagesList
-                name1 = Trim(Replace(Replace(input_str, "[", ""), "]", ""))
+            For Each RawSection In SectionsList
+                SectionName = Trim(Replace(Replace(RawSection, "[", ""), "]", ""))
 
                 Err.Clear()
-                If CInt(name1) > -1 Then
+                If CInt(SectionName) > -1 Then
 
                     ' Section names such as "Global" or "Settings" fail the CInt conversion above.
                     ' This check keeps them out, so only numbered sections ("[1]", "[12]", ...)
@@ -236,11 +236,11 @@ Partial Public Class FormGenerator
 
                         Select Case idx
                             Case 1
-                                If CompertibleFieldList.Contains(LCase(Trim(input_str))) Then
+                                If MasterSectionsDone.Contains(LCase(Trim(RawSection))) Then
                                     skip = True
                                 End If
                             Case 2
-                                If CompertibleLabelList.Contains(LCase(Trim(input_str))) Then
+                                If FormSectionsDone.Contains(LCase(Trim(RawSection))) Then
                                     skip = True
                                 End If
                         End Select
@@ -249,9 +249,9 @@ Partial Public Class FormGenerator
 
                             Select Case idx
                                 Case 1
-                                    CompertibleFieldList.Add(LCase(Trim(input_str)), LCase(Trim(input_str)))
+                                    MasterSectionsDone.Add(LCase(Trim(RawSection)), LCase(Trim(RawSection)))
                                 Case 2
-                                    CompertibleLabelList.Add(LCase(Trim(input_str)), LCase(Trim(input_str)))
+                                    FormSectionsDone.Add(LCase(Trim(RawSection)), LCase(Trim(RawSection)))
                             End Select
 
                             ' Values from the previous section are cleared. LastFont is
@@ -279,15 +279,15 @@ Partial Public Class FormGenerator
                             ItalicText = ""
                             Checked = ""
 
-                            BoldText = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "bold", "")
-                            ItalicText = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "italics", "")
-                            justify = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "justify", "")
+                            BoldText = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "bold", "")
+                            ItalicText = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "italics", "")
+                            justify = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "justify", "")
                             ' A section without "BlockType" becomes an input field ("Form").
-                            [type] = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "BlockType", "Form")
-                            Title = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Name", "")
+                            [type] = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "BlockType", "Form")
+                            Title = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Name", "")
 
                             ' "Name" takes priority over "title".
-                            If Title Is Nothing Or Trim(Title) = "" Then Title = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "title", "")
+                            If Title Is Nothing Or Trim(Title) = "" Then Title = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "title", "")
                             ' "&nbsp;" alone becomes empty; otherwise each occurrence becomes a
                             ' space, e.g. "A&nbsp;B" gives "A B". The same rule applies to text,
                             ' descriptions, values and captions below.
@@ -307,24 +307,24 @@ Partial Public Class FormGenerator
                             Else
                                 ' Dieser Block deckt die Normale Entwicklung ab bei der kein hiddenattachment Feld wie oben beschriebenen existiert.
                                 ' Dieser Codeblock ist ausschlie?lich f?r Weiterverarbeitung ohne hidden attachments
-                                GroupID = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "groupid", "")
+                                GroupID = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "groupid", "")
 
-                                TextColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "TextColor", "")
+                                TextColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "TextColor", "")
                                 If Trim(TextColor) = "" Then TextColor = ReadINIProperty(MasterIni, PDFIni, "Global", "TextColor", "")
-                                bgcolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "bgcolor", "")
+                                bgcolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "bgcolor", "")
                                 If Trim(bgcolor) = "" Then bgcolor = ReadINIProperty(MasterIni, PDFIni, "Global", "bgcolor", "")
                                 ' White counts as no background: "#ffffff" and "ffffff", in any
                                 ' case, become empty.
                                 If LCase(Trim(bgcolor)) = "#ffffff" Or LCase(Trim(bgcolor)) = "ffffff" Then bgcolor = ""
 
-                                LabelColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelColor", "")
+                                LabelColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelColor", "")
                                 If Trim(LabelColor) = "" Then LabelColor = ReadINIProperty(MasterIni, PDFIni, "Global", "LabelColor", "")
                                 ' LabelColor falls back to the section value, then Global
                                 ' LabelColor, then the resolved TextColor.
                                 If Trim(LabelColor) = "" Then LabelColor = TextColor
 
 
-                                Page = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "page", "")
+                                Page = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "page", "")
                                 If Page = "" Then Page = ReadINIProperty(MasterIni, PDFIni, "global", "page", "")
                                 If Page = "" Then Page = "1"
                                 ' Pages form a comma list with spaces removed, e.g. "1, 3" gives
@@ -332,12 +332,12 @@ Partial Public Class FormGenerator
                                 PagesArray = Split(Replace(Page, " ", ""), ",")
 
                                 'Top ermitteln
-                                Top = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "top", "")
+                                Top = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "top", "")
                                 If Top = "" Then Top = ReadINIProperty(MasterIni, PDFIni, "global", "top", "")
                                 If Top = "" Then Top = "0"
 
                                 'Bottom ermitteln
-                                Bottom = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Bottom", "")
+                                Bottom = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Bottom", "")
                                 If Bottom = "" Then Bottom = ReadINIProperty(MasterIni, PDFIni, "global", "Bottom", "")
                                 ' "0.001" marks an unset bottom. The height derivation below is
                                 ' skipped for exactly this value, so an explicit bottom of 0.001
@@ -353,8 +353,8 @@ Partial Public Class FormGenerator
                                 If Top <> "" And Bottom <> "" And Bottom <> "0.001" Then
                                     If Str2Double(Top) > -1 And Str2Double(Bottom) > -1 Then
                                         If Err.Number = 0 Then
-                                            lowheight = Str2Double(Top) - Str2Double(Bottom)
-                                            If lowheight > 0 Then
+                                            calcheight = Str2Double(Top) - Str2Double(Bottom)
+                                            If calcheight > 0 Then
                                                 totalheight = Str2Double(Top) - Str2Double(Bottom)
                                                 If Err.Number <> 0 Then
                                                     totalheight = ""
@@ -367,7 +367,7 @@ Partial Public Class FormGenerator
 
                                 If totalheight = "" Or totalheight = "0" Then
                                     'H?he ermitteln
-                                    totalheight = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "height", "")
+                                    totalheight = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "height", "")
                                     If totalheight = "" Then totalheight = ReadINIProperty(MasterIni, PDFIni, "global", "height", "")
                                     If totalheight = "" Then totalheight = "0"
 
@@ -375,12 +375,12 @@ Partial Public Class FormGenerator
 
 
                                 'Left ermitteln
-                                Left = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "left", "")
+                                Left = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "left", "")
                                 If Left = "" Then Left = ReadINIProperty(MasterIni, PDFIni, "global", "left", "")
                                 If Left = "" Then Left = "0"
 
                                 'Right ermitteln
-                                Right = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "right", "")
+                                Right = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "right", "")
                                 If Right = "" Then Right = ReadINIProperty(MasterIni, PDFIni, "global", "right", "")
                                 If Right = "" Then Right = "0"
 
@@ -391,8 +391,8 @@ Partial Public Class FormGenerator
                                 If Right <> "" And Left <> "" And Right <> "0" Then
                                     If Str2Double(Right) > -1 And Str2Double(Left) > -1 Then
                                         If Err.Number = 0 Then
-                                            uppheight = Str2Double(Right) - Str2Double(Left)
-                                            If uppheight > 0 Then
+                                            calcwidth = Str2Double(Right) - Str2Double(Left)
+                                            If calcwidth > 0 Then
                                                 TotalWidth = Str2Double(Right) - Str2Double(Left)
                                                 If Err.Number <> 0 Then
                                                     TotalWidth = ""
@@ -406,7 +406,7 @@ Partial Public Class FormGenerator
 
                                 If TotalWidth = "" Or TotalWidth = "0" Then
                                     'Breite ermitteln
-                                    TotalWidth = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "width", "")
+                                    TotalWidth = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "width", "")
                                     If TotalWidth = "" Then TotalWidth = ReadINIProperty(MasterIni, PDFIni, "global", "width", "")
                                     If TotalWidth = "" Then TotalWidth = "0"
 
@@ -416,11 +416,11 @@ Partial Public Class FormGenerator
                                 left_d = Str2Double(Left)
                                 Twidth_d = Str2Double(TotalWidth)
                                 Height_d = Str2Double(totalheight)
-                                Width_d = Str2Double(Right)
+                                Right_d = Str2Double(Right)
                                 Bottom_d = Str2Double(Bottom)
 
 
-                                imgpath = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "ImagePath", "")
+                                imgpath = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "ImagePath", "")
 
                                 linewidth = 0
 
@@ -428,16 +428,16 @@ Partial Public Class FormGenerator
                                 linecolor = ""
 
                                 If LCase(Trim([type])) = LCase(Trim("line")) Or LCase(Trim([type])) = LCase(Trim("box")) Then
-                                    linewidth = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "linewidth", "1"))
-                                    linecolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "linecolor", "")
+                                    linewidth = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "linewidth", "1"))
+                                    linecolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "linecolor", "")
                                 End If
 
                                 If LCase(Trim([type])) = LCase(Trim("line")) Then
-                                    startx = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "startx", "0"))
-                                    starty = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "starty", "0"))
-                                    endx = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "endx", "0"))
-                                    endy = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "endy", "0"))
-                                    LineBgColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "bgcolor", "0")
+                                    startx = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "startx", "0"))
+                                    starty = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "starty", "0"))
+                                    endx = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "endx", "0"))
+                                    endy = Str2Double(ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "endy", "0"))
+                                    LineBgColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "bgcolor", "0")
 
                                     ' A line whose start and end coincide, or that has no
                                     ' coordinates at all, is drawn across the block's own box. It
@@ -460,7 +460,7 @@ Partial Public Class FormGenerator
 
                                 If LCase(Trim([type])) = LCase(Trim("box")) Then
                                     Dim fillcolor As String
-                                    fillcolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "fillcolor", "")
+                                    fillcolor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "fillcolor", "")
                                     AddBox(PDF, Page, left_d, top_d, Height_d, Twidth_d, linewidth, linecolor, fillcolor)
                                 End If
 
@@ -483,7 +483,7 @@ Partial Public Class FormGenerator
                                 End If
 
 
-                                FontName = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Font", "")
+                                FontName = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Font", "")
 
 
                                 ' A mapped font replaces the configured name only when it is
@@ -498,7 +498,7 @@ Partial Public Class FormGenerator
                                 End If
 
 
-                                HTMLBoldFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "HTMLBoldFont", "")
+                                HTMLBoldFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "HTMLBoldFont", "")
 
                                 If Trim(HTMLBoldFont) <> "" Then
                                     MappedFont = ""
@@ -507,7 +507,7 @@ Partial Public Class FormGenerator
                                     MappedFont = ""
                                 End If
 
-                                HTMLItalicFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "HTMLItalicFont", "")
+                                HTMLItalicFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "HTMLItalicFont", "")
 
                                 If Trim(HTMLItalicFont) <> "" Then
                                     MappedFont = ""
@@ -517,7 +517,7 @@ Partial Public Class FormGenerator
                                 End If
 
 
-                                HTMLBoldItalicFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "HTMLBoldItalicFont", "")
+                                HTMLBoldItalicFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "HTMLBoldItalicFont", "")
 
                                 If Trim(HTMLBoldItalicFont) <> "" Then
                                     MappedFont = ""
@@ -527,10 +527,10 @@ Partial Public Class FormGenerator
                                 End If
 
 
-                                Fontsize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "FontSize", "")
+                                Fontsize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "FontSize", "")
 
                                 If LCase(Trim([type])) = LCase(Trim("text")) Then
-                                    Text = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "text", "")
+                                    Text = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "text", "")
                                     If Text Is Nothing Then Text = ""
 
 
@@ -554,7 +554,7 @@ Partial Public Class FormGenerator
                                             Text = HTMLFormatter.CleanUpFormHTML(Text)
                                             If Text <> htmltext Then
                                                 If Not INIDatei_PDF Is Nothing Then
-                                                    INIDatei_PDF.WertSchreiben(name1, "text", Text)
+                                                    INIDatei_PDF.WertSchreiben(SectionName, "text", Text)
                                                 End If
                                             End If
                                         End If
@@ -657,8 +657,8 @@ Partial Public Class FormGenerator
                                         Title = Trim(LCase(Replace(Title, "#", "")))
                                         Title = Strings.Left(Title, 8)
 
-                                        If Trim(name1) <> "" Then
-                                            PDFIni.WertSchreiben(name1, "title", Title)
+                                        If Trim(SectionName) <> "" Then
+                                            PDFIni.WertSchreiben(SectionName, "title", Title)
                                         End If
 
                                     End If
@@ -668,7 +668,7 @@ Partial Public Class FormGenerator
                                 ' then the PostURL registry value, then this section's "PostURL".
                                 ' Later, per page, "Global" and then "Settings" PostURL are tried.
                                 If LCase(Trim([type])) = LCase(Trim("button")) Then
-                                    ButtonBackgroundColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "BackgroundColor", "")
+                                    ButtonBackgroundColor = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "BackgroundColor", "")
                                     PostURL = ""
                                     If InStr(PostURLCache, "/") > 0 Then
                                         PostURL = PostURLCache
@@ -685,7 +685,7 @@ Partial Public Class FormGenerator
                                     End If
 
                                     If PostURL Is Nothing Or Trim(PostURL) = "" Or InStr(PostURL, "/") < 1 Then
-                                        PostURL = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "PostURL", "")
+                                        PostURL = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "PostURL", "")
                                         If Not PostURL Is Nothing Then
                                             ' An http URL is switched to https only when the
                                             ' FORCESSL registry value is "1". Any value other than
@@ -721,8 +721,8 @@ Partial Public Class FormGenerator
                                         PostURLCache = PostURL
                                     End If
 
-                                    Text = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "text", "")
-                                    action = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "action", "")
+                                    Text = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "text", "")
+                                    action = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "action", "")
                                     ButtonFontSize = Str2Double(Fontsize)
 
                                     If InStr(Text, "&nbsp;") > 0 Then
@@ -761,7 +761,7 @@ Partial Public Class FormGenerator
                                 End If
 
                                 If Not Title = "" And LCase(Trim([type])) = LCase(Trim("Form")) Or LCase(Trim([type])) = LCase(Trim("drop")) Or LCase(Trim([type])) = LCase(Trim("check")) Or LCase(Trim([type])) = LCase(Trim("radio")) Then
-                                    Description = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "description", "")
+                                    Description = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "description", "")
 
                                     If InStr(Description, "&nbsp;") > 0 Then
                                         If Description = "&nbsp;" Then Description = ""
@@ -769,7 +769,7 @@ Partial Public Class FormGenerator
                                     End If
 
 
-                                    output_str_fieldtype = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "type", "")
+                                    output_str_fieldtype = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "type", "")
                                     If output_str_fieldtype = "" Then output_str_fieldtype = "text"
 
                                     If LCase(Trim([type])) = LCase(Trim("drop")) Then output_str_fieldtype = "drop"
@@ -792,17 +792,17 @@ Partial Public Class FormGenerator
 
                                     End If
 
-                                    alignment = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "alignment", "")
+                                    alignment = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "alignment", "")
                                     If alignment = "" Then alignment = "left"
 
                                     ' A check box takes its value from "text"; other fields use
                                     ' "value" and fall back to "text".
                                     If output_str_fieldtype = "check" Then
-                                        output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "text", "")
-                                        Checked = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "checked", "")
+                                        output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "text", "")
+                                        Checked = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "checked", "")
                                     Else
-                                        output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "value", "")
-                                        If output_str_value Is Nothing Or Trim(output_str_value) = "" Then output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "text", "")
+                                        output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "value", "")
+                                        If output_str_value Is Nothing Or Trim(output_str_value) = "" Then output_str_value = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "text", "")
                                     End If
 
                                     If InStr(output_str_value, "&nbsp;") > 0 Then
@@ -812,17 +812,17 @@ Partial Public Class FormGenerator
 
 
                                     ' Caption falls back to "description".
-                                    Caption = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Caption", "")
-                                    If Caption Is Nothing Or Trim(Caption) = "" Then Caption = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "description", "")
+                                    Caption = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Caption", "")
+                                    If Caption Is Nothing Or Trim(Caption) = "" Then Caption = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "description", "")
 
                                     If InStr(Caption, "&nbsp;") > 0 Then
                                         If Caption = "&nbsp;" Then Caption = ""
                                         Caption = Replace(Caption, "&nbsp;", " ")
                                     End If
 
-                                    Checked = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "checked", "")
-                                    isCompulsory = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "isComp", "")
-                                    maxchar = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "maxchar", "")
+                                    Checked = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "checked", "")
+                                    isCompulsory = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "isComp", "")
+                                    maxchar = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "maxchar", "")
 
                                     ' isCompulsory and Required are normalized to "1" or "0";
                                     ' anything else becomes "0".
@@ -835,29 +835,29 @@ Partial Public Class FormGenerator
                                     maxchar = CInt(maxchar)
                                     If Err.Number <> 0 Then maxchar = "0"
                                     Err.Clear()
-                                    Required = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Required", "0")
+                                    Required = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Required", "0")
                                     If Required Is Nothing Or Required = "" Then Required = "0"
                                     Required = Trim(Required)
                                     If Not Required = "1" And Not Required = "0" Then Required = "0"
 
-                                    predefinedsearch = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "regex", "none")
+                                    predefinedsearch = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "regex", "none")
 
 
-                                    FieldFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Font", "")
-                                    FieldFontSize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "Fontsize", "")
+                                    FieldFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Font", "")
+                                    FieldFontSize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "Fontsize", "")
 
-                                    LabelLeft = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelLeft", "")
-                                    LabelRight = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelRight", "")
-                                    LabelTop = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelTop", "")
-                                    LabelBottom = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelBottom", "")
+                                    LabelLeft = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelLeft", "")
+                                    LabelRight = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelRight", "")
+                                    LabelTop = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelTop", "")
+                                    LabelBottom = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelBottom", "")
 
                                     ' Label font order: LabelFont, the field's Font, Global Font,
                                     ' Global LabelFont, then "Courier".
-                                    LabelFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelFont", FieldFont)
+                                    LabelFont = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelFont", FieldFont)
                                     If LabelFont Is Nothing Or Trim(LabelFont) = "" Then LabelFont = ReadINIProperty(MasterIni, PDFIni, "Global", "Font", "")
                                     If LabelFont Is Nothing Or Trim(LabelFont) = "" Then LabelFont = ReadINIProperty(MasterIni, PDFIni, "Global", "LabelFont", "Courier")
 
-                                    LabelFontSize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, name1, "LabelFontSize", FieldFontSize)
+                                    LabelFontSize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, SectionName, "LabelFontSize", FieldFontSize)
                                     ' Label size order: LabelFontSize, the field's Fontsize,
                                     ' Global LabelFontSize, then the field's Fontsize again.
                                     If LabelFontSize Is Nothing Or Trim(LabelFontSize) = "" Then LabelFontSize = ReadINIProperty(INIDatei_Form, INIDatei_PDF, "Global", "LabelFontSize", FieldFontSize)
@@ -1032,10 +1032,10 @@ Partial Public Class FormGenerator
                                                 ' height and width. A zero-size section produces no
                                                 ' field.
                                                 If InttextBlock > 0 And Height_d > 0 And Twidth_d > 0 Then
-                                                    Dim AddText As Boolean = False
-                                                    Dim AddButton As Boolean = False
-                                                    If Trim(Title) = "" Or Title Is Nothing Then AddText = True
-                                                    If Trim(GroupID) = "" Or GroupID Is Nothing Then AddButton = True
+                                                    Dim WriteTitle As Boolean = False
+                                                    Dim WriteGroupID As Boolean = False
+                                                    If Trim(Title) = "" Or Title Is Nothing Then WriteTitle = True
+                                                    If Trim(GroupID) = "" Or GroupID Is Nothing Then WriteGroupID = True
 
                                                     ' The field height uses the group's best height when
                                                     ' one was found, otherwise the block height.
@@ -1056,7 +1056,7 @@ Partial Public Class FormGenerator
 
                                                         InvisibleFormFieldID = Me.CreateFormField(PDF, "text", InttextBlock, Title & "_invisible", Description, top_d, left_d, FieldDesignDescendHeight, Twidth_d, alignment, output_str_value, Caption, isCompulsory, maxchar, "0", False, GroupID, FontName, False)
 
-                                                        If Not InvisibleFormFieldID = 0 Then Me.SetFormFieldProperties(InvisibleFormFieldID, PDF, MasterIni, PDFIni, name1, isCompulsory, Twidth_d, maxchar)
+                                                        If Not InvisibleFormFieldID = 0 Then Me.SetFormFieldProperties(InvisibleFormFieldID, PDF, MasterIni, PDFIni, SectionName, isCompulsory, Twidth_d, maxchar)
 
                                                     End If
 
@@ -1069,19 +1069,19 @@ Partial Public Class FormGenerator
                                                     ' An ungrouped field gets its own title stored as
                                                     ' "groupid" in the form file, so later runs see it
                                                     ' as a group of one.
-                                                    If AddButton Then
-                                                        If Not Trim(name1) = "" Then
-                                                            PDFIni.WertSchreiben(name1, "groupid", Title)
+                                                    If WriteGroupID Then
+                                                        If Not Trim(SectionName) = "" Then
+                                                            PDFIni.WertSchreiben(SectionName, "groupid", Title)
                                                         End If
                                                     End If
 
-                                                    If AddText Then
-                                                        If Not Trim(name1) = "" Then
-                                                            PDFIni.WertSchreiben(name1, "title", Title)
+                                                    If WriteTitle Then
+                                                        If Not Trim(SectionName) = "" Then
+                                                            PDFIni.WertSchreiben(SectionName, "title", Title)
                                                         End If
                                                     End If
 
-                                                    SetFormFieldProperties(Intern_FormFieldID, PDF, MasterIni, PDFIni, name1, isCompulsory, Twidth_d, maxchar)
+                                                    SetFormFieldProperties(Intern_FormFieldID, PDF, MasterIni, PDFIni, SectionName, isCompulsory, Twidth_d, maxchar)
 
                                                     'Add alternate texts
                                                     If Not LabelBottom = "" Or Not LabelLeft = "" Or Not LabelTop = "" Or Not LabelRight = "" Then
@@ -1110,19 +1110,19 @@ Partial Public Class FormGenerator
                                                             If Not FullLabel = "" Then
 
                                                                 tstr_Left = 0
-                                                                tstr_posy = 0
-                                                                tstr_Right = 0
-                                                                tstr_posx = 0
+                                                                tstr_Height = 0
+                                                                tstr_Width = 0
+                                                                tstr_Top = 0
 
                                                                 ' CreateLabel takes left, height, width and top in
                                                                 ' this order.
                                                                 tstr_Left = left_d
-                                                                tstr_posy = Height_d
-                                                                tstr_Right = Twidth_d
-                                                                tstr_posx = top_d
+                                                                tstr_Height = Height_d
+                                                                tstr_Width = Twidth_d
+                                                                tstr_Top = top_d
 
 
-                                                                LabelResult = CreateLabel(PDF, InttextBlock, i, FullLabel, tstr_Left, tstr_posy, tstr_Right, tstr_posx, LabelFontSize, LabelFont, LabelColor, LabelIsHtml)
+                                                                LabelResult = CreateLabel(PDF, InttextBlock, i, FullLabel, tstr_Left, tstr_Height, tstr_Width, tstr_Top, LabelFontSize, LabelFont, LabelColor, LabelIsHtml)
 
 
                                                             End If
