@@ -170,10 +170,10 @@ Partial Public Class FormGenerator
     Private Shared Sub Align_FormFields(ByRef Formini As String, ByRef actionstring As String, ByRef FieldObjects As String)
         On Error Resume Next
         Dim fieldobj() As String = {}   ' field Objects to work on
-        Dim strRefField As String = ""
-        Dim FirstRefFieldByAction As String = ""
-        Dim s11 As String = ""
-        Dim s12 As String = ""
+        Dim refWidth As String = ""
+        Dim refLeft As String = ""
+        Dim refHeight As String = ""
+        Dim refTop As String = ""
         Dim TopFieldObjectRef As Integer = 0
         Dim RightFieldObjectRef As Integer = 0
         Dim LeftFieldObjectRef As Integer = 0
@@ -196,43 +196,43 @@ Partial Public Class FormGenerator
                         Select Case x1
                             Case "lalign" ' feldobjekte alle auf die linke seite aligned. referenz-feldobjekt ist das oberste
                                 ' nach obenstehender routine, nehme das oberste feldobjekt als referenz oder das vom user angegeben referenzfeld
-                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, strRefField, s11, FirstRefFieldByAction)
+                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, refWidth, refHeight, refLeft)
                                 ' Both "" and "-1" mean no value, and nothing is written then.
-                                If TopFieldObjectRef > 0 And FirstRefFieldByAction <> "" And FirstRefFieldByAction <> "-1" Then
-                                    SetValues(Formini, fieldobj, "left", FirstRefFieldByAction)
+                                If TopFieldObjectRef > 0 And refLeft <> "" And refLeft <> "-1" Then
+                                    SetValues(Formini, fieldobj, "left", refLeft)
                                 End If
                             Case "ralign" ' feldobjekte alle auf die rechte seite aligned. referenz-feldobjekt ist das am weitesten rechts
-                                RightFieldObjectRef = FindMostRightFieldObject(Formini, fieldobj, s11, s12, strRefField, FirstRefFieldByAction)
+                                RightFieldObjectRef = FindMostRightFieldObject(Formini, fieldobj, refHeight, refTop, refWidth, refLeft)
                                 ' The integer returned by FindMostRightFieldObject is passed on as
                                 ' the shared right edge.
-                                If RightFieldObjectRef > 0 And FirstRefFieldByAction <> "" And FirstRefFieldByAction <> "-1" And strRefField <> "" And strRefField <> "-1" Then
+                                If RightFieldObjectRef > 0 And refLeft <> "" And refLeft <> "-1" And refWidth <> "" And refWidth <> "-1" Then
                                     ' left = (linker rand des referenz-feldobjektes) + (breite des refFieldObjektes) - breite des zu alignenden feldObjektes
                                     SetValues(Formini, fieldobj, "right", CStr(RightFieldObjectRef))
                                 End If
                             Case "halign" ' gleichme hoehe - referenz hoehe = das erste feldobjekt
-                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, strRefField, s11, "")
-                                If TopFieldObjectRef > 0 And s11 <> "" Then
-                                    SetValues(Formini, fieldobj, "height", s11)
+                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, refWidth, refHeight, "")
+                                If TopFieldObjectRef > 0 And refHeight <> "" Then
+                                    SetValues(Formini, fieldobj, "height", refHeight)
                                 End If
                             Case "walign" ' gleiche breite - referenz hoehe = das erste feltobjekt
-                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, strRefField, s11, "")
-                                If TopFieldObjectRef > 0 And strRefField <> "" Then
-                                    SetValues(Formini, fieldobj, "width", strRefField)
+                                TopFieldObjectRef = FindTopFieldObject(Formini, fieldobj, TopRefField, refWidth, refHeight, "")
+                                If TopFieldObjectRef > 0 And refWidth <> "" Then
+                                    SetValues(Formini, fieldobj, "width", refWidth)
                                 End If
                             Case "talign" 'oberen rand ausrichten: gleicher 'top'-wert
-                                LeftFieldObjectRef = FindMostLeftFieldObject(Formini, fieldobj, s11, s12, strRefField)
+                                LeftFieldObjectRef = FindMostLeftFieldObject(Formini, fieldobj, refHeight, refTop, refWidth)
                                 ' A top of "" or "-1" means no value, and the fields keep their
                                 ' tops.
-                                If LeftFieldObjectRef > 0 And s12 <> "" And s12 <> "-1" Then
-                                    SetValues(Formini, fieldobj, "top", s12)
+                                If LeftFieldObjectRef > 0 And refTop <> "" And refTop <> "-1" Then
+                                    SetValues(Formini, fieldobj, "top", refTop)
                                 End If
                             Case "balign" 'unteren rand ausrichten
-                                LeftFieldObjectRef = FindMostLeftFieldObject(Formini, fieldobj, s11, s12, strRefField)
-                                If LeftFieldObjectRef > 0 And s12 <> "" And s12 <> "-1" And s11 <> "" And s11 <> "-1" Then
+                                LeftFieldObjectRef = FindMostLeftFieldObject(Formini, fieldobj, refHeight, refTop, refWidth)
+                                If LeftFieldObjectRef > 0 And refTop <> "" And refTop <> "-1" And refHeight <> "" And refHeight <> "-1" Then
                                     ' With y growing upward, top minus height is the reference
                                     ' bottom edge (300 - 20 = 280). SetValues turns it back into a
                                     ' top for each field.
-                                    Dim i As Integer = s12 - s11
+                                    Dim i As Integer = refTop - refHeight
                                     SetValues(Formini, fieldobj, "bottom", CStr(i))
                                 End If
                             Case "ccalign" 'zentriert ausrichten
@@ -258,7 +258,7 @@ Partial Public Class FormGenerator
         Dim firstrun As Boolean = True
         Dim LowestLeftValue As Integer = 0
         Dim TotalWidths As Integer = 0
-        Dim HighestFlidObjEnd As Integer = 0
+        Dim HighestFieldObjEnd As Integer = 0
         Dim ObjectList As New List(Of ObjectLeft)
         Dim HasEntries As Boolean = False
         If InStr(Formini, "\") > 0 Then
@@ -288,20 +288,20 @@ Partial Public Class FormGenerator
                         End If
                         If firstrun Then
                             firstrun = False
-                            HighestFlidObjEnd = OBjectEnd
+                            HighestFieldObjEnd = OBjectEnd
 
                             HasEntries = True
                         Else
-                            If OBjectEnd > HighestFlidObjEnd Then
-                                HighestFlidObjEnd = OBjectEnd
+                            If OBjectEnd > HighestFieldObjEnd Then
+                                HighestFieldObjEnd = OBjectEnd
                             End If
                         End If
                     End If
                 Next
                 If HasEntries Then
-                    If HighestFlidObjEnd > LowestLeftValue Then
+                    If HighestFieldObjEnd > LowestLeftValue Then
                         ' es gibt distanz platz zu verteilen
-                        If HighestFlidObjEnd - LowestLeftValue > 0 Then
+                        If HighestFieldObjEnd - LowestLeftValue > 0 Then
                             sLeft = ""
                             s = ""
                             ' Order is by current left, so the leftmost field keeps its left and
@@ -311,7 +311,7 @@ Partial Public Class FormGenerator
                             firstrun = True
                             ' Lefts 10, 100 and 200 with widths 50, 50 and 40 span 10 to 240. (230
                             ' - 140) \ 2 gives a gap of 45 and new lefts 10, 105 and 200.
-                            Dim newAbstand As Integer = (HighestFlidObjEnd - LowestLeftValue - TotalWidths) \ (MaxLeftSortFields.Count - 1)
+                            Dim newAbstand As Integer = (HighestFieldObjEnd - LowestLeftValue - TotalWidths) \ (MaxLeftSortFields.Count - 1)
 
                             Dim TelNr As Integer = 0
                             Dim widthMaxLeft As Integer = 0
@@ -346,11 +346,11 @@ Partial Public Class FormGenerator
         On Error Resume Next
         Dim s As String, [sTop] As String, sHeight As String
         Dim firstrun As Boolean = True
-        Dim LowestTopension As Integer = 0
+        Dim LowestBottomValue As Integer = 0
         Dim HighestTopValue As Integer = 0
         Dim TotalHeights As Integer = 0
         Dim TopValue As Integer
-        Dim Distance As Integer
+        Dim BottomValue As Integer
         Dim HasEntries As Boolean = False
         Dim HeightValue As Integer
         Dim ObjectList As New List(Of objecttop)
@@ -372,7 +372,7 @@ Partial Public Class FormGenerator
                         HeightValue = CInt(sHeight)
                         ' Top minus height is this field's bottom edge. The smallest one is the
                         ' lower end of the span to fill.
-                        Distance = TopValue - HeightValue
+                        BottomValue = TopValue - HeightValue
                         ObjectList.Add(New objecttop(CInt(f), TopValue))
                         TotalHeights = TotalHeights + HeightValue
                         If TopValue > HighestTopValue Then
@@ -380,19 +380,19 @@ Partial Public Class FormGenerator
                         End If
                         If firstrun Then
                             firstrun = False
-                            LowestTopension = Distance
+                            LowestBottomValue = BottomValue
                             HasEntries = True
                         Else
-                            If Distance < LowestTopension Then
-                                LowestTopension = Distance
+                            If BottomValue < LowestBottomValue Then
+                                LowestBottomValue = BottomValue
                             End If
                         End If
                     End If
                 Next
                 If HasEntries Then
-                    If HighestTopValue > LowestTopension Then
+                    If HighestTopValue > LowestBottomValue Then
                         ' es gibt distanz platz zu verteilen
-                        If HighestTopValue - LowestTopension > 0 Then
+                        If HighestTopValue - LowestBottomValue > 0 Then
                             [sTop] = ""
                             s = ""
                             ' Fields are placed by descending top. The top-most one keeps its top,
@@ -403,7 +403,7 @@ Partial Public Class FormGenerator
                             ' The free space is split into count - 1 gaps. Tops 300, 200 and 100
                             ' with height 20 each give a lowest bottom of 80 and a total height of
                             ' 60, so the gap is (300 - 80 - 60) \ 2 = 80.
-                            Dim newAbstand As Integer = (HighestTopValue - LowestTopension - TotalHeights) \ (MaxTopSortFields.Count - 1)
+                            Dim newAbstand As Integer = (HighestTopValue - LowestBottomValue - TotalHeights) \ (MaxTopSortFields.Count - 1)
 
                             Dim TelNr As Integer = 0
                             For Each mlf In MaxTopSortFields
