@@ -14,14 +14,14 @@ Namespace EldeRia
         ''' </summary>
         Public Shared Function FindMostRightFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef Height As String = "", Optional ByRef Top As String = "", Optional ByRef width As String = "", Optional ByRef left As String = "") As Integer
             On Error Resume Next
-            Dim i, n, MinidX, maxleft, left2, right2 As Integer
-            Dim si, ms, sc, newleft, newtop, werte, currFile, leftstring, heightstring, widthstring, topstring As String
+            Dim i, n, MaxRight, maxleft, left2, right2 As Integer
+            Dim si, ms, sc, newleft, newtop, werte, topFieldID, leftstring, heightstring, widthstring, topstring As String
             Dim pdfreader As StreamReader = Nothing
             Dim gleich As Boolean = True
             Dim first As Boolean
             Dim referenceleft As String = ""
             first = True
-            MinidX = 0
+            MaxRight = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
                     Dim FormULF As New INIDatei(Formini, False, False)
@@ -43,8 +43,8 @@ Namespace EldeRia
                             If Not referenceleft = sc Then
                                 gleich = False
                             End If
-                            If right2 > MinidX Then
-                                MinidX = right2 'größten Wert ermitteln
+                            If right2 > MaxRight Then
+                                MaxRight = right2 'größten Wert ermitteln
                                 Height = FormULF.WertLesen(iCode, "height", "-1")
                                 If Height = "-1" Then Height = ""
                                 Top = FormULF.WertLesen(iCode, "top", "-1")
@@ -62,26 +62,26 @@ Namespace EldeRia
                     If gleich = True Then
                         'Das Ganze noch einmal für die vorhandenen Top Fields
                         FormULF = Nothing
-                        currFile = ""
-                        n = FindTopFieldObject(Formini, fObjects, currFile)
+                        topFieldID = ""
+                        n = FindTopFieldObject(Formini, fObjects, topFieldID)
                         FormULF = New INIDatei(Formini, False, False)
                         'Wir ergänzen den Höhen und Top Eintrag; auch wenn dieser möglicherweise schon vorhanden sein könnte
-                        If Not currFile = "" And Not currFile = "-1" Then
-                            Height = FormULF.WertLesen(currFile, "height", "-1")
+                        If Not topFieldID = "" And Not topFieldID = "-1" Then
+                            Height = FormULF.WertLesen(topFieldID, "height", "-1")
                             If Height = "-1" Then Height = ""
-                            Top = FormULF.WertLesen(currFile, "top", "-1")
+                            Top = FormULF.WertLesen(topFieldID, "top", "-1")
                             If Top = "-1" Then Top = ""
                             'Der Einfachheit halber, schauen wir uns auch die 'left' und die width Propertie an:
-                            width = FormULF.WertLesen(currFile, "width", "-1")
+                            width = FormULF.WertLesen(topFieldID, "width", "-1")
                             If width = "-1" Then width = ""
-                            left = FormULF.WertLesen(currFile, "left", "-1")
+                            left = FormULF.WertLesen(topFieldID, "left", "-1")
                             If left = "-1" Then left = ""
                         End If
                     End If
                     FormULF = Nothing
                 End If
             End If
-            FindMostRightFieldObject = MinidX
+            FindMostRightFieldObject = MaxRight
             Err.Clear()
         End Function
         ''' <summary>
@@ -90,14 +90,14 @@ Namespace EldeRia
         ''' </summary>
         Public Shared Function FindMostLeftFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef Height As String = "", Optional ByRef Top As String = "", Optional ByRef width As String = "") As Integer
             On Error Resume Next
-            Dim i, n, MinidX, maxleft, left2 As Integer
-            Dim si, ms, sc, newleft, newtop, werte, currFile, leftstring, heightstring, widthstring, topstring As String
+            Dim i, n, MinLeft, maxleft, left2 As Integer
+            Dim si, ms, sc, newleft, newtop, werte, topFieldID, leftstring, heightstring, widthstring, topstring As String
             Dim pdfreader As StreamReader = Nothing
             Dim gleich As Boolean = True
             Dim first As Boolean
             Dim referenceleft As String = ""
             first = True
-            MinidX = 0
+            MinLeft = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
                     Dim FormULF As New INIDatei(Formini, False, False)
@@ -117,10 +117,10 @@ Namespace EldeRia
                                 gleich = False
                             End If
                             left2 = CInt(leftstring)
-                            ' A MinidX of 0 stands for nothing found yet, so the first field read
+                            ' A MinLeft of 0 stands for nothing found yet, so the first field read
                             ' always takes the minimum.
-                            If left2 < MinidX Or MinidX = 0 Then
-                                MinidX = left2 'kleinsten Wert ermitteln
+                            If left2 < MinLeft Or MinLeft = 0 Then
+                                MinLeft = left2 'kleinsten Wert ermitteln
                                 Height = FormULF.WertLesen(iCode, "height", "-1")
                                 If Height = "-1" Then Height = ""
                                 Top = FormULF.WertLesen(iCode, "top", "-1")
@@ -136,50 +136,50 @@ Namespace EldeRia
                     If gleich = True Then
                         'Das Ganze noch einmal für die vorhandenen Top Fields
                         FormULF = Nothing
-                        currFile = ""
-                        n = FindTopFieldObject(Formini, fObjects, currFile)
+                        topFieldID = ""
+                        n = FindTopFieldObject(Formini, fObjects, topFieldID)
                         FormULF = New INIDatei(Formini, False, False)
                         'Wir ergänzen den Höhen und Top Eintrag; auch wenn dieser möglicherweise schon vorhanden sein könnte
-                        If Not currFile = "" And Not currFile = "-1" Then
-                            Height = FormULF.WertLesen(currFile, "height", "-1")
+                        If Not topFieldID = "" And Not topFieldID = "-1" Then
+                            Height = FormULF.WertLesen(topFieldID, "height", "-1")
                             If Height = "-1" Then Height = ""
-                            Top = FormULF.WertLesen(currFile, "top", "-1")
+                            Top = FormULF.WertLesen(topFieldID, "top", "-1")
                             If Top = "-1" Then Top = ""
                             'Der Einfachheit halber, schauen wir uns auch die width Propertie an:
-                            width = FormULF.WertLesen(currFile, "width", "-1")
+                            width = FormULF.WertLesen(topFieldID, "width", "-1")
                             If width = "-1" Then width = ""
                         End If
                     End If
                     FormULF = Nothing
                 End If
             End If
-            FindMostLeftFieldObject = MinidX
+            FindMostLeftFieldObject = MinLeft
             Err.Clear()
         End Function
         Public Shared Sub CenterAlignBlocks(ByRef Formini As String, ByRef fObjects() As String)
             On Error Resume Next
-            Dim newleft, newy, i, n, x, wert, r, lastpage, pagewidth, ob2total As Integer
+            Dim newleft, newy, i, n, x, wert, r, refWidth, pagewidth, ob2total As Integer
             Dim newx As Integer
             Dim h As String
             Dim FormULF As INIDatei
-            Dim currFile As String = ""
-            Dim object2change, alignedTyp As Integer
+            Dim refFieldID As String = ""
+            Dim refHeight, refPage As Integer
             Dim PgWd As Integer
-            Dim blw As Integer
+            Dim refLeft As Integer
             'Das erste Field-Only-Dokument in finden, welches eine der fObjects hat
-            object2change = 0
-            lastpage = 0
-            alignedTyp = 0
+            refHeight = 0
+            refWidth = 0
+            refPage = 0
             PgWd = 0
             If Not Formini Is Nothing And Not fObjects Is Nothing Then
                 If System.IO.File.Exists(Formini) And fObjects.Length > 0 Then
                     ' FindTopFieldObject fills its ByRef width and height parameters here, so
-                    ' lastpage ends up holding the width of the lowest field and object2change its
+                    ' refWidth ends up holding the width of the lowest field and refHeight its
                     ' height, both converted from String to Integer on return.
-                    n = FindTopFieldObject(Formini, fObjects, currFile, lastpage, object2change)
+                    n = FindTopFieldObject(Formini, fObjects, refFieldID, refWidth, refHeight)
                     ' Nothing is moved unless a field with a positive top exists and that field
                     ' has both a width and a height.
-                    If n > 0 And Not currFile = "" And Not currFile Is Nothing And lastpage > 0 And object2change > 0 Then
+                    If n > 0 And Not refFieldID = "" And Not refFieldID Is Nothing And refWidth > 0 And refHeight > 0 Then
                         'Die Ausrichtung der Felder ergibt sich nach dem ersten Feld
                         Err.Clear()
                         FormULF = New INIDatei(Formini, False, False)
@@ -188,29 +188,29 @@ Namespace EldeRia
                         ' The page number of the reference field selects which page section
                         ' supplies the width. A page of 0 or a missing page leaves the layout
                         ' unchanged.
-                        alignedTyp = CInt(FormULF.WertLesen(currFile, "page", "0"))
+                        refPage = CInt(FormULF.WertLesen(refFieldID, "page", "0"))
                         If Err.Number = 0 Then
-                            If alignedTyp > 0 Then
+                            If refPage > 0 Then
                                 'PageWidth
                                 PgWd = CInt(FormULF.WertLesen("Global", "PageWidth", "0"))
                                 ' The per-page PageWidth in the section "page<n>" overrides the
                                 ' Global value, and the Global value is used when the page entry
                                 ' is missing.
-                                PgWd = CInt(FormULF.WertLesen("page" & CStr(alignedTyp), "PageWidth", CStr(PgWd)))
+                                PgWd = CInt(FormULF.WertLesen("page" & CStr(refPage), "PageWidth", CStr(PgWd)))
                                 If PgWd > 0 And Err.Number = 0 Then
                                     If fObjects.Length = 1 Then 'Alleinstehendes Feld
                                         ' A lone field is centred on the page. With a page width
                                         ' of 600 and a field width of 200, left becomes (600 -
                                         ' 200) \ 2 = 200.
-                                        newleft = (PgWd - lastpage) \ 2
-                                        FormULF.WertSchreiben(currFile, "left", CStr(newleft))
+                                        newleft = (PgWd - refWidth) \ 2
+                                        FormULF.WertSchreiben(refFieldID, "left", CStr(newleft))
                                     Else
                                         'Mitte des Referenzobjektes ermitteln:
-                                        blw = CInt(FormULF.WertLesen(currFile, "left", "0"))
+                                        refLeft = CInt(FormULF.WertLesen(refFieldID, "left", "0"))
                                         ' This is the midline of the reference field: left 100 and
                                         ' width 200 give newx = 200. A field 80 wide is then
                                         ' placed at left 200 - 40 = 160.
-                                        newx = blw + lastpage / 2
+                                        newx = refLeft + refWidth / 2
                                         For Each h In fObjects
                                             Err.Clear()
                                             ' Under On Error Resume Next, a CInt(h) that fails in
@@ -221,7 +221,7 @@ Namespace EldeRia
                                                 If Err.Number = 0 Then
                                                     ' The reference field keeps its left, and every
                                                     ' other field is centred on its vertical midline.
-                                                    If Not CInt(h) = CInt(currFile) Then
+                                                    If Not CInt(h) = CInt(refFieldID) Then
                                                         ob2total = FormULF.WertLesen(h, "width", "0")
                                                         newleft = newx - ob2total \ 2
                                                         FormULF.WertSchreiben(h, "left", CStr(newleft))
@@ -250,8 +250,8 @@ Namespace EldeRia
         Public Shared Function FindTopFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "", Optional ByRef width As String = "", Optional ByRef height As String = "", Optional ByRef left As String = "") As Integer
             'Findet das Objekt im Array objects, welches den größten .Top Wert hat und damit am Weitesten unten liegt
             On Error Resume Next
-            Dim i, myobj, n As Integer
-            Dim myfile, myctop As String
+            Dim i, topValue, n As Integer
+            Dim fieldID, topText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
@@ -259,27 +259,27 @@ Namespace EldeRia
                     PDFFormULF.DoNotRetryWhenRead = True
                     PDFFormULF.UseUniCode = True
                     'Alle Objekte abarbeiten
-                    For Each myfile In fObjects
-                        myfile = Trim(myfile)
-                        myctop = PDFFormULF.WertLesen(myfile, "top", "0")
-                        myobj = CInt(myctop)
+                    For Each fieldID In fObjects
+                        fieldID = Trim(fieldID)
+                        topText = PDFFormULF.WertLesen(fieldID, "top", "0")
+                        topValue = CInt(topText)
                         ' A missing top reads as 0, so that field never takes part.
-                        If myobj > 0 Then
-                            If myobj > n Then
-                                FormFieldID = myfile
-                                n = myobj
+                        If topValue > 0 Then
+                            If topValue > n Then
+                                FormFieldID = fieldID
+                                n = topValue
                                 'Der Einfachheit halber, schauen wir uns auch die 'height', 'left' und die width Propertie an:
-                                height = PDFFormULF.WertLesen(myfile, "height", "-1")
+                                height = PDFFormULF.WertLesen(fieldID, "height", "-1")
                                 ' A "-1" result is treated as absent and returned as an empty
                                 ' string.
                                 If height = "-1" Then height = ""
-                                width = PDFFormULF.WertLesen(myfile, "width", "-1")
+                                width = PDFFormULF.WertLesen(fieldID, "width", "-1")
                                 If width = "-1" Then width = ""
-                                left = PDFFormULF.WertLesen(myfile, "left", "-1")
+                                left = PDFFormULF.WertLesen(fieldID, "left", "-1")
                                 If left = "-1" Then left = ""
                             End If
                         End If
-                    Next myfile
+                    Next fieldID
                     PDFFormULF = Nothing
                 End If
             End If
@@ -293,8 +293,8 @@ Namespace EldeRia
         Public Shared Function FindMaxWidth(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "") As Integer
             'Findet das Objekt mit der größten width
             On Error Resume Next
-            Dim i, myobj, n As Integer
-            Dim somewert, myfile, myctop As String
+            Dim i, widthValue, n As Integer
+            Dim somewert, fieldID, widthText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
@@ -302,17 +302,17 @@ Namespace EldeRia
                     PDFFormULF.DoNotRetryWhenRead = True
                     PDFFormULF.UseUniCode = True
                     'Alle Objekte abarbeiten
-                    For Each myfile In fObjects
-                        myfile = Trim(myfile)
-                        myctop = PDFFormULF.WertLesen(myfile, "width", "0")
-                        myobj = CInt(myctop)
-                        If myobj > 0 Then
-                            If myobj > n Then
-                                FormFieldID = myfile
-                                n = myobj
+                    For Each fieldID In fObjects
+                        fieldID = Trim(fieldID)
+                        widthText = PDFFormULF.WertLesen(fieldID, "width", "0")
+                        widthValue = CInt(widthText)
+                        If widthValue > 0 Then
+                            If widthValue > n Then
+                                FormFieldID = fieldID
+                                n = widthValue
                             End If
                         End If
-                    Next myfile
+                    Next fieldID
                     PDFFormULF = Nothing
                 End If
             End If
@@ -326,8 +326,8 @@ Namespace EldeRia
         Public Shared Function FindLowestFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "") As Integer
             'Findet das Objekt mit dem größten top Wert
             On Error Resume Next
-            Dim i, myobj, n As Integer
-            Dim somewert, myfile, myctop As String
+            Dim i, topValue, n As Integer
+            Dim somewert, fieldID, topText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
@@ -335,17 +335,17 @@ Namespace EldeRia
                     PDFFormULF.DoNotRetryWhenRead = True
                     PDFFormULF.UseUniCode = True
                     'Alle Objekte abarbeiten
-                    For Each myfile In fObjects
-                        myfile = Trim(myfile)
-                        myctop = PDFFormULF.WertLesen(myfile, "top", "0")
-                        myobj = CInt(myctop)
-                        If myobj > 0 Then
-                            If myobj > n Then
-                                FormFieldID = myfile
-                                n = myobj
+                    For Each fieldID In fObjects
+                        fieldID = Trim(fieldID)
+                        topText = PDFFormULF.WertLesen(fieldID, "top", "0")
+                        topValue = CInt(topText)
+                        If topValue > 0 Then
+                            If topValue > n Then
+                                FormFieldID = fieldID
+                                n = topValue
                             End If
                         End If
-                    Next myfile
+                    Next fieldID
                     PDFFormULF = Nothing
                 End If
             End If
