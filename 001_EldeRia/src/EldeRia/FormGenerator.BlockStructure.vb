@@ -279,10 +279,10 @@ Partial Public Class FormGenerator
                         ' and each pass places at least that field, so elems.Length passes always
                         ' suffice.
                         For i As Integer = 1 To elems.Length
-                            Dim lefttop As String = ""
+                            Dim rowTop As String = ""
                             Dim groupid As String = ""
-                            Dim topweiter As String = ""
-                            Dim combinor As Boolean = False
+                            Dim rowHeight As String = ""
+                            Dim anchorDone As Boolean = False
                             For Each s In elems
                                 s = Trim(s)
                                 If combined.Count = elems.Length Then
@@ -291,7 +291,7 @@ Partial Public Class FormGenerator
                                     If combined.Contains(s) Then
                                         Continue For
                                     End If
-                                    If Not combinor Then
+                                    If Not anchorDone Then
                                         combined.Add(s, s)
                                     End If
                                 End If
@@ -299,9 +299,9 @@ Partial Public Class FormGenerator
                                 Dim height As String = iniDat.WertLesen(s, "height", "")
                                 ' The anchor's top and height are the row reference. If the anchor
                                 ' has no height, the next field takes over as the reference.
-                                If Len(Trim(lefttop)) = 0 Or topweiter = "" Then
-                                    lefttop = top
-                                    topweiter = height
+                                If Len(Trim(rowTop)) = 0 Or rowHeight = "" Then
+                                    rowTop = top
+                                    rowHeight = height
                                 End If
                                 ' The row uses the anchor's groupid. A new id is generated if the
                                 ' anchor has none, or if an earlier row already claimed it (coll
@@ -322,59 +322,59 @@ Partial Public Class FormGenerator
                                 If Not coll.Contains(LCase(Trim(groupid))) Then
                                     coll.Add(LCase(Trim(groupid)), LCase(Trim(groupid)))
                                 End If
-                                If combinor Then
-                                    Dim umf As Boolean = False
+                                If anchorDone Then
+                                    Dim joinRow As Boolean = False
                                     Dim ctop As Double = PlainHelper.Str2Double(top, False)
                                     Dim cheight As Double = PlainHelper.Str2Double(height, False)
                                     ' A field covers the span from top - height up to top. The
                                     ' checks below join a field to the row when the tops differ by
                                     ' less than 2, when one span contains the other, or when one
                                     ' field's lower edge falls inside the other's span.
-                                    Dim done As Double = ctop - cheight
-                                    Dim ctop2 As Double = PlainHelper.Str2Double(lefttop, False)
-                                    Dim cheight2 As Double = PlainHelper.Str2Double(topweiter, False)
-                                    Dim done2 As Double = ctop2 - cheight2
+                                    Dim cbottom As Double = ctop - cheight
+                                    Dim ctop2 As Double = PlainHelper.Str2Double(rowTop, False)
+                                    Dim cheight2 As Double = PlainHelper.Str2Double(rowHeight, False)
+                                    Dim cbottom2 As Double = ctop2 - cheight2
 
-                                    If Not umf Then
+                                    If Not joinRow Then
                                         If Math.Abs(ctop - ctop2) < 2 Then
-                                            umf = True
+                                            joinRow = True
                                         End If
                                     End If
 
-                                    If Not umf Then
-                                        If (ctop > ctop2 And done2 > done) Then
-                                            umf = True
+                                    If Not joinRow Then
+                                        If (ctop > ctop2 And cbottom2 > cbottom) Then
+                                            joinRow = True
                                         End If
                                     End If
 
-                                    If Not umf Then
-                                        If (ctop2 > ctop And done > done2) Then
-                                            umf = True
+                                    If Not joinRow Then
+                                        If (ctop2 > ctop And cbottom > cbottom2) Then
+                                            joinRow = True
                                         End If
                                     End If
 
-                                    If Not umf Then
-                                        If done2 > done And done2 < ctop Then
-                                            umf = True
+                                    If Not joinRow Then
+                                        If cbottom2 > cbottom And cbottom2 < ctop Then
+                                            joinRow = True
                                         End If
                                     End If
-                                    If Not umf Then
-                                        If done > done2 And done < ctop2 Then
-                                            umf = True
+                                    If Not joinRow Then
+                                        If cbottom > cbottom2 And cbottom < ctop2 Then
+                                            joinRow = True
                                         End If
                                     End If
 
                                     ' Joined fields take the row's groupid and the anchor's top,
                                     ' so the whole row aligns on one top value.
-                                    If umf Then
+                                    If joinRow Then
                                         iniDat.WertSchreiben(s, "groupid", groupid)
-                                        iniDat.WertSchreiben(s, "top", lefttop)
+                                        iniDat.WertSchreiben(s, "top", rowTop)
                                         combined.Add(s, s)
                                     End If
                                 End If
                                 ' Set after the anchor is handled, so the anchor is never compared
                                 ' with itself and later fields are not added as anchors.
-                                combinor = True
+                                anchorDone = True
                             Next
                             If combined.Count = elems.Length Then
                                 Exit For
