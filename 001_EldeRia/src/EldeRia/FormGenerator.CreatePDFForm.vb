@@ -78,7 +78,7 @@ Partial Public Class FormGenerator
         End If
         If Ok Then
             Dim PageWidth, PageHeight, OrgPageCount As Integer
-            Dim bgLetterHead, Lang, EveryPage As String
+            Dim RawSection, PageValue, EveryPage As String
             Dim LetterHeadApplied As Boolean = False
             Dim I2, Start As Integer
             OrgPageCount = 0
@@ -356,20 +356,20 @@ Partial Public Class FormGenerator
                         IniFile = Nothing
                         MasterIniFile = PDFIni
                 End Select
-                Dim FieldsString As String
-                Dim Pagenum As Integer
+                Dim SectionName As String
+                Dim SectionNumber As Integer
                 Dim Tok As String, PageNumbers() As String
-                For Each bgLetterHead In Sections
+                For Each RawSection In Sections
                     ' Only sections whose bracket-free name parses as an integer count as field
                     ' sections. Their "page" key is a comma list, and the highest number that
                     ' parses becomes the page count. For example, page=1,3 gives 3, and a blank or
                     ' non-numeric token is skipped.
-                    FieldsString = Trim(Replace(Replace(bgLetterHead, "[", ""), "]", ""))
+                    SectionName = Trim(Replace(Replace(RawSection, "[", ""), "]", ""))
                     Err.Clear()
-                    Pagenum = CInt(FieldsString)
+                    SectionNumber = CInt(SectionName)
                     If Err.Number = 0 Then
-                        Lang = ReadINIProperty(IniFile, MasterIniFile, FieldsString, "page", "")
-                        PageNumbers = Split(Lang, ",")
+                        PageValue = ReadINIProperty(IniFile, MasterIniFile, SectionName, "page", "")
+                        PageNumbers = Split(PageValue, ",")
                         If Err.Number = 0 Then
                             For Each Tok In PageNumbers
                                 Err.Clear()
