@@ -195,7 +195,7 @@ Namespace EldeRia
 
                                 Dim MISSCol As New Collection
                                 Dim Col As New Collection
-                                Dim REPllf As New System.Collections.Generic.Dictionary(Of String, String)
+                                Dim REPLform As New System.Collections.Generic.Dictionary(Of String, String)
                                 Dim REPLtext As New System.Collections.Generic.Dictionary(Of String, String)
                                 Dim REPLradio As New System.Collections.Generic.Dictionary(Of String, String)
                                 Dim REPLdrop As New System.Collections.Generic.Dictionary(Of String, String)
@@ -208,12 +208,12 @@ Namespace EldeRia
                                 Dim repl() As String = CH.ValuePairs("Replacements", , , "=", True)
                                 If repl IsNot Nothing Then
                                     If repl.Count > 0 Then
-                                        Dim writer As String = IO.File.ReadAllText(Inifile)
+                                        Dim fileText As String = IO.File.ReadAllText(Inifile)
                                         ' Presence is tested against this lowercased copy, which
                                         ' is taken once. Each entry is checked against the
                                         ' original text, not the text left by earlier
                                         ' replacements.
-                                        Dim search As String = LCase(Trim(writer))
+                                        Dim search As String = LCase(Trim(fileText))
                                         Dim ischanged As Boolean = False
                                         For Each line In repl
                                             Dim tmstr() As String = Split(line, "=")
@@ -227,7 +227,7 @@ Namespace EldeRia
                                                     ' CompareMethod.Text makes the replacement
                                                     ' case-insensitive, which matches the lowercased
                                                     ' presence check.
-                                                    writer = Replace(writer, keys, values, , , CompareMethod.Text)
+                                                    fileText = Replace(fileText, keys, values, , , CompareMethod.Text)
                                                     ischanged = True
                                                 End If
                                             End If
@@ -243,7 +243,7 @@ Namespace EldeRia
                                                 IO.File.Copy(Inifile, Inifile & ".backup")
                                                 IO.File.Delete(Inifile)
                                             End If
-                                            IO.File.WriteAllText(Inifile, writer)
+                                            IO.File.WriteAllText(Inifile, fileText)
                                         End If
                                     End If
                                 End If
@@ -262,14 +262,14 @@ Namespace EldeRia
                                                 ' a copy, so the Add below fills REPLtext and the
                                                 ' others.
                                                 Case "text" : applyper = REPLtext
-                                                Case "form" : applyper = REPllf
+                                                Case "form" : applyper = REPLform
                                                 Case "drop" : applyper = REPLdrop
                                                 Case "radio" : applyper = REPLradio
                                                 Case "check" : applyper = REPLcheck
                                             End Select
-                                            Dim AllAll() As String = CH.ValuePairs(LCase(Trim(line)), , , "=", True)
-                                            If AllAll.Length > 0 Then
-                                                For Each line1 In AllAll
+                                            Dim defaultPairs() As String = CH.ValuePairs(LCase(Trim(line)), , , "=", True)
+                                            If defaultPairs.Length > 0 Then
+                                                For Each line1 In defaultPairs
                                                     Dim tmstr() As String = Split(line1, "=")
                                                     Dim keys As String = tmstr(0)
                                                     Dim values As String = Trim(Strings.Right(line1, Strings.Len(line1) - Strings.Len(keys) - 1))
@@ -291,7 +291,7 @@ Namespace EldeRia
                                     End If
                                 Next
 
-                                If Col.Count > 0 Or REPllf.Count > 0 Or REPLtext.Count > 0 Or REPLradio.Count > 0 Or REPLdrop.Count > 0 Or REPLcheck.Count > 0 Then
+                                If Col.Count > 0 Or REPLform.Count > 0 Or REPLtext.Count > 0 Or REPLradio.Count > 0 Or REPLdrop.Count > 0 Or REPLcheck.Count > 0 Then
                                     If Col.Count > 0 Then
                                         ' Only mapping names that appear as a key somewhere in the
                                         ' form file are kept. Unused mapping sections are never
@@ -317,7 +317,7 @@ Namespace EldeRia
                                         Dim applyper As New System.Collections.Generic.Dictionary(Of String, String)
                                         Dim appperBlock As String = ""
                                         Select Case j
-                                            Case 1 : applyper = REPllf : appperBlock = "form"
+                                            Case 1 : applyper = REPLform : appperBlock = "form"
                                             Case 2 : applyper = REPLtext : appperBlock = "text"
                                             Case 3 : applyper = REPLradio : appperBlock = "radio"
                                             Case 4 : applyper = REPLdrop : appperBlock = "drop"
@@ -361,10 +361,10 @@ Namespace EldeRia
                                     ' section [font] containing "arial=Helvetica" turns font=arial
                                     ' into font=Helvetica.
                                     If MISSCol.Count > 0 Then
-                                        Dim INIFookBlocks As New INIDatei(Inifile)
-                                        INIFookBlocks.DoNotRetryWhenRead = True
-                                        INIFookBlocks.UseUniCode = True
-                                        Dim blocklist() As String = INIFookBlocks.SectionList()
+                                        Dim INIMappedBlocks As New INIDatei(Inifile)
+                                        INIMappedBlocks.DoNotRetryWhenRead = True
+                                        INIMappedBlocks.UseUniCode = True
+                                        Dim blocklist() As String = INIMappedBlocks.SectionList()
                                         If blocklist.Length > 0 Then
                                             For i = 1 To MISSCol.Count
                                                 Dim currentSub As String = LCase(Trim(MISSCol(i)))
@@ -372,23 +372,23 @@ Namespace EldeRia
                                                     currentSub = LCase(Trim(Split(currentSub, "=")(0)))
                                                 End If
                                                 For Each Sect In blocklist
-                                                    Dim litNother As String = ""
-                                                    litNother = INIFookBlocks.WertLesen(Sect, currentSub, "")
-                                                    If Not Trim(litNother) = "" Then
+                                                    Dim currentValue As String = ""
+                                                    currentValue = INIMappedBlocks.WertLesen(Sect, currentSub, "")
+                                                    If Not Trim(currentValue) = "" Then
                                                         ' Blocks whose value has no entry in the mapping
                                                         ' section keep their value, because an empty result
                                                         ' is never written.
-                                                        Dim replacewith As String = CH.WertLesen(currentSub, litNother, "")
+                                                        Dim replacewith As String = CH.WertLesen(currentSub, currentValue, "")
                                                         If Not replacewith Is Nothing Then
                                                             If Not replacewith = "" Then
-                                                                INIFookBlocks.WertSchreiben(Sect, currentSub, replacewith)
+                                                                INIMappedBlocks.WertSchreiben(Sect, currentSub, replacewith)
                                                             End If
                                                         End If
                                                     End If
                                                 Next
                                             Next
                                         End If
-                                        INIFookBlocks = Nothing
+                                        INIMappedBlocks = Nothing
                                     End If
                                 End If
                                 CH = Nothing
