@@ -23,7 +23,7 @@ Public Shared ReadOnly Property CPallette As String
 
     Dim tFix As String = ""
     Dim tx As String = ""
-    Dim De As Boolean = False
+    Dim found As Boolean = False
     'first check our cached value
     If Not PDFCache.CPalletteCache Is Nothing Then
       ' A cached or file value is accepted only if it holds "#", "[" and "]"; anything else falls
@@ -35,13 +35,13 @@ Public Shared ReadOnly Property CPallette As String
             If InStr(tx, "]") > 0 Then
               tFix = tx
               CPallette = tFix
-              De = True
+              found = True
             End If
           End If
         End If
       End If
     End If
-    If De = False Then
+    If found = False Then
       'check if our PallettesFile exists
       tx = FormGenerator.SettingsDirectoryPath
       ' A path without a backslash is skipped entirely, and the trailing backslash is added before
@@ -61,7 +61,7 @@ Public Shared ReadOnly Property CPallette As String
                       CPallette = tcon
                       'also write our cache
                       PDFCache.CPalletteCache = tcon
-                      De = True
+                      found = True
                     End If
                   End If
                 End If
@@ -74,7 +74,7 @@ Public Shared ReadOnly Property CPallette As String
     End If
 
 
-    If De = False Then
+    If found = False Then
       tFix = ""
       tFix = tFix & "[""#000000"", ""#434343"", ""#666666"", ""#999999"", ""#b7b7b7"", ""#cccccc"", ""#d9d9d9"", ""#efefef"", ""#f3f3f3"", ""#ffffff""]," & vbCrLf
       tFix = tFix & "[""#980000"", ""#ff0000"", ""#ff9900"", ""#ffff00"", ""#00ff00"", ""#00ffff"", ""#4a86e8"", ""#0000ff"", ""#9900ff"", ""#ff00ff""]," & vbCrLf
@@ -335,7 +335,7 @@ Public Shared Sub rules(ByRef Formini As String)
       If ARULES.Length > 0 And FSections.Length > 0 Then
         Dim Rule As String
         Dim CValues() As String
-        Dim av As String
+        Dim blocktype As String
         For Each Rule In ARULES
           Rule = Trim(LCase(Rule))
           CValues = INIR.ValuePairs(Rule, "", Nothing, "=", True)
@@ -345,15 +345,15 @@ Public Shared Sub rules(ByRef Formini As String)
               ' The whole pair is lowercased, so every value written below is lowercase except
               ' font, which gets its first letter raised again ("raleway" becomes "Raleway").
               Cval = Trim(LCase(Cval))
-              Dim t1 As String = Trim(Split(Cval, "=")(0))
-              ' t2 is everything after the first "=", so a value that itself holds "=" stays
+              Dim ruleKey As String = Trim(Split(Cval, "=")(0))
+              ' ruleValue is everything after the first "=", so a value that itself holds "=" stays
               ' whole.
-              Dim t2 As String = Trim(Right(Cval, Len(Cval) - Len(t1) - 1))
-              If Trim(t1) = "font" Then
-                t2 = UCase(Left(t2, 1)) & LCase(Right(t2, Len(t2) - 1))
+              Dim ruleValue As String = Trim(Right(Cval, Len(Cval) - Len(ruleKey) - 1))
+              If Trim(ruleKey) = "font" Then
+                ruleValue = UCase(Left(ruleValue, 1)) & LCase(Right(ruleValue, Len(ruleValue) - 1))
               End If
 
-              If t1 <> "condition" Then
+              If ruleKey <> "condition" Then
                 For Each tval As String In FSections
                   If copied.Contains(tval) = False Then
                     Err.Clear()
@@ -361,28 +361,28 @@ Public Shared Sub rules(ByRef Formini As String)
                     ' the other routines, which require ids above 0.
                     If CInt(tval) > -1 Then
                       If Err.Number = 0 Then
-                        av = Trim(LCase(INI.WertLesen(tval, "blocktype", "", 10240, Nothing, "")))
+                        blocktype = Trim(LCase(INI.WertLesen(tval, "blocktype", "", 10240, Nothing, "")))
                         ' A rule section applies to every block whose blocktype equals the section
                         ' name, both compared trimmed and lowercase.
-                        If av = Rule Then
-                          Select Case t1
+                        If blocktype = Rule Then
+                          Select Case ruleKey
                             Case "left"
                               Err.Clear()
                               Dim _left As Double = PlainHelper.Str2Double(Trim(INI.WertLesen(tval, "left", "0", 10240, Nothing, "")), False)
                               ' A stored left of 0 or a missing left is never changed by a rule.
                               If _left > 0 And Err.Number = 0 Then
-                                Dim _newvalue As Double = PlainHelper.Str2Double(t2, False)
+                                Dim _newvalue As Double = PlainHelper.Str2Double(ruleValue, False)
                                 ' The rule value is written only when the stored value is already
                                 ' close: within 1% by ratio or less than 5 apart. Example: left
                                 ' 100 and rule 103 gives 97.1% but a difference of 3, so it is
                                 ' written; rule 110 gives 90.9% and 10, so it is not.
                                 Dim _percent As Double = (_left / _newvalue) * 100
                                 If _percent > 99 And _percent < 101 Then
-                                  INI.WertSchreiben(tval, t1, t2, "")
+                                  INI.WertSchreiben(tval, ruleKey, ruleValue, "")
                                 Else
                                   Dim _diff As Double = Math.Abs(_left - _newvalue)
                                   If _diff < 5 Then
-                                    INI.WertSchreiben(tval, t1, t2, "")
+                                    INI.WertSchreiben(tval, ruleKey, ruleValue, "")
                                   End If
                                 End If
                               End If
@@ -392,14 +392,14 @@ Public Shared Sub rules(ByRef Formini As String)
                               ' A stored width of 0 or a missing width is left alone; the same
                               ' tolerance as for left applies.
                               If _width > 0 And Err.Number = 0 Then
-                                Dim _newvalue As Double = PlainHelper.Str2Double(t2, False)
+                                Dim _newvalue As Double = PlainHelper.Str2Double(ruleValue, False)
                                 Dim _percent As Double = (_width / _newvalue) * 100
                                 If _percent > 99 And _percent < 101 Then
-                                  INI.WertSchreiben(tval, t1, t2, "")
+                                  INI.WertSchreiben(tval, ruleKey, ruleValue, "")
                                 Else
                                   Dim _diff As Double = Math.Abs(_width - _newvalue)
                                   If _diff < 5 Then
-                                    INI.WertSchreiben(tval, t1, t2, "")
+                                    INI.WertSchreiben(tval, ruleKey, ruleValue, "")
                                   End If
                                 End If
                               End If
@@ -418,7 +418,7 @@ Public Shared Sub rules(ByRef Formini As String)
                               If InStr(LCase(aval), "@@crlf@@") > 0 Then
                                 ismline = True
                               End If
-                              If t1 = "height" Then
+                              If ruleKey = "height" Then
                                 acond = INI.WertLesen(tval, "multiline", "0", 10240, Nothing, "")
                                 If acond = "1" Then
                                   ismline = True
@@ -426,7 +426,7 @@ Public Shared Sub rules(ByRef Formini As String)
                               End If
                               'printmode only
                               If ismline = False Then
-                                INI.WertSchreiben(tval, t1, t2, "")
+                                INI.WertSchreiben(tval, ruleKey, ruleValue, "")
                               End If
                           End Select
 
