@@ -18,7 +18,7 @@ Partial Public Class FormGenerator
             Dim dblFieldHeight As Double = 0
             Dim dblPixelWidth As Double = 0
             ' All spaces are removed, so "Times New Roman" is looked up as "TimesNewRoman".
-            Dim strID As String = Trim(Replace(ReadINIProperty(MasterIni, PDFIni, IniSection, "font", ""), " ", ""))
+            Dim strFontName As String = Trim(Replace(ReadINIProperty(MasterIni, PDFIni, IniSection, "font", ""), " ", ""))
             Dim strBackColor As String = Trim(Replace(ReadINIProperty(MasterIni, PDFIni, IniSection, "BackColor", ""), " ", ""))
             ' bgcolor is read only when BackColor is empty.
             If Trim(strBackColor) = "" Or strBackColor Is Nothing Then
@@ -70,34 +70,34 @@ Partial Public Class FormGenerator
                     Call PDF.AddFormFieldChoices(Index, strChoices, strChoiceType)
                 End If
             End If
-            If Not strID Is Nothing Then
-                If Not strID = "" Then
+            If Not strFontName Is Nothing Then
+                If Not strFontName = "" Then
                     dblID = -9
                     If dblID > -1 And dblID < 14 Then
                         strFormFont = CStr(dblID)
                     Else
                         'Font by Name
                         If Trim(strFieldBold) = "1" Or Trim(strFieldItalics) = "1" Then
-                            If InStr(strID, "[") > 0 Then
-                                strID = Trim(Split(strID, "[")(0))
+                            If InStr(strFontName, "[") > 0 Then
+                                strFontName = Trim(Split(strFontName, "[")(0))
                             End If
                             If Trim(strFieldBold) = "1" And Not Trim(strFieldItalics) = "1" Then
-                                strID &= " [Bold]"
+                                strFontName &= " [Bold]"
                             End If
                             If Not Trim(strFieldBold) = "1" And Trim(strFieldItalics) = "1" Then
-                                strID &= " [Italic]"
+                                strFontName &= " [Italic]"
                             End If
                             If Trim(strFieldBold) = "1" And Trim(strFieldItalics) = "1" Then
-                                strID &= " [BoldItalic]"
+                                strFontName &= " [BoldItalic]"
                             End If
                         End If
                         If Trim(strFieldText) = "" Then
                             'Font by Name Without Choice
-                            fontid = PDF.SelectDocFont(strID, False, "", False, False)
+                            fontid = PDF.SelectDocFont(strFontName, False, "", False, False)
                         Else
                             'Font by Name WITH Choice
-                            fontid = PDF.SelectDocFont(strID, False, strFieldText, False, False)
-                            fontid = PDF.SelectDocFont(strID, False, strFieldText, False, False)
+                            fontid = PDF.SelectDocFont(strFontName, False, strFieldText, False, False)
+                            fontid = PDF.SelectDocFont(strFontName, False, strFieldText, False, False)
                         End If
                     End If
                 End If

@@ -7,7 +7,7 @@ Partial Public Class FormGenerator
         On Error Resume Next
         FindBestHeight = 0.0
 
-        Dim tmpstr As String
+        Dim sectionName As String
         Dim fieldtype As String
         Dim fieldgroupid As String
         Dim FieldHeight As Double
@@ -35,19 +35,19 @@ Partial Public Class FormGenerator
                     ' FieldGroup is ByRef, so the caller's variable comes back trimmed and
                     ' lower-cased.
                     FieldGroup = Trim(LCase(FieldGroup))
-                    For Each tmpstr In fieldlist
+                    For Each sectionName In fieldlist
                         Err.Clear()
                         ' Under On Error Resume Next a failed CLng on a non-numeric section name
                         ' still enters this block, so the Err.Number test below is what skips
                         ' those sections. Only sections whose names are positive numbers count as
                         ' fields.
-                        If CLng(tmpstr) > 0 Then
+                        If CLng(sectionName) > 0 Then
                             If Err.Number = 0 Then
-                                fieldtype = LCase(Trim(PDFINI.WertLesen(tmpstr, "blocktype", "", 10240, Nothing, "")))
+                                fieldtype = LCase(Trim(PDFINI.WertLesen(sectionName, "blocktype", "", 10240, Nothing, "")))
                                 If fieldtype = "check" Or fieldtype = "radio" Then
-                                    fieldgroupid = LCase(Trim(PDFINI.WertLesen(tmpstr, "groupid", "", 10240, Nothing, "")))
+                                    fieldgroupid = LCase(Trim(PDFINI.WertLesen(sectionName, "groupid", "", 10240, Nothing, "")))
                                     If fieldgroupid = FieldGroup Then
-                                        FieldHeight = Str2Double(LCase(Trim(PDFINI.WertLesen(tmpstr, "height", "0", 10240, Nothing, ""))), False)
+                                        FieldHeight = Str2Double(LCase(Trim(PDFINI.WertLesen(sectionName, "height", "0", 10240, Nothing, ""))), False)
                                         ' Keeps the smallest height among the group's check and
                                         ' radio fields. For example, heights 12, 8 and 10 give 8.
                                         If bestheight = 0.0 Or FieldHeight < bestheight Then bestheight = FieldHeight
