@@ -260,7 +260,6 @@ Partial Public Class FormGenerator
             On Error Resume Next
 
             '--- Deklarationen ---
-            Dim retStr As String = ""
             Dim ManageFileName As String = ""
             Dim FormListPath As String = ""
 
@@ -302,9 +301,8 @@ Partial Public Class FormGenerator
 
 
             '--- Return ---
-            retStr = ManageFileName
             Err.Clear()
-            Return retStr
+            Return ManageFileName
 
         End Get
     End Property
@@ -315,7 +313,6 @@ Partial Public Class FormGenerator
 
         '--- Declaration ---
         Dim TpListPath As String
-        Dim RetStr As String
         Dim SettingsPath As String
 
 
@@ -343,9 +340,8 @@ Partial Public Class FormGenerator
         End If
 
 
-        RetStr = TpListPath
         Err.Clear()
-        Return RetStr
+        Return TpListPath
     End Function
 
 
@@ -483,13 +479,10 @@ Partial Public Class FormGenerator
         Get
             On Error Resume Next
 
-            Dim retINI As String
-            Dim tEXT As String
             Dim INIPath As String
             Dim iniFile As String
 
             iniFile = ""
-            tEXT = ""
             INIPath = SettingsDirectoryPath
 
             If (INIPath Is Nothing = False) And (INIPath = "") = False Then
@@ -517,9 +510,8 @@ Partial Public Class FormGenerator
 
             End If
 
-            retINI = iniFile
             Err.Clear()
-            Return retINI
+            Return iniFile
         End Get
     End Property
 
@@ -528,13 +520,10 @@ Partial Public Class FormGenerator
             On Error Resume Next
 
 
-            Dim retINI As String
-            Dim tEXT As String
             Dim INIPath As String
             Dim iniFile As String
 
             iniFile = ""
-            tEXT = ""
             INIPath = SettingsDirectoryPath
 
             If (INIPath Is Nothing = False) And (INIPath = "") = False Then
@@ -558,9 +547,8 @@ Partial Public Class FormGenerator
 
             End If
 
-            retINI = iniFile
             Err.Clear()
-            Return retINI
+            Return iniFile
         End Get
     End Property
 
@@ -616,13 +604,10 @@ Partial Public Class FormGenerator
             On Error Resume Next
 
 
-            Dim retINI As String
-            Dim tEXT As String
             Dim INIPath As String
             Dim iniFile As String
 
             iniFile = ""
-            tEXT = ""
             INIPath = SettingsDirectoryPath
 
             If (INIPath Is Nothing = False) And (INIPath = "") = False Then
@@ -647,9 +632,8 @@ Partial Public Class FormGenerator
             End If
 
             '--- Rückgabe
-            retINI = iniFile
             Err.Clear()
-            Return retINI
+            Return iniFile
         End Get
     End Property
 
@@ -661,13 +645,10 @@ Partial Public Class FormGenerator
             On Error Resume Next
 
 
-            Dim retINI As String
-            Dim tEXT As String
             Dim INIPath As String
             Dim iniFile As String
 
             iniFile = ""
-            tEXT = ""
             INIPath = SettingsDirectoryPath
 
             If (INIPath Is Nothing = False) And (INIPath = "") = False Then
@@ -693,9 +674,8 @@ Partial Public Class FormGenerator
             End If
 
             '--- Rückgabe
-            retINI = iniFile
             Err.Clear()
-            Return retINI
+            Return iniFile
         End Get
     End Property
 
