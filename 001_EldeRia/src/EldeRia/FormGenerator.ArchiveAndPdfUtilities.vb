@@ -188,7 +188,7 @@ Partial Public Class FormGenerator
     Public Shared ReadOnly Property HTMLvsTEXTSizeFactor(Optional ByVal FontSize As Integer = 12, Optional ByVal teststring As String = "WAAA") As Double
         Get
             On Error Resume Next
-            Return 2.2
+            Return PDFCache.PDF_vs_TXTFactor
         End Get
     End Property
 
