@@ -92,7 +92,7 @@ Partial Public Class FormGenerator
         Dim prvalue As String
         Dim sektionen As String() = formini.SectionList("", Nothing) 'these are the form id organized as subsections
         For Each nextform In sektionen
-            nextform = Trim$(CStr(nextform))
+            nextform = Trim$(nextform)
             prvalue = formini.WertLesen(nextform, "page", "", 10240, Nothing, "")
             Dim p_existiert As Boolean = False
             Err.Clear()
