@@ -142,7 +142,6 @@ Public Shared Sub SameBGcolor(ByRef Formini As String, ByRef actionstring As Str
   'All we can do is saving the background-colorcode in the .ini and the top-box fieldid
 
   On Error Resume Next
-  Dim retStr As String = actionstring
 
   Dim topid As Integer = 0
   Dim FiArr(-1) As String
@@ -202,7 +201,6 @@ Public Shared Sub SameFont(ByRef Formini As String, ByRef actionstring As String
 
 
   On Error Resume Next
-  Dim retStr As String = actionstring
 
   Dim topid As Integer = 0
   Dim FiArr(-1) As String

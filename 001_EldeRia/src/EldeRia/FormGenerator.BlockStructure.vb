@@ -62,7 +62,6 @@ Partial Public Class FormGenerator
 
     Public Shared Sub DeleteBlocks(ByRef Formini As String, ByRef actionstring As String, ByRef FieldObjects As String)
         On Error Resume Next
-        Dim acstr As String = actionstring
         Dim elemente() As String = {}
         Dim elems() As String = {}
         If InStr(Formini, "\") > 0 And Not FieldObjects = "" Then
@@ -100,7 +99,6 @@ Partial Public Class FormGenerator
 
     Public Shared Sub MergeBlocks(ByRef Formini As String, ByRef actionstring As String, ByRef FieldObjects As String)
         On Error Resume Next
-        Dim acstr As String = actionstring
         Dim elemente() As String = {}
         Dim ltop As Integer = 0
         Dim top As Integer = 0
@@ -205,11 +203,9 @@ Partial Public Class FormGenerator
     End Sub
     Public Shared Sub istable(ByRef Formini As String, ByRef actionstring As String, ByRef FieldObjects As String)
         On Error Resume Next
-        Dim acstr As String = actionstring
         Dim elems() As String = {}
         Dim elemente() As String = {}
         Dim tab As String = ""
-        Dim fo As String = FieldObjects
         If InStr(Formini, "\") > 0 And Not FieldObjects = "" Then
             If System.IO.File.Exists(Formini) Then
 

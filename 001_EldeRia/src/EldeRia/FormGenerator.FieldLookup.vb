@@ -14,9 +14,8 @@ Namespace EldeRia
         ''' </summary>
         Public Shared Function FindMostRightFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef Height As String = "", Optional ByRef Top As String = "", Optional ByRef width As String = "", Optional ByRef left As String = "") As Integer
             On Error Resume Next
-            Dim i, n, MaxRight, maxleft, left2, right2 As Integer
-            Dim si, ms, sc, newleft, newtop, werte, topFieldID, leftstring, heightstring, widthstring, topstring As String
-            Dim pdfreader As StreamReader = Nothing
+            Dim n, MaxRight, right2 As Integer
+            Dim sc, topFieldID, leftstring, widthstring As String
             Dim gleich As Boolean = True
             Dim first As Boolean
             Dim referenceleft As String = ""
@@ -90,9 +89,8 @@ Namespace EldeRia
         ''' </summary>
         Public Shared Function FindMostLeftFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef Height As String = "", Optional ByRef Top As String = "", Optional ByRef width As String = "") As Integer
             On Error Resume Next
-            Dim i, n, MinLeft, maxleft, left2 As Integer
-            Dim si, ms, sc, newleft, newtop, werte, topFieldID, leftstring, heightstring, widthstring, topstring As String
-            Dim pdfreader As StreamReader = Nothing
+            Dim n, MinLeft, left2 As Integer
+            Dim topFieldID, leftstring As String
             Dim gleich As Boolean = True
             Dim first As Boolean
             Dim referenceleft As String = ""
@@ -158,7 +156,7 @@ Namespace EldeRia
         End Function
         Public Shared Sub CenterAlignBlocks(ByRef Formini As String, ByRef fObjects() As String)
             On Error Resume Next
-            Dim newleft, newy, i, n, x, wert, r, refWidth, pagewidth, ob2total As Integer
+            Dim newleft, n, refWidth, ob2total As Integer
             Dim newx As Integer
             Dim h As String
             Dim FormULF As INIDatei
@@ -250,7 +248,7 @@ Namespace EldeRia
         Public Shared Function FindTopFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "", Optional ByRef width As String = "", Optional ByRef height As String = "", Optional ByRef left As String = "") As Integer
             'Findet das Objekt im Array objects, welches den größten .Top Wert hat und damit am Weitesten unten liegt
             On Error Resume Next
-            Dim i, topValue, n As Integer
+            Dim topValue, n As Integer
             Dim fieldID, topText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
@@ -293,8 +291,8 @@ Namespace EldeRia
         Public Shared Function FindMaxWidth(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "") As Integer
             'Findet das Objekt mit der größten width
             On Error Resume Next
-            Dim i, widthValue, n As Integer
-            Dim somewert, fieldID, widthText As String
+            Dim widthValue, n As Integer
+            Dim fieldID, widthText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then
@@ -326,8 +324,8 @@ Namespace EldeRia
         Public Shared Function FindLowestFieldObject(ByRef Formini As String, ByRef fObjects() As String, Optional ByRef FormFieldID As String = "") As Integer
             'Findet das Objekt mit dem größten top Wert
             On Error Resume Next
-            Dim i, topValue, n As Integer
-            Dim somewert, fieldID, topText As String
+            Dim topValue, n As Integer
+            Dim fieldID, topText As String
             n = 0
             If InStr(Formini, "\") > 0 Then
                 If System.IO.File.Exists(Formini) Then

@@ -6,7 +6,6 @@ Partial Public Class FormGenerator
         ' Every failing call or conversion is swallowed. Err.Number checks after Err.Clear are the
         ' only way failures are detected.
         On Error Resume Next
-        Dim k As Integer = Index
         ' Index 0 is what CreateFormField returns on failure, so such fields are left untouched.
         If Index > 0 And IniSection <> "" Then
             PDFIni.UseUniCode = True
@@ -14,9 +13,6 @@ Partial Public Class FormGenerator
             MasterIni.UseUniCode = True
             MasterIni.DoNotRetryWhenRead = True
             Dim dblID As Integer = 0
-            Dim dblCalcFontSize As Double = 0
-            Dim dblFieldHeight As Double = 0
-            Dim dblPixelWidth As Double = 0
             ' All spaces are removed, so "Times New Roman" is looked up as "TimesNewRoman".
             Dim strFontName As String = Trim(Replace(ReadINIProperty(MasterIni, PDFIni, IniSection, "font", ""), " ", ""))
             Dim strBackColor As String = Trim(Replace(ReadINIProperty(MasterIni, PDFIni, IniSection, "BackColor", ""), " ", ""))

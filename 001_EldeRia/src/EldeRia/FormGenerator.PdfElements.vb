@@ -279,13 +279,6 @@ Partial Public Class FormGenerator
         On Error Resume Next
         CreateLabel = 0
 
-        Dim ActualLeft As Double = 0.0
-        Dim LabelFinalsize As Double = 0.0
-        Dim LabelFontHeight As Double = 0.0
-        Dim LabelTextHeight As Double = 0.0
-        Dim fontid As Integer = 0
-
-
         If Not PDF Is Nothing And Page > 0 Then
             ' The library takes FontColor before LabelFontSize, unlike this method's parameter
             ' order.
