@@ -92,7 +92,7 @@ Partial Public Class FormGenerator
         Dim prvalue As String
         Dim sektionen As String() = formini.SectionList("", Nothing) 'these are the form id organized as subsections
         For Each nextform In sektionen
-            nextform = Trim$(CStr(nextform))
+            nextform = Trim$(nextform)
             prvalue = formini.WertLesen(nextform, "page", "", 10240, Nothing, "")
             Dim p_existiert As Boolean = False
             Err.Clear()
@@ -188,7 +188,7 @@ Partial Public Class FormGenerator
     Public Shared ReadOnly Property HTMLvsTEXTSizeFactor(Optional ByVal FontSize As Integer = 12, Optional ByVal teststring As String = "WAAA") As Double
         Get
             On Error Resume Next
-            Return 2.2
+            Return PDFCache.PDF_vs_TXTFactor
         End Get
     End Property
 
